@@ -1,0 +1,176 @@
+Imports TALMEBEX
+Imports TALMEBEX.Infrastructure
+Imports TALMEBEX.Infrastructure.Interface
+Imports EDISDataDefinitions
+Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
+Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
+Imports EDIS
+Imports EDIS.HelperFunctions
+Imports EDIS.Benefit
+Imports TALMEBEX.EBTCardReader.Interface.BusinessEntities
+Imports System.ComponentModel
+Imports TALMEBEX.Infrastructure.Interface.Messaging
+Imports TALMEBEX.Infrastructure.Library
+
+Partial Public Class ModuleController
+    Inherits WorkItemController
+    Implements IDisposable
+
+#Region "Fields"
+#End Region
+
+#Region "Methods"
+    ''' <summary>
+    ''' Builds food and unique-period records on issuanceRec from the card periods and adds
+    ''' direct-ship item codes to directShipToRemove. It always returns True.
+    ''' </summary>
+    Private Function AggregateAuditFoodItemsFromCard(ByVal CardIssuanceList As List(Of BenefitsData), ByVal issuanceRec As cEBTIssuance, ByRef directShipToRemove As Hashtable) As Boolean
+        Dim CardIssuanceFIFoodQty As New List(Of FIFoodQty)
+        Dim _AggregateItemsSuccessfully As Boolean = True
+        CheckForCurrentTRANPeriod(CardIssuanceList)
+        For Each BenefitsIssuanceData As BenefitsData In CardIssuanceList
+            Dim uniqueIssuanceData As BenefitsData = BenefitsIssuanceData
+            For i As Integer = 0 To BenefitsIssuanceData.ItemCode.Count - 1
+                Dim fNum As String
+                Dim sNum As String
+                If Not (String.IsNullOrWhiteSpace(BenefitsIssuanceData.ItemCode(i))) Then
+                    Dim itemCode As String = BenefitsIssuanceData.ItemCode(i)
+                    Dim itemQty As Decimal = Nothing
+                    If Not (String.IsNullOrWhiteSpace(BenefitsIssuanceData.AvailableUnits(i))) Then
+                        ' Card balances are in hundredths of a unit, so "250" becomes 2.5. A
+                        ' blank balance leaves the quantity at 0.
+                        itemQty = Convert.ToDecimal(BenefitsIssuanceData.AvailableUnits(i)) / 100
+                    End If
+                    fNum = String.Empty
+                    sNum = String.Empty
+                    Dim FIObj As FIFoodQty = Nothing
+                    If (itemCode.Length >= 4) Then
+                        ' Item codes are two digits of category, then three of subcategory.
+                        ' The integer round trip drops leading zeros, so "02013" gives "2" and
+                        ' "13", matching how FIndex and SIndex are compared.
+                        fNum = CStr(Convert.ToInt32(itemCode.Substring(0, 2)))
+                        sNum = CStr(Convert.ToInt32(itemCode.Substring(2, 3)))
+                        FIObj = CardIssuanceFIFoodQty.Find(Function(vr) vr.FIndex = fNum AndAlso vr.SIndex = sNum)
+
+                        If (FIObj IsNot Nothing AndAlso FIObj.DirectShipInd AndAlso Not directShipToRemove.Contains(itemCode)) Then
+                            directShipToRemove.Add(uniqueIssuanceData.StartDate, itemCode)
+                        End If
+                    End If
+
+
+                    ' Positive quantities are added to an existing food record for the same
+                    ' container and first use date. Only when none matches is a new record
+                    ' made, so items repeated within a period are summed.
+                    If itemQty > 0.0 Then
+                        Dim UsedIssuedFood As Boolean = False
+                        For Each IssuanceFoodItems As cEBTIssuedFood In issuanceRec.cEBTIssuedFoodList
+                            Dim sampleConID As Guid = GetContainerID(CType(fNum, Integer), CType(sNum, Integer))
+                            Dim sampCon As Boolean? = IssuanceFoodItems.PCon_ID = sampleConID
+                            If sampCon Is Nothing OrElse sampCon.GetValueOrDefault() Then
+                                If (IssuanceFoodItems.FirstUseDt = CType(BenefitsIssuanceData.StartDate, Date)) AndAlso sampCon IsNot Nothing Then
+                                    UsedIssuedFood = True
+                                    IssuanceFoodItems.Quantity += CType(itemQty, Decimal)
+                                    Exit For
+                                End If
+                            End If
+                        Next
+                        If Not (UsedIssuedFood) And itemQty > 0 Then
+                            Dim EbtiFood As New cEBTIssuedFood
+                            EbtiFood.ID = Guid.NewGuid
+                            EbtiFood.EBTI_ID = issuanceRec.ID
+                            If Not (FIObj Is Nothing) Then
+                                EbtiFood.DirectShipIn = FIObj.DirectShipInd
+                            Else
+                                EbtiFood.DirectShipIn = False
+                            End If
+                            EbtiFood.FirstUseDt = CType(BenefitsIssuanceData.StartDate, Date)
+                            EbtiFood.FirstUseDtDate = CType(BenefitsIssuanceData.StartDate, Date)
+                            EbtiFood.FirstUseDtAsSaved = CType(BenefitsIssuanceData.StartDate, Date)
+                            EbtiFood.LastUseDt = CType(BenefitsIssuanceData.EndDate, Date)
+                            EbtiFood.LastUseDtDate = CType(BenefitsIssuanceData.EndDate, Date)
+                            EbtiFood.LastUseDtAsSaved = CType(BenefitsIssuanceData.EndDate, Date)
+                            Dim conID As Guid = GetContainerID(CType(fNum, Integer), CType(sNum, Integer))
+                            EbtiFood.PCon_ID = conID
+                            EbtiFood.Quantity = CType(itemQty, Decimal)
+                            issuanceRec.cEBTIssuedFoodList.Add(EbtiFood)
+                        End If
+                    ElseIf (itemQty < 0) Then
+                        Dim EbtiFood As New cEBTIssuedFood
+                        EbtiFood.ID = Guid.NewGuid
+                        EbtiFood.EBTI_ID = issuanceRec.ID
+                        EbtiFood.DirectShipIn = False
+                        If BenefitsIssuanceData.AllUniqueBenefitIDs.Count > i AndAlso BenefitsIssuanceData.AllUniqueBenefitIDs(i) = 1 Then
+                            EbtiFood.DirectShipIn = True
+                        End If
+                        EbtiFood.FirstUseDt = CType(BenefitsIssuanceData.StartDate, Date)
+                        EbtiFood.FirstUseDtDate = CType(BenefitsIssuanceData.StartDate, Date)
+                        EbtiFood.FirstUseDtAsSaved = CType(BenefitsIssuanceData.StartDate, Date)
+                        EbtiFood.LastUseDt = CType(BenefitsIssuanceData.EndDate, Date)
+                        EbtiFood.LastUseDtDate = CType(BenefitsIssuanceData.EndDate, Date)
+                        EbtiFood.LastUseDtAsSaved = CType(BenefitsIssuanceData.EndDate, Date)
+                        EbtiFood.PCon_ID = GetContainerID(CType(fNum, Integer), CType(sNum, Integer))
+                        EbtiFood.Quantity = 0
+                        issuanceRec.cEBTIssuedFoodList.Add(EbtiFood)
+                    ElseIf itemCode.Length < 4 Then
+                        Dim EbtiFood As New cEBTIssuedFood
+                        EbtiFood.ID = Guid.NewGuid
+                        EbtiFood.EBTI_ID = issuanceRec.ID
+                        EbtiFood.DirectShipIn = False
+                        EbtiFood.FirstUseDt = CType(BenefitsIssuanceData.StartDate, Date)
+                        EbtiFood.FirstUseDtDate = CType(BenefitsIssuanceData.StartDate, Date)
+                        EbtiFood.FirstUseDtAsSaved = CType(BenefitsIssuanceData.StartDate, Date)
+                        EbtiFood.LastUseDt = CType(BenefitsIssuanceData.EndDate, Date)
+                        EbtiFood.LastUseDtDate = CType(BenefitsIssuanceData.EndDate, Date)
+                        EbtiFood.LastUseDtAsSaved = CType(BenefitsIssuanceData.EndDate, Date)
+                        EbtiFood.Quantity = 0
+                        issuanceRec.cEBTIssuedFoodList.Add(EbtiFood)
+                        Exit For
+                    End If
+                End If
+            Next
+            ' Every card period gets exactly one unique issuance record, even when none of its
+            ' items produced a food record.
+            Dim uniqueFood As New cEBTUniqueIssuance
+            uniqueFood.ID = Guid.NewGuid
+            uniqueFood.EBTI_ID = issuanceRec.ID
+            uniqueFood.FirstUseDt = CType(BenefitsIssuanceData.StartDate, Date)
+            uniqueFood.FirstUseDtAsSaved = CType(BenefitsIssuanceData.StartDate, Date)
+            uniqueFood.FirstUseDtDate = CType(BenefitsIssuanceData.StartDate, Date)
+            issuanceRec.cEBTUniqueIssuanceList.Add(uniqueFood)
+        Next
+        UpdatePurchasesForTRAN(CardIssuanceList)
+        Return _AggregateItemsSuccessfully
+    End Function
+
+    Public ReadOnly Property LAClinic() As String
+        Get
+            ' Without family data the code falls back to agency 0 and clinic 1, giving
+            ' "00001".
+            Dim LocalAgency As Short = 0
+            Dim ClinicID As Integer = 1
+            Dim FamilyID As String = String.Empty
+            If (Not Data Is Nothing) Then
+                Dim ClinicList As LAClinicCountiesController.Interface.BusinessEntities.cClinicList = _laService.GetClinic(Data.CurrentFamilyClinic.Cln_ID)
+                LocalAgency = _laService.GetLocalAgency(ClinicList.LA_ID).FFLocalAgencyID
+                ClinicID = ClinicList.FFClinicID
+            End If
+            ' The parameter is trimmed so a padded value still equals "UT".
+            Dim stateAbbreviation As String = _sysParamService.GetSystemParameter("System.StateAbbrev").CharacterValue.Trim
+            ' In this state a five-digit clinic ID carries the agency too. Digits two and
+            ' three are the agency and digits four and five the clinic, so 14307 becomes
+            ' agency 43, clinic 7.
+            If stateAbbreviation = "UT" AndAlso ClinicID.ToString.Length = 5 Then
+                LocalAgency = Convert.ToInt16(ClinicID.ToString.Substring(1, 2))
+                ClinicID = Convert.ToInt32(ClinicID.ToString.Substring(3, 2))
+            End If
+
+            ' The agency is padded to two digits and the clinic to three, so agency 5 with
+            ' clinic 12 gives "05012".
+            Return LocalAgency.ToString("00") + ClinicID.ToString("000")
+        End Get
+
+    End Property
+
+#End Region
+
+End Class

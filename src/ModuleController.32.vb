@@ -1,0 +1,6 @@
+Imports TALMEBEX.Infrastructure.Interface
+
+Partial Public Class ModuleController
+    Inherits WorkItemController
+
+End Class
