@@ -325,7 +325,7 @@ Partial Public Class ModuleController
 
                             If cardCyleSucc Then
                                 Dim cardReplaceSucc As Boolean
-                                cardReplaceSucc = ReplaceCardTrans("REPL", _currentIncomeFamily.ActiveCardNr, False, prevCardStillActive, hotCardReasonCd.ToString, False)
+                                ReplaceCardTrans("REPL", _currentIncomeFamily.ActiveCardNr, False, prevCardStillActive, hotCardReasonCd.ToString, False)
                                 If hotAsActive Then
                                     ' A new window is computed only when none is stored.
                                     ' CDate(Nothing) is DateTime.MinValue, so a stored

@@ -261,7 +261,7 @@ Partial Public Class ModuleController : Inherits WorkItemController : Implements
     Private Sub RegisterEntityTranslators()
 
         Dim loginService As ILoginService = Me.WorkItem.Services.Get(Of ILoginService)(True)
-        Dim _stfpID As Integer = loginService.GetStfpID
+        Dim _stfpID As Guid = loginService.GetStfpID
         Dim _sessionId As Guid = loginService.GetSessionID
         Dim _eventUserNames As IEnumerable(Of String) = loginService.GetUserNames()
 

@@ -13,7 +13,6 @@ Imports System.Xml
 
 
 Imports TALMEBEX.Infrastructure.Interface
-Imports TALMEBEX.Infrastructure.Interface.BusinessEntities.ClientList
 Imports TALMEBEX.Infrastructure.Library.WorkflowLibrary
 
 Imports TALMEBEX.EBTHostController.Interface.Services

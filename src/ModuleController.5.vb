@@ -316,7 +316,7 @@ Partial Public Class ModuleController
                 ' by GetOnlinePAN.
                 eWICId = CStr(panData.eWICCardNr.Value)
                 hhid = CStr(panData.householdID.Value)
-                Dim intFid As Int64? = panData.incFID
+                Dim intFid As Guid? = panData.incFID
 
                 'Start : Retrieve the error message from host for an inactive hhid and display it to the end user.
                 If Not String.IsNullOrWhiteSpace(hhid) Then
