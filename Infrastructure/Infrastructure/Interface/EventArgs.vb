@@ -1,99 +1,78 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
-
 Namespace Infrastructure.Interface
 
-Public Class EventArgs(Of T)
-    Inherits System.EventArgs
+    ''' <summary>Event arguments that carry one value.</summary>
+    Public Class EventArgs(Of T)
+        Inherits System.EventArgs
 
-    Public Property Data As T
-    Public Sub New(ByVal data As T)
-    End Sub
-End Class
+        Public Sub New(ByVal data As T)
+            Me.Data = data
+        End Sub
 
-Public Class EventArgs(Of T1, T2)
-    Inherits System.EventArgs
+        Public Property Data() As T
+    End Class
 
-    Public Property First As T1
-    Public Sub New(ByVal first As T1, ByVal second As T2)
-    End Sub
-    Public Property Second As T2
-End Class
+    ''' <summary>Event arguments that carry 2 values; a handler may write them back.</summary>
+    Public Class EventArgs(Of T1, T2)
+        Inherits System.EventArgs
 
-Public Class EventArgs(Of T1, T2, T3)
-    Inherits System.EventArgs
+        Public Sub New(ByVal first As T1, ByVal second As T2)
+            Me.First = first
+            Me.Second = second
+        End Sub
 
-    Public Sub New(ByVal first As T1, ByVal second As T2, ByVal third As T3)
-    End Sub
-    Public Property Third As T3
-End Class
+        Public Property First() As T1
+        Public Property Second() As T2
+    End Class
 
-Public Class EventArgs(Of T1, T2, T3, T4)
-    Inherits System.EventArgs
+    ''' <summary>Event arguments that carry 3 values; a handler may write them back.</summary>
+    Public Class EventArgs(Of T1, T2, T3)
+        Inherits System.EventArgs
 
-    Public Property First As T1
-    Public Property Fourth As T4
-    Public Property Second As T2
-    Public Property Third As T3
-End Class
+        Public Sub New(ByVal first As T1, ByVal second As T2, ByVal third As T3)
+            Me.First = first
+            Me.Second = second
+            Me.Third = third
+        End Sub
 
-Public Class EventArgs(Of T1, T2, T3, T4, T5)
-    Inherits System.EventArgs
+        Public Property First() As T1
+        Public Property Second() As T2
+        Public Property Third() As T3
+    End Class
 
-    Public Property Fifth As T5
-    Public Property First As T1
-    Public Property Fourth As T4
-    Public Property Second As T2
-    Public Property Third As T3
-End Class
+    ''' <summary>Event arguments that carry 4 values; a handler may write them back.</summary>
+    Public Class EventArgs(Of T1, T2, T3, T4)
+        Inherits System.EventArgs
 
+        Public Sub New(ByVal first As T1, ByVal second As T2, ByVal third As T3, ByVal fourth As T4)
+            Me.First = first
+            Me.Second = second
+            Me.Third = third
+            Me.Fourth = fourth
+        End Sub
+
+        Public Property First() As T1
+        Public Property Second() As T2
+        Public Property Third() As T3
+        Public Property Fourth() As T4
+    End Class
+
+    ''' <summary>Event arguments that carry 5 values; a handler may write them back.</summary>
+    Public Class EventArgs(Of T1, T2, T3, T4, T5)
+        Inherits System.EventArgs
+
+        Public Sub New(ByVal first As T1, ByVal second As T2, ByVal third As T3, ByVal fourth As T4, ByVal fifth As T5)
+            Me.First = first
+            Me.Second = second
+            Me.Third = third
+            Me.Fourth = fourth
+            Me.Fifth = fifth
+        End Sub
+
+        Public Property First() As T1
+        Public Property Second() As T2
+        Public Property Third() As T3
+        Public Property Fourth() As T4
+        Public Property Fifth() As T5
+    End Class
 
 End Namespace

@@ -1,74 +1,59 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
 Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
 
 Namespace Infrastructure.Interface
 
-Public MustInherit Class Presenter(Of TView)
+    ''' <summary>
+    ''' The presenter of a view: the view sets itself in, the work item is injected.
+    ''' </summary>
+    Public MustInherit Class Presenter(Of TView)
+        Implements IDisposable
 
-    Public Sub CloseView()
-        Throw New NotImplementedException()
-    End Sub
-    Public Sub Dispose()
-        Throw New NotImplementedException()
-    End Sub
-    Public Overridable Sub OnViewReady()
-        Throw New NotImplementedException()
-    End Sub
-    Public Property View As TView
-    Public ReadOnly Property WorkItem As WorkItem
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
-End Class
+        Private _workItem As WorkItem
+        Private _view As TView
 
+        <ServiceDependency()> _
+        Public Property WorkItem() As WorkItem
+            Get
+                Return _workItem
+            End Get
+            Set(ByVal value As WorkItem)
+                _workItem = value
+            End Set
+        End Property
+
+        Public Property View() As TView
+            Get
+                Return _view
+            End Get
+            Set(ByVal value As TView)
+                _view = value
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' Called by the view once it is built and ready to show.
+        ''' </summary>
+        Public Overridable Sub OnViewReady()
+        End Sub
+
+        ''' <summary>
+        ''' Takes the view out of the work item's smart parts.
+        ''' </summary>
+        Public Sub CloseView()
+            If _workItem IsNot Nothing AndAlso _view IsNot Nothing Then
+                _workItem.SmartParts.Remove(_view)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Takes the presenter out of the event broker.
+        ''' </summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If _workItem IsNot Nothing Then
+                _workItem.TearDown(Me)
+            End If
+        End Sub
+
+    End Class
 
 End Namespace
