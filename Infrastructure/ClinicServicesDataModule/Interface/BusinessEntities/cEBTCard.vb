@@ -1,89 +1,82 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface
 Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
 
 Namespace ClinicServicesDataModule.Interface.BusinessEntities
 
-Public Class cEBTCard
+    ''' <summary>
+    ''' An EBT card. Its state comes from its transactions: it is active when the most recent of
+    ''' its SETP, REPL, REIN and HOTC transactions is not a HOTC, and hot when it is.
+    ''' </summary>
+    Public Class cEBTCard
 
-    Public Property CardNr As Decimal
-    Public Property cEBTAdjustmentTransactionList As ClientList(Of cEBTAdjustmentTransaction)
-    Public Property cEBTCardTransactionDeletedList As ClientList(Of cEBTCardTransaction)
-    Public Property cEBTCardTransactionList As ClientList(Of cEBTCardTransaction)
-    Public Property cEBTIssuanceList As ClientList(Of cEBTIssuance)
-    Public Function CloneMe() As cEBTCard
-        Throw New NotImplementedException()
-    End Function
-    Public Property ID As Guid
-    Public Property IncF_ID As Guid?
-    Public ReadOnly Property IsAHotCard As Boolean
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
-    Public ReadOnly Property IsAnActiveCard As Boolean
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
-    Public ReadOnly Property MostRecentActiveOrHotTransaction As cEBTCardTransaction
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
-    Public ReadOnly Property MostRecentCardTransaction As cEBTCardTransaction
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
-End Class
+#Region "Properties"
 
+        Public Property CardNr As Decimal
+        Public Property cEBTAdjustmentTransactionList As New ClientList(Of cEBTAdjustmentTransaction)
+        Public Property cEBTCardTransactionDeletedList As New ClientList(Of cEBTCardTransaction)
+        Public Property cEBTCardTransactionList As New ClientList(Of cEBTCardTransaction)
+        Public Property cEBTIssuanceList As New ClientList(Of cEBTIssuance)
+        Public Property ID As Guid
+        Public Property IncF_ID As Guid?
+
+#End Region
+
+#Region "State"
+
+        ''' <summary>True when the card's most recent active or hot transaction is a HOTC.</summary>
+        Public ReadOnly Property IsAHotCard As Boolean
+            Get
+                Dim trans As cEBTCardTransaction = MostRecentActiveOrHotTransaction
+                Return trans IsNot Nothing AndAlso trans.MakesCardHot
+            End Get
+        End Property
+
+        ''' <summary>True when the card's most recent active or hot transaction is a SETP, REPL or REIN.</summary>
+        Public ReadOnly Property IsAnActiveCard As Boolean
+            Get
+                Dim trans As cEBTCardTransaction = MostRecentActiveOrHotTransaction
+                Return trans IsNot Nothing AndAlso trans.MakesCardActive
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The latest (by TransactionDt) of the card's SETP, REPL, REIN and HOTC transactions, or
+        ''' Nothing.
+        ''' </summary>
+        Public ReadOnly Property MostRecentActiveOrHotTransaction As cEBTCardTransaction
+            Get
+                Return MostRecent(cEBTCardTransactionList.Where(Function(trans) trans.MakesCardActive OrElse trans.MakesCardHot))
+            End Get
+        End Property
+
+        ''' <summary>The latest (by TransactionDt) of the card's transactions, or Nothing.</summary>
+        Public ReadOnly Property MostRecentCardTransaction As cEBTCardTransaction
+            Get
+                Return MostRecent(cEBTCardTransactionList)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The transaction with the latest TransactionDt; of equal dates the first in the list.
+        ''' </summary>
+        Private Shared Function MostRecent(ByVal transactions As IEnumerable(Of cEBTCardTransaction)) As cEBTCardTransaction
+            Return transactions.OrderByDescending(Function(trans) trans.TransactionDt).FirstOrDefault()
+        End Function
+
+#End Region
+
+        ''' <summary>
+        ''' A copy of the card with lists of its own, holding the same transactions, issuances and
+        ''' adjustments.
+        ''' </summary>
+        Public Function CloneMe() As cEBTCard
+            Dim clone As cEBTCard = CType(MemberwiseClone(), cEBTCard)
+            clone.cEBTAdjustmentTransactionList = New ClientList(Of cEBTAdjustmentTransaction)(cEBTAdjustmentTransactionList)
+            clone.cEBTCardTransactionDeletedList = New ClientList(Of cEBTCardTransaction)(cEBTCardTransactionDeletedList)
+            clone.cEBTCardTransactionList = New ClientList(Of cEBTCardTransaction)(cEBTCardTransactionList)
+            clone.cEBTIssuanceList = New ClientList(Of cEBTIssuance)(cEBTIssuanceList)
+            Return clone
+        End Function
+
+    End Class
 
 End Namespace

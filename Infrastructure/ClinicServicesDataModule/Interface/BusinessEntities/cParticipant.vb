@@ -1,86 +1,70 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface
 Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
 
 Namespace ClinicServicesDataModule.Interface.BusinessEntities
 
-Public Class cParticipant
+    ''' <summary>
+    ''' A participant record of a family member: current while EndDt is Nothing or in the
+    ''' future. CINIncmFmlyID is the income family the participant belongs to; FamilyMember and
+    ''' FMem_ID name the member whose record it is.
+    ''' </summary>
+    Public Class cParticipant
 
-    Public Property BirthDt As DateTimeOffset?
-    Public Property CINIncmFmlyID As Guid?
-    Public Property cParticipantEBTIssuanceList As ClientList(Of cParticipantEBTIssuance)
-    Public Property FamilyMember As cFamilyMember
-    Public Property FirstName As String
-    Public Property FMem_ID As Guid
-    Public Property IsActiveStatus As Boolean
-    Public Property IsFosterChild As Boolean
-    Public Property LastName As String
-    Public Property LastNameSuffix As String
-    Public ReadOnly Property LatestCertification As cCertification
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
-    Public ReadOnly Property LatestCertificationTermination As cCertificationTermination
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
-    Public Property MiddleName As String
-    Public ReadOnly Property MostCurrentCertificationTermination As cCertificationTermination
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
-    Public Property SexCd As String
-End Class
+#Region "Properties"
 
+        Public Property BirthDt As DateTimeOffset?
+        Public Property cCertificationList As New ClientList(Of cCertification)
+        Public Property CINIncmFmlyID As Guid?
+        Public Property cParticipantEBTIssuanceList As New ClientList(Of cParticipantEBTIssuance)
+        Public Property EndDt As DateTimeOffset?
+        Public Property FamilyMember As cFamilyMember
+        Public Property FirstName As String
+        Public Property FMem_ID As Guid
+        Public Property IsActiveStatus As Boolean
+        Public Property IsFosterChild As Boolean
+        Public Property LastName As String
+        Public Property LastNameSuffix As String
+        Public Property MiddleName As String
+        Public Property SexCd As String
+
+#End Region
+
+#Region "Certifications"
+
+        ''' <summary>The certification with the latest StartDt, or Nothing.</summary>
+        Public ReadOnly Property LatestCertification As cCertification
+            Get
+                Return cCertificationList.OrderByDescending(Function(cert) cert.StartDt).FirstOrDefault()
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Of the terminations of all the participant's certifications, the one with the latest
+        ''' EffectiveDt, or Nothing.
+        ''' </summary>
+        Public ReadOnly Property LatestCertificationTermination As cCertificationTermination
+            Get
+                Return LatestOf(cCertificationList.SelectMany(Function(cert) cert.cCertificationTerminationList))
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Of the terminations of the latest certification, the one with the latest EffectiveDt,
+        ''' or Nothing.
+        ''' </summary>
+        Public ReadOnly Property MostCurrentCertificationTermination As cCertificationTermination
+            Get
+                Dim cert As cCertification = LatestCertification
+                If cert Is Nothing Then Return Nothing
+                Return LatestOf(cert.cCertificationTerminationList)
+            End Get
+        End Property
+
+        Private Shared Function LatestOf(ByVal terminations As IEnumerable(Of cCertificationTermination)) As cCertificationTermination
+            Return terminations.OrderByDescending(Function(term) term.EffectiveDt).FirstOrDefault()
+        End Function
+
+#End Region
+
+    End Class
 
 End Namespace

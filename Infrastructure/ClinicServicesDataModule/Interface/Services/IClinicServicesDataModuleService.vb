@@ -1,71 +1,50 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
 Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface
 Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
 
 Namespace ClinicServicesDataModule.Interface.Services
 
-Public Interface IClinicServicesDataModuleService
+    ''' <summary>
+    ''' The clinic services data: loads benefit families and EBT cards into its datasets and
+    ''' saves them.
+    ''' </summary>
+    Public Interface IClinicServicesDataModuleService
 
-    ReadOnly Property BenefitFamily As cBenefitFamily
-    ReadOnly Property BenefitFamilyDatasetEntity As cBenefitFamilyDatasetEntity
-    Sub ClearBenefitFamilyDataset()
-    ReadOnly Property EBTCardDataSetEntity As cEBTCardDataSetEntity
-    ReadOnly Property FIFoodItems As ClientList(Of cFIFoodItem)
-    Sub GetBenefitFamily(ByVal benefitFamilyID As Guid)
-    Sub GetBenefitFamilyForCardActivities(ByVal familyID As Long)
-    Function GetClinicIdByEconmicUnitNumber(ByVal economicUnitNr As Long) As Guid
-    Sub GetEBTCardByCardNumber(ByVal cardNumber As Decimal)
-    Property NewEBTCardDataSetEntity As cEBTCardDataSetEntity
-    Sub SaveBenefitFamily()
-    Sub SaveEBTCard()
-End Interface
+        ''' <summary>The loaded benefit family (the first of BenefitFamilyDatasetEntity).</summary>
+        ReadOnly Property BenefitFamily As cBenefitFamily
 
+        ''' <summary>The benefit families loaded by GetBenefitFamily or GetBenefitFamilyForCardActivities.</summary>
+        ReadOnly Property BenefitFamilyDatasetEntity As cBenefitFamilyDatasetEntity
+
+        ''' <summary>The cards loaded by GetEBTCardByCardNumber.</summary>
+        ReadOnly Property EBTCardDataSetEntity As cEBTCardDataSetEntity
+
+        ''' <summary>The food items of food instruments.</summary>
+        ReadOnly Property FIFoodItems As ClientList(Of cFIFoodItem)
+
+        ''' <summary>Cards this module has set up, replaced or given a new transaction, kept for saving.</summary>
+        Property NewEBTCardDataSetEntity As cEBTCardDataSetEntity
+
+        ''' <summary>Empties the loaded benefit families.</summary>
+        Sub ClearBenefitFamilyDataset()
+
+        ''' <summary>Loads the benefit family with the given ID.</summary>
+        Sub GetBenefitFamily(ByVal benefitFamilyID As Guid)
+
+        ''' <summary>Loads the benefit family with the given family number (FFFamilyID).</summary>
+        Sub GetBenefitFamilyForCardActivities(ByVal familyID As Long)
+
+        ''' <summary>The ID of the clinic of the income family with the given economic unit number.</summary>
+        Function GetClinicIdByEconmicUnitNumber(ByVal economicUnitNr As Long) As Guid
+
+        ''' <summary>Loads the card with the given number.</summary>
+        Sub GetEBTCardByCardNumber(ByVal cardNumber As Decimal)
+
+        ''' <summary>Saves the loaded benefit family.</summary>
+        Sub SaveBenefitFamily()
+
+        ''' <summary>Saves the loaded and new cards.</summary>
+        Sub SaveEBTCard()
+
+    End Interface
 
 End Namespace

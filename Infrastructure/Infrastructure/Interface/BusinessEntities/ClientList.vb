@@ -1,72 +1,81 @@
-Imports System.Collections.Concurrent
 Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
+Imports System.Reflection
 
 Namespace Infrastructure.Interface.BusinessEntities
 
-Public Class ClientList(Of T)
-    Inherits System.Collections.Generic.List(Of T)
+    ''' <summary>
+    ''' A list of business entities that can be searched by property values and sorted by a
+    ''' property name.
+    ''' </summary>
+    Public Class ClientList(Of T)
+        Inherits List(Of T)
 
-    Public Function FindFirstInTheList(ByVal LookupKey As Hashtable) As T
-        Throw New NotImplementedException()
-    End Function
-    Public Function FindFirstInTheList(ByVal LookupKey As Hashtable, ByRef ObjectFound As T) As Boolean
-        Throw New NotImplementedException()
-    End Function
-    Public Sub FindIntheList(ByVal LookupKey As Hashtable, ByRef ListFound As ClientList(Of T))
-        Throw New NotImplementedException()
-    End Sub
-    Public Sub SortList(ByVal propertyName As String, ByVal direction As ListSortDirection)
-        Throw New NotImplementedException()
-    End Sub
-End Class
+        Public Sub New()
+        End Sub
 
+        ''' <summary>A list holding the items of the given collection.</summary>
+        Public Sub New(ByVal collection As IEnumerable(Of T))
+            MyBase.New(collection)
+        End Sub
+
+#Region "Searching"
+
+        ''' <summary>
+        ''' The first item whose properties named by the keys of LookupKey hold the values given
+        ''' for them, or Nothing.
+        ''' </summary>
+        Public Function FindFirstInTheList(ByVal LookupKey As Hashtable) As T
+            Return Me.FirstOrDefault(Function(item) Matches(item, LookupKey))
+        End Function
+
+        ''' <summary>
+        ''' Puts the first item matching LookupKey into ObjectFound (Nothing when there is none)
+        ''' and returns whether one was found.
+        ''' </summary>
+        Public Function FindFirstInTheList(ByVal LookupKey As Hashtable, ByRef ObjectFound As T) As Boolean
+            ObjectFound = FindFirstInTheList(LookupKey)
+            Return ObjectFound IsNot Nothing
+        End Function
+
+        ''' <summary>
+        ''' Replaces ListFound with a new list of every item matching LookupKey, in list order.
+        ''' </summary>
+        Public Sub FindIntheList(ByVal LookupKey As Hashtable, ByRef ListFound As ClientList(Of T))
+            ListFound = New ClientList(Of T)(Me.Where(Function(item) Matches(item, LookupKey)))
+        End Sub
+
+        Private Shared Function Matches(ByVal item As T, ByVal lookupKey As Hashtable) As Boolean
+            For Each key As DictionaryEntry In lookupKey
+                If Not Object.Equals(ValueOf(item, CStr(key.Key)), key.Value) Then Return False
+            Next
+            Return True
+        End Function
+
+#End Region
+
+#Region "Sorting"
+
+        ''' <summary>
+        ''' Sorts the list by the value of the named property. Items with equal values keep
+        ''' their order, so sorting by a minor key and then by a major key orders by both.
+        ''' </summary>
+        Public Sub SortList(ByVal propertyName As String, ByVal direction As ListSortDirection)
+            Dim sorted As List(Of T)
+            If direction = ListSortDirection.Ascending Then
+                sorted = Me.OrderBy(Function(item) ValueOf(item, propertyName)).ToList()
+            Else
+                sorted = Me.OrderByDescending(Function(item) ValueOf(item, propertyName)).ToList()
+            End If
+            Clear()
+            AddRange(sorted)
+        End Sub
+
+#End Region
+
+        Private Shared Function ValueOf(ByVal item As T, ByVal propertyName As String) As Object
+            Return item.GetType().GetProperty(propertyName, BindingFlags.Public Or BindingFlags.Instance).GetValue(item, Nothing)
+        End Function
+
+    End Class
 
 End Namespace
