@@ -1,69 +1,23 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface
-Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
-
 Namespace EBTHostController.Interface.BusinessEntities
 
-Public Class cSecurityAuthorization
+    ''' <summary>
+    ''' Security header of a Xerox host request: who sends it, from where, and the token of the
+    ''' host session.
+    ''' </summary>
+    Public Class cSecurityAuthorization
 
-    Public Property eWICSystemID As Short
-    Public Property MessageDateAndTime As Date
-    Public Property MessageType As String
-    Public Property MessageVersion As String
-    Public Property SecurityToken As String
-    Public Property StaffPersonID As Guid
-    Public Property Username As String
-    Public Property WICMISSystemID As Short
-    Public Property WICStateAgencyID As String
-    Public Property WorkstationID As String
-End Class
+        Public Property eWICSystemID As Short
+        Public Property MessageType As String
+        Public Property MessageVersion As String
+        Public Property WICStateAgencyID As String
+        Public Property WICMISSystemID As Short
+        Public Property WorkstationID As String
+        Public Property StaffPersonID As Guid
+        Public Property Username As String
+        Public Property MessageDateAndTime As Date
+        ''' <summary>The token the host gave at sign-on or with its last reply.</summary>
+        Public Property SecurityToken As String
 
+    End Class
 
 End Namespace
