@@ -1,63 +1,71 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface
-Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
-
 Namespace Infrastructure.Layout
 
-Public Class BaseClass_Simple_Popup
-    Inherits System.Windows.Forms.Form
+    ''' <summary>
+    ''' The base of the simple popups: a form with a status bar along its bottom, where the popup
+    ''' shows its message, and two labels for who last changed the record shown and when, which
+    ''' each popup places itself. The form previews its controls' keys, so a popup's KeyDown
+    ''' handler sees its hot keys whichever control has the focus.
+    ''' </summary>
+    Public Class BaseClass_Simple_Popup
+        Inherits System.Windows.Forms.Form
 
-    Protected Friend WithEvents lblBaseStatus As Label
-    Protected Friend WithEvents lblModifiedDate As Label
-    Protected Friend WithEvents lblModifiedUser As Label
-End Class
+        Protected Friend WithEvents lblBaseStatus As Label
+        Protected Friend WithEvents lblModifiedDate As Label
+        Protected Friend WithEvents lblModifiedUser As Label
 
+        Public Sub New()
+            Me.InitializeComponent()
+        End Sub
+
+        Private Sub InitializeComponent()
+            Me.lblBaseStatus = New System.Windows.Forms.Label
+            Me.lblModifiedUser = New System.Windows.Forms.Label
+            Me.lblModifiedDate = New System.Windows.Forms.Label
+            Me.SuspendLayout()
+            '
+            'lblBaseStatus
+            '
+            Me.lblBaseStatus.BorderStyle = System.Windows.Forms.BorderStyle.Fixed3D
+            Me.lblBaseStatus.Dock = System.Windows.Forms.DockStyle.Bottom
+            Me.lblBaseStatus.Name = "lblBaseStatus"
+            Me.lblBaseStatus.Size = New System.Drawing.Size(300, 22)
+            Me.lblBaseStatus.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
+            Me.lblBaseStatus.UseMnemonic = False
+            '
+            'lblModifiedUser
+            '
+            Me.lblModifiedUser.AutoSize = True
+            Me.lblModifiedUser.Location = New System.Drawing.Point(10, 155)
+            Me.lblModifiedUser.Name = "lblModifiedUser"
+            '
+            'lblModifiedDate
+            '
+            Me.lblModifiedDate.AutoSize = True
+            Me.lblModifiedDate.Location = New System.Drawing.Point(190, 155)
+            Me.lblModifiedDate.Name = "lblModifiedDate"
+            '
+            'BaseClass_Simple_Popup
+            '
+            Me.ClientSize = New System.Drawing.Size(300, 200)
+            Me.Controls.Add(Me.lblModifiedDate)
+            Me.Controls.Add(Me.lblModifiedUser)
+            Me.Controls.Add(Me.lblBaseStatus)
+            Me.KeyPreview = True
+            Me.Name = "BaseClass_Simple_Popup"
+            Me.ResumeLayout(False)
+            Me.PerformLayout()
+        End Sub
+
+        ''' <summary>
+        ''' A popup hosted in a window (not top level) is part of that window and takes input with
+        ''' it. Mono's ShowDialog disables every other open form before the window loads, the
+        ''' hosted popup included, so the popup enables itself again here.
+        ''' </summary>
+        Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
+            If Not Me.TopLevel Then Me.Enabled = True
+            MyBase.OnLoad(e)
+        End Sub
+
+    End Class
 
 End Namespace
