@@ -51,6 +51,8 @@ Namespace Microsoft.Practices.CompositeUI.WinForms
             part.Dock = DockStyle.Fill
             window.Controls.Add(part)
             part.Visible = True
+            ' Mono's ShowDialog disables every other open form, the hosted one included.
+            AddHandler window.Shown, Sub(s, e) part.Enabled = True
             If info IsNot Nothing AndAlso info.Modal Then
                 window.ShowDialog()
                 window.Controls.Remove(part)

@@ -56,16 +56,6 @@ Namespace Infrastructure.Layout
             Me.PerformLayout()
         End Sub
 
-        ''' <summary>
-        ''' A popup hosted in a window (not top level) is part of that window and takes input with
-        ''' it. Mono's ShowDialog disables every other open form before the window loads, the
-        ''' hosted popup included, so the popup enables itself again here.
-        ''' </summary>
-        Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
-            If Not Me.TopLevel Then Me.Enabled = True
-            MyBase.OnLoad(e)
-        End Sub
-
     End Class
 
 End Namespace
