@@ -1,66 +1,27 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface
-Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
-
 Namespace FoodRuleController.Interface.BusinessEntities
 
-Public Class cFoodCategoryReadOnly
+    ''' <summary>A food category (e.g. 02 milk), in force from EffectiveDt to EndDt.</summary>
+    Public Class cFoodCategoryReadOnly
 
-    Public Property CategoryNr As Byte
-    Public Property EffectiveDt As DateTimeOffset
-    Public Property EndDt As DateTimeOffset
-    Public Property ID As Guid
-    Public Property Name As String
-    Public Property ProductCode As String
-    Public Property ShortName As String
-End Class
+        Public Property ID() As Guid
+        Public Property CategoryNr() As Byte
+        Public Property Name() As String
 
+        ''' <summary>The short name the card reader and the receipt show.</summary>
+        Public Property ShortName() As String
+
+        ''' <summary>The product code the category's products share.</summary>
+        Public Property ProductCode() As String
+
+        Public Property EffectiveDt() As DateTimeOffset
+        Public Property EndDt() As DateTimeOffset
+
+        ''' <summary>The number and name as a list shows them, e.g. "02 - Milk".</summary>
+        Public ReadOnly Property CategoryDisplayNumberAndName() As String
+            Get
+                Return CategoryNr.ToString("00") & " - " & Name
+            End Get
+        End Property
+    End Class
 
 End Namespace

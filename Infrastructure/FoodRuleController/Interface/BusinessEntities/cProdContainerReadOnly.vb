@@ -1,67 +1,30 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface
-Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
-
 Namespace FoodRuleController.Interface.BusinessEntities
 
-Public Class cProdContainerReadOnly
+    ''' <summary>A container a product comes in, with its product's category and subcategory.</summary>
+    Public Class cProdContainerReadOnly
 
-    Public Property Category As Short
-    Public Property ContainerSizeCd As String
-    Public Property FoodCategoryID As Guid
-    Public Property ID As Guid
-    Public Property PackageUnitOfMeasureCd As String
-    Public Property Prod_ID As Guid
-    Public Property ProdID As Guid
-    Public Property SubCategory As Short
-End Class
+        Public Property ID() As Guid
 
+        ''' <summary>The ID of its product (ProdID holds the same).</summary>
+        Public Property Prod_ID() As Guid
+
+        ''' <summary>The ID of its product (Prod_ID holds the same).</summary>
+        Public Property ProdID() As Guid
+
+        ''' <summary>The ID of its product's food category.</summary>
+        Public Property FoodCategoryID() As Guid
+
+        ''' <summary>The number of its product's food category.</summary>
+        Public Property Category() As Short
+
+        ''' <summary>The subcategory number of its product.</summary>
+        Public Property SubCategory() As Short
+
+        ''' <summary>Its size code: the AssignedCd of a code in the unit of measure table.</summary>
+        Public Property ContainerSizeCd() As String
+
+        ''' <summary>Its package unit: the Cd of a code in the package unit of measure table.</summary>
+        Public Property PackageUnitOfMeasureCd() As String
+    End Class
 
 End Namespace

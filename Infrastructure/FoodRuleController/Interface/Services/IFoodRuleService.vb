@@ -1,62 +1,18 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
 Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface
 Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
 
 Namespace FoodRuleController.Interface.Services
 
-Public Interface IFoodRuleService
+    ''' <summary>
+    ''' The food rules: food categories, their products (subcategories) and the products'
+    ''' containers. activeOnly True leaves out what is not in force today; useCache False reads
+    ''' the rules afresh rather than from the cache.
+    ''' </summary>
+    Public Interface IFoodRuleService
 
-    Function GetContainers(ByVal a As Boolean, ByVal b As Boolean) As ClientList(Of cProdContainerReadOnly)
-    Function GetFoodCategories(ByVal a As Boolean, ByVal b As Boolean) As ClientList(Of cFoodCategoryReadOnly)
-    Function GetProducts(ByVal a As Boolean, ByVal b As Boolean) As ClientList(Of cProductReadOnly)
-End Interface
-
+        Function GetContainers(ByVal activeOnly As Boolean, ByVal useCache As Boolean) As ClientList(Of cProdContainerReadOnly)
+        Function GetFoodCategories(ByVal activeOnly As Boolean, ByVal useCache As Boolean) As ClientList(Of cFoodCategoryReadOnly)
+        Function GetProducts(ByVal activeOnly As Boolean, ByVal useCache As Boolean) As ClientList(Of cProductReadOnly)
+    End Interface
 
 End Namespace

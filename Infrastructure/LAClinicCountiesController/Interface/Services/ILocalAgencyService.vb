@@ -1,64 +1,27 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface
-Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
 Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
 
 Namespace LAClinicCountiesController.Interface.Services
 
-Public Interface ILocalAgencyService
+    ''' <summary>The local agencies and their clinics. A lookup that finds nothing returns Nothing.</summary>
+    Public Interface ILocalAgencyService
 
-    Function GetClinic(ByVal clinicID As Guid) As cClinicList
-    Function GetClinic(ByVal ffClinicID As Integer) As cClinicList
-    Function GetClinicIDLAIDClinicName(ByVal clinicID As Guid) As String
-    Function GetLocalAgency(ByVal laID As Guid) As cLocalAgency
-    Function GetLocalAgencyByFFID(ByVal ffID As Integer?) As cLocalAgency
-End Interface
+        ''' <summary>The clinic of that ID.</summary>
+        Function GetClinic(ByVal clinicID As Guid) As cClinicList
 
+        ''' <summary>The clinic of that clinic number.</summary>
+        Function GetClinic(ByVal ffClinicID As Integer) As cClinicList
+
+        ''' <summary>
+        ''' The clinic as "agency-clinic name", agency number in two digits and clinic number in
+        ''' three, e.g. "01-101 Northside WIC Clinic"; empty when there is no such clinic.
+        ''' </summary>
+        Function GetClinicIDLAIDClinicName(ByVal clinicID As Guid) As String
+
+        ''' <summary>The local agency of that ID.</summary>
+        Function GetLocalAgency(ByVal laID As Guid) As cLocalAgency
+
+        ''' <summary>The local agency of that agency number.</summary>
+        Function GetLocalAgencyByFFID(ByVal ffID As Integer?) As cLocalAgency
+    End Interface
 
 End Namespace

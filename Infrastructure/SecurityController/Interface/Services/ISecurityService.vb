@@ -1,61 +1,15 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
 Imports TALMEBEX.Infrastructure.Interface
-Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
 
 Namespace SecurityController.Interface.Services
 
-Public Interface ISecurityService
+    ''' <summary>The signed-in user's permissions on the units (functions) of an application.</summary>
+    Public Interface ISecurityService
 
-    Function GetExecutePermissionLevel(ByVal application As String, ByVal unitName As String) As Level
-    Function GetUnitPermission(ByVal application As String, ByVal unitName As String, ByVal ffLocalAgencyID As Short?, ByVal ffClinicID As Integer?) As IUnitAccess
-End Interface
+        ''' <summary>The level at which the user may run the unit; Level.None when not at all.</summary>
+        Function GetExecutePermissionLevel(ByVal application As String, ByVal unitName As String) As Level
 
+        ''' <summary>Whether the user may use the unit for that local agency and clinic.</summary>
+        Function GetUnitPermission(ByVal application As String, ByVal unitName As String, ByVal ffLocalAgencyID As Short?, ByVal ffClinicID As Integer?) As IUnitAccess
+    End Interface
 
 End Namespace

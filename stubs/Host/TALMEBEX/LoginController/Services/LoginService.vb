@@ -1,75 +1,35 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.EDISController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface
-Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
+' Stand-in for the login module's service, which the module also creates with New: the login
+' session and the signed-in staff user of users.xml in the host data folder.
+Imports Host
 Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
 
 Namespace TALMEBEX.LoginController.Services
 
-Public Class LoginService
-    Implements ILoginService
+    ''' <summary>The login session of users.xml and the user it names.</summary>
+    Public Class LoginService
+        Implements ILoginService
 
-    Public Function GetSessionID() As Guid Implements ILoginService.GetSessionID
-        Throw New NotImplementedException()
-    End Function
-    Public Function GetStfpID() As Guid Implements ILoginService.GetStfpID
-        Throw New NotImplementedException()
-    End Function
-    Public Function GetUserApplicationSetting() As cUserApplicationSetting Implements ILoginService.GetUserApplicationSetting
-        Throw New NotImplementedException()
-    End Function
-    Public Function GetUserID() As String Implements ILoginService.GetUserID
-        Throw New NotImplementedException()
-    End Function
-    Public Function GetUserNames() As IEnumerable(Of String) Implements ILoginService.GetUserNames
-        Throw New NotImplementedException()
-    End Function
-End Class
+        Public Function GetSessionID() As Guid Implements ILoginService.GetSessionID
+            Return LoginSession.Load().SessionID
+        End Function
+
+        Public Function GetStfpID() As Guid Implements ILoginService.GetStfpID
+            Return LoginSession.Load().StfpID
+        End Function
+
+        Public Function GetUserApplicationSetting() As cUserApplicationSetting Implements ILoginService.GetUserApplicationSetting
+            Return LoginSession.Load()
+        End Function
+
+        Public Function GetUserID() As String Implements ILoginService.GetUserID
+            Return StaffUser.SignedIn().UserID
+        End Function
+
+        ''' <summary>The login names of every user in users.xml.</summary>
+        Public Function GetUserNames() As IEnumerable(Of String) Implements ILoginService.GetUserNames
+            Return StaffUser.LoadAll().Select(Function(user) user.UserID).ToList()
+        End Function
+
+    End Class
 
 End Namespace
