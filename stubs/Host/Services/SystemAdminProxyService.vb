@@ -18,12 +18,12 @@ Namespace Host
             End Get
         End Property
 
-        ''' <summary>Keeps each log and prints one line for it: its message type and host return codes.</summary>
+        ''' <summary>Keeps each log and prints one line for it: its message type, income family and host return codes.</summary>
         Public Sub SaveEBTMessageLogs(ByVal logs As EBTMessageLogDatasetEntity) Implements ISystemAdminProxyService.SaveEBTMessageLogs
             For Each log As EBTMessageLog In logs.EBTMessageLogList
                 _savedMessageLogs.Add(log)
-                Console.WriteLine("Saved EBT message log {0} of income family {1}: return code {2}", log.EBTMessageTypeCd, log.Incf_ID,
-                                  String.Join(", ", log.EBTMessageLogResponseList.Select(Function(response) response.EBTHostReturnCd & " " & response.DispositionCd)))
+                Console.WriteLine("Saved EBT message log {0} of income family {1}: host return code {2}", log.EBTMessageTypeCd, log.Incf_ID,
+                                  String.Join(", ", log.EBTMessageLogResponseList.Select(Function(response) response.EBTHostReturnCd & " (disposition " & response.DispositionCd & ")")))
             Next
         End Sub
 
