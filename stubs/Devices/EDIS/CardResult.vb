@@ -1,16 +1,16 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDISDataDefinitions
-
+' Stand-in for the card reader library (EDIS): how the reader's last call went.
 Namespace EDIS
 
-Public Class CardResult
+    ''' <summary>
+    ''' The outcome of the card reader's last call: LastSuccess, and on failure the reader's
+    ''' message and, when the failure came from an exception, that exception.
+    ''' </summary>
+    Public Class CardResult
 
-    Public Property LastErrorMessage As String
-    Public Property LastException As Exception
-    Public Property LastSuccess As Boolean
-End Class
+        Public Property LastSuccess As Boolean
+        Public Property LastErrorMessage As String
+        Public Property LastException As Exception
 
+    End Class
 
 End Namespace

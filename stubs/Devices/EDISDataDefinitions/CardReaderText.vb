@@ -1,16 +1,14 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-
+' Stand-in for the card reader library's data definitions (EDISDataDefinitions): a text the
+' reader shows.
 Namespace EDISDataDefinitions
 
-Public Class CardReaderText
+    ''' <summary>A text the card reader shows, by type and language.</summary>
+    Public Class CardReaderText
 
-    Public Property language As String
-    Public Property readerMsg As String
-    Public Property type As String
-End Class
+        Public Property type As String
+        Public Property language As String
+        Public Property readerMsg As String
 
+    End Class
 
 End Namespace

@@ -1,14 +1,18 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-
+' Stand-in for the card reader library's data definitions (EDISDataDefinitions): the error the
+' library raises for benefits that do not fit a card's food structure.
 Namespace EDISDataDefinitions
 
-Public Class FoodStructureException
-    Inherits System.Exception
+    ''' <summary>
+    ''' Raised when a benefit period does not fit the food structure of a card: its item codes and
+    ''' units differ in number, or an item code is not a 2-digit category and 3-digit subcategory.
+    ''' </summary>
+    Public Class FoodStructureException
+        Inherits Exception
 
-End Class
+        Public Sub New(ByVal message As String)
+            MyBase.New(message)
+        End Sub
 
+    End Class
 
 End Namespace

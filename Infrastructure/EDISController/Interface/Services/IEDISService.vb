@@ -1,65 +1,35 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports BB.Core.Libraries.Services
-Imports EDIS
-Imports EDISDataDefinitions
-Imports Microsoft.Practices.CompositeUI
-Imports Microsoft.Practices.CompositeUI.Collections
-Imports Microsoft.Practices.CompositeUI.EventBroker
-Imports Microsoft.Practices.CompositeUI.SmartParts
-Imports Microsoft.Practices.CompositeUI.WinForms
-Imports Microsoft.Practices.ObjectBuilder
-Imports TALMEBEX.CSViewModule
-Imports TALMEBEX.CardReaderTextController.Interface.BusinessEntities
-Imports TALMEBEX.CardReaderTextController.Interface.Services
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServices.InvestigatorFamily.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServices.SimpleSearch.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.Custom
-Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.CodeController.Interface.BusinessEntities
-Imports TALMEBEX.CodeController.Interface.Services
-Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
-Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.ErrorLogController.Interface.Services
-Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
-Imports TALMEBEX.ErrorMessageController.Interface.Services
-Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
-Imports TALMEBEX.FoodRuleController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
-Imports TALMEBEX.Infrastructure.Interface
-Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface.Services
-Imports TALMEBEX.Infrastructure.Interface.WICExtensions
-Imports TALMEBEX.Infrastructure.Layout
-Imports TALMEBEX.Infrastructure.Library.UI
-Imports TALMEBEX.LAClinicCountiesController.Interface.BusinessEntities
-Imports TALMEBEX.LAClinicCountiesController.Interface.Services
-Imports TALMEBEX.LoginController.Interface.Services
-Imports TALMEBEX.MessageBoardModule.BusinessEntities
-Imports TALMEBEX.SecurityController.Interface.Services
-Imports TALMEBEX.Services.ClinicServices.BusinessObjects
-Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
-Imports TALMEBEX.SystemAdminProxyService
-Imports TALMEBEX.SystemParameterController.Interface.BusinessEntities
-Imports TALMEBEX.SystemParameterController.Interface.Services
-Imports TALMEBEX.UIOutputImageController.Interface.BusinessEntities
-Imports TALMEBEX.UIOutputImageController.Interface.Services
-Imports TALMEBEX.UserController.Interface.BusinessEntities
-Imports TALMEBEX.UserController.Interface.Services
-
 Namespace EDISController.Interface.Services
 
-Public Interface IEDISService
+    ''' <summary>
+    ''' The host's card reader service: finds the card reader, hands it out, and reads the PAN of
+    ''' the card in it, checking that the card belongs to the system.
+    ''' </summary>
+    Public Interface IEDISService
 
-    ReadOnly Property EDIS As EDIS.EDIS
-    ReadOnly Property ErrorMessage As String
-    Function InitializeEDIS(Optional ByVal reset As Boolean = False) As String
-    ReadOnly Property InvalidCardForSystem As Boolean
-    Function ReadPAN(ByVal languageCd As String, ByVal validPANBIN As String, ByVal validPANType As String) As String
-    Function TerminalCheck() As Boolean
-End Interface
+        ''' <summary>
+        ''' Connects the card reader (anew when reset is True); blank when it answers, else the
+        ''' reason it does not.
+        ''' </summary>
+        Function InitializeEDIS(Optional ByVal reset As Boolean = False) As String
 
+        ''' <summary>The card reader of the last InitializeEDIS; Nothing before the first.</summary>
+        ReadOnly Property EDIS As EDIS.EDIS
+
+        ''' <summary>True when the card reader answers.</summary>
+        Function TerminalCheck() As Boolean
+
+        ''' <summary>
+        ''' The PAN of the card in the reader, or empty when none is read or the card's BIN (first
+        ''' six digits) or type (eighth digit, when a type is given) is not the system's.
+        ''' </summary>
+        Function ReadPAN(ByVal languageCd As String, ByVal validPANBIN As String, ByVal validPANType As String) As String
+
+        ''' <summary>True when the last ReadPAN found a card of another BIN or type.</summary>
+        ReadOnly Property InvalidCardForSystem As Boolean
+
+        ''' <summary>Why the last call of the service or the reader failed; blank after a success.</summary>
+        ReadOnly Property ErrorMessage As String
+
+    End Interface
 
 End Namespace

@@ -1,16 +1,17 @@
-Imports System.Collections.Concurrent
-Imports System.ComponentModel
-Imports EDIS
-Imports EDISDataDefinitions
-
+' Stand-in for the PIN pad library (BB.Core.Libraries.Services): what the PIN pad answers to a
+' PIN entry.
 Namespace BB.Core.Libraries.Services
 
-Public Class PinInformation
+    ''' <summary>
+    ''' A PIN entry on the PIN pad: the key serial number (KSN) and PIN block, or the text of what
+    ''' went wrong in Exception.
+    ''' </summary>
+    Public Class PinInformation
 
-    Public Property Exception As String
-    Public Property Ksn As String
-    Public Property PinBlock As String
-End Class
+        Public Property Ksn As String
+        Public Property PinBlock As String
+        Public Property Exception As String
 
+    End Class
 
 End Namespace
