@@ -1,0 +1,40 @@
+Imports Shell
+Imports TALMEBEX.EBTCardReader
+Imports TALMEBEX.EBTCardReader.Interface.BusinessEntities
+Imports TALMEBEX.Infrastructure.Interface
+Imports TALMEBEX.Infrastructure.Interface.Services
+Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
+Imports Xunit
+
+''' <summary>Job 0: the shell loads the module, which builds its controller and runs it.</summary>
+Public Class ModuleStartTests
+
+    <Fact>
+    Public Sub LoadBuildsTheControllerAndRunsIt()
+        Dim host As New ShellHost()
+        Dim root = host.Start()
+
+        Dim moduleWorkItem = root.WorkItems.Values.OfType(Of ControlledWorkItem(Of ModuleController))().Single()
+        Assert.NotNull(moduleWorkItem.Controller)
+        ' Every job's topic reaches the controller.
+        For Each topic As String In TopicArguments.Usage.Keys
+            Assert.Equal(1, root.EventTopics(topic).SubscriptionCount)
+        Next
+        ' Run registered the module's entity translators.
+        Dim translator = root.Services.Get(Of IEntityTranslatorService)(True)
+        Assert.IsType(Of EBTMessageLogDatasetEntity)(translator.Translate(Of EBTMessageLogDatasetEntity)(New cEBTMessageLogDatasetEntity()))
+    End Sub
+
+    <Fact>
+    Public Sub CancellingTheReaderPromptDoesNothing()
+        Dim host As New ShellHost()
+        host.Start()
+
+        Using boxes As New MessageBoxAnswerer(DialogResult.Cancel)
+            host.Fire("CardTerminalCheck", EventArgs.Empty)
+            Assert.StartsWith("10101 ", boxes.Texts.Single())
+        End Using
+        Assert.Empty(host.Published)
+    End Sub
+
+End Class
