@@ -1,8 +1,4 @@
 Imports System.Reflection
-Imports Xunit
-
-' The answerer finds message boxes across the whole process, so tests run one at a time.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Answers the module's message boxes, which are modal: a Windows Forms timer on the test's thread
