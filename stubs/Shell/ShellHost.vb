@@ -112,6 +112,11 @@ Namespace Shell
                 .AddNew(Of EBTHostService, IEBTHostService)()
                 .AddNew(Of EntityTranslatorService, IEntityTranslatorService)()
             End With
+            ' The clinic services module registers the translators of its family searches.
+            With _rootWorkItem.Services.Get(Of IEntityTranslatorService)(True)
+                .RegisterEntityTranslator(New TALMEBEX.ClinicServices.SimpleSearch.EntityTranslators.FamilySearchDatasetTranslator())
+                .RegisterEntityTranslator(New TALMEBEX.ClinicServices.InvestigatorFamily.EntityTranslators.InvestigatorFamilySearchDatasetTranslator())
+            End With
         End Sub
 
         ''' <summary>
@@ -144,6 +149,10 @@ Namespace Shell
             Public Sub OnEvent(ByVal sender As Object, ByVal e As EventArgs)
                 _host._published.Add(New PublishedEvent(_topic, e))
                 Console.WriteLine("Published " & _topic & Describe(e))
+                ' The family module saves the loaded family when the module asks it to.
+                If _topic = "SaveFamilyRequest" Then
+                    _host._rootWorkItem.Services.Get(Of IClinicServicesDataModuleService)(True).SaveBenefitFamily()
+                End If
             End Sub
         End Class
 
