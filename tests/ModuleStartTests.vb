@@ -27,14 +27,10 @@ Public Class ModuleStartTests
 
     <Fact>
     Public Sub CancellingTheReaderPromptDoesNothing()
-        Dim host As New ShellHost()
-        host.Start()
-
-        Using boxes As New MessageBoxAnswerer(DialogResult.Cancel)
-            host.Fire("CardTerminalCheck", EventArgs.Empty)
-            Assert.StartsWith("10101 ", boxes.Texts.Single())
+        Using run As New JobRun()
+            Assert.StartsWith("10101 ", run.Fire("CardTerminalCheck", EventArgs.Empty, DialogResult.Cancel).Single())
+            Assert.Empty(run.Host.Published)
         End Using
-        Assert.Empty(host.Published)
     End Sub
 
 End Class

@@ -1,4 +1,6 @@
 ' Stand-in for the Composite UI Application Block: smart parts and workspaces.
+Imports System.Drawing
+Imports System.Windows.Forms
 Imports Microsoft.Practices.CompositeUI.SmartParts
 
 Namespace Microsoft.Practices.CompositeUI.SmartParts

@@ -4,6 +4,7 @@
 Imports System.IO
 Imports System.Reflection
 Imports System.Threading
+Imports System.Windows.Forms
 Imports Host
 Imports Microsoft.Practices.CompositeUI
 Imports Microsoft.Practices.CompositeUI.EventBroker

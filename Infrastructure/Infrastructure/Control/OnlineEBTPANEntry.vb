@@ -1,3 +1,4 @@
+Imports System.Windows.Forms
 Imports System.Text
 
 Namespace Infrastructure.Control

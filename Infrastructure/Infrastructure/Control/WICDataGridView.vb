@@ -1,3 +1,5 @@
+Imports System.Windows.Forms
+
 Namespace Infrastructure.Control
 
     ''' <summary>

@@ -1,3 +1,5 @@
+Imports System.Drawing
+Imports System.Windows.Forms
 Imports System.ComponentModel
 Imports System.Globalization
 Imports System.Text.RegularExpressions

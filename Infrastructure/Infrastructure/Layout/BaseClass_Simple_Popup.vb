@@ -1,3 +1,6 @@
+Imports System.Drawing
+Imports System.Windows.Forms
+
 Namespace Infrastructure.Layout
 
     ''' <summary>
