@@ -180,6 +180,7 @@ Partial Public Class ModuleController
                                             DisplayMessage("Oper_Suc_Ready ")
                                             'filter out food items without balance amt
                                             benefitData.ItemCode.RemoveAll(AddressOf String.IsNullOrWhiteSpace)
+                                            benefitData.AvailableUnits.RemoveAll(AddressOf String.IsNullOrWhiteSpace)
                                             ' Success is raised before the benefit data event.
                                             RaiseEvent CardReaderTransactionSuccess(Me, New Infrastructure.Interface.EventArgs(Of Boolean)(isValidCard))
                                             'Sends the first element from the Benefit data list
@@ -192,8 +193,7 @@ Partial Public Class ModuleController
                                             'this fn filters out the food items without any balance amt
                                             benefitDetails.ItemCode.RemoveAll(AddressOf String.IsNullOrWhiteSpace)
                                             ' Both lists are compacted in place on the objects
-                                            ' returned by ReadBenefits; in session mode only
-                                            ' ItemCode is compacted.
+                                            ' returned by ReadBenefits, as in session mode.
                                             benefitDetails.AvailableUnits.RemoveAll(AddressOf String.IsNullOrWhiteSpace)
                                             benefitDetailsList.Add(benefitDetails)
                                         Next

@@ -230,17 +230,26 @@ Partial Public Class ModuleController
         _iCurrentPage = 1
 
         ' Page total is rows divided by rows per page, rounded up: 45 rows at 20 per page gives 3.
+        ' The grid's last row is its empty new row, which is not printed.
         ' _nRowsPerPage must be positive, or the conversion overflows.
-        _totalNoOfPages = Convert.ToInt32(Math.Ceiling(Convert.ToDouble(_grdData.Rows.Count()) / _nRowsPerPage))
+        _totalNoOfPages = Convert.ToInt32(Math.Ceiling(Convert.ToDouble(_grdData.Rows.Count() - 1) / _nRowsPerPage))
 
         ' An empty grid still prints one page with header and footer.
         If _totalNoOfPages = 0 Then
             _totalNoOfPages = 1
         End If
-        ' Set in BeginPrint, before the first page's settings are used.
-        _printDocument.DefaultPageSettings.Landscape = True
+        ' Portrait, as QueryPageSettings sets each page; Mono sizes every page from these
+        ' settings.
+        _printDocument.DefaultPageSettings.Landscape = False
     End Sub
     Private Sub PrintDocument1_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles _printDocument.PrintPage
+
+        ' Mono's printer graphics take these hundredths of an inch as points and clip text
+        ' boxes in other units; scaled points place and clip everything as on Windows.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then
+            e.Graphics.PageUnit = GraphicsUnit.Point
+            e.Graphics.ScaleTransform(0.72F, 0.72F)
+        End If
 
         Dim LinePen As New Pen(Color.White, 1I)
 
@@ -305,7 +314,7 @@ Partial Public Class ModuleController
         Dim strMonth As String = String.Empty
         Dim blnShowMonthText As Boolean = False
 
-        Do While nRowsCounter <= _nRowsPerPage And _nRowPos < (_grdData.Rows.Count() - 1)
+        Do While nRowsCounter < _nRowsPerPage And _nRowPos < (_grdData.Rows.Count() - 1)
 
             nTop = nTop + 20
 
