@@ -244,11 +244,12 @@ Partial Public Class ModuleController
     End Sub
     Private Sub PrintDocument1_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles _printDocument.PrintPage
 
-        ' Mono's printer graphics take these hundredths of an inch as points and clip text
-        ' boxes in other units; scaled points place and clip everything as on Windows.
+        ' Mono's printer graphics take the hundredths of an inch below as points, clip text
+        ' boxes in other units and keep their transform from page to page: points scaled to
+        ' hundredths of an inch place and clip everything as on Windows.
         If Type.GetType("Mono.Runtime") IsNot Nothing Then
             e.Graphics.PageUnit = GraphicsUnit.Point
-            e.Graphics.ScaleTransform(0.72F, 0.72F)
+            e.Graphics.Transform = New Drawing2D.Matrix(0.72F, 0, 0, 0.72F, 0, 0)
         End If
 
         Dim LinePen As New Pen(Color.White, 1I)

@@ -58,15 +58,18 @@ Public Class CardReadJobsTests
             Dim printed As String() = Directory.GetFiles(ReceiptFolder)
             Assert.StartsWith("10105 ", run.Fire("CardPrintBenefits", EventArgs.Empty).Last())
 
-            Dim pages As String() = ReceiptPages(printed, "Ana " & family)
-            Assert.Equal(2, pages.Length)
-            Assert.Contains("Family Food Benefits", pages(0))
-            Assert.Matches("LACT FREE MILK +2 +gal", pages(0))
-            Assert.Matches("PEANUT BUTTER +36 +oz", pages(0))
-            Assert.Contains("Diego " & family & ". Certification ends ", pages(0))
-            Assert.Contains("Page 1 of 2", pages(0))
-            Assert.Contains("Call your clinic at once if your card is lost or stolen.", pages(1))
-            Assert.Contains("Page 2 of 2", pages(1))
+            Dim pages As List(Of XElement) = ReceiptPages(printed, family)
+            Dim text As List(Of String) = pages.Select(Function(page) String.Join(" ", page.Elements().Select(Function(word) word.Value))).ToList()
+            Assert.Equal(2, pages.Count)
+            Assert.Contains("Family Food Benefits", text(0))
+            Assert.Contains("LACT FREE MILK 2 gal", text(0))
+            Assert.Contains("PEANUT BUTTER 36 oz", text(0))
+            Assert.Contains("Diego " & family & ". Certification ends ", text(0))
+            Assert.Contains("Page 1 of 2", text(0))
+            Assert.Contains("Call your clinic at once if your card is lost or stolen.", text(1))
+            Assert.Contains("Page 2 of 2", text(1))
+            ' The footer stands at the same place on every page.
+            Assert.Single(pages.Select(Function(page) Math.Round(CDbl(page.Elements().First(Function(word) word.Value = "Page").@yMin))).Distinct())
         End Using
     End Sub
 
@@ -238,15 +241,20 @@ Public Class CardReadJobsTests
         End Get
     End Property
 
-    ''' <summary>The text of each page of the new receipt PDF holding the marker, once cups-pdf has written it.</summary>
-    Private Shared Function ReceiptPages(ByVal printedBefore As String(), ByVal marker As String) As String()
+    ''' <summary>
+    ''' The pages of the new receipt PDF holding the marker, once cups-pdf has written it: each
+    ''' page's words in the order drawn, with their places, as pdftotext reads them.
+    ''' </summary>
+    Private Shared Function ReceiptPages(ByVal printedBefore As String(), ByVal marker As String) As List(Of XElement)
         For attempt As Integer = 1 To 60
             For Each pdf As String In Directory.GetFiles(ReceiptFolder).Except(printedBefore)
-                Using pdftotext As Process = Process.Start(New ProcessStartInfo("pdftotext", $"-layout ""{pdf}"" -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                Using pdftotext As Process = Process.Start(New ProcessStartInfo("pdftotext", $"-bbox ""{pdf}"" -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
                     ' The font's "fi" ligatures read as two letters.
-                    Dim text As String = pdftotext.StandardOutput.ReadToEnd().Normalize(System.Text.NormalizationForm.FormKC)
+                    Dim html As String = pdftotext.StandardOutput.ReadToEnd().Normalize(System.Text.NormalizationForm.FormKC)
                     pdftotext.WaitForExit()
-                    If text.Contains(marker) Then Return text.TrimEnd(ChrW(12)).Split(ChrW(12))
+                    If html.Contains(marker) Then
+                        Return XElement.Parse(html.Substring(html.IndexOf("<html"))).Descendants().Where(Function(e) e.Name.LocalName = "page").ToList()
+                    End If
                 End Using
             Next
             Threading.Thread.Sleep(500)
