@@ -279,8 +279,8 @@ Public Class CardBalanceCorrectionPopup
                 End If
 
                 'See if holdSelection is a member of the new filtered list.  If so, leave selection as holdSelection
-                'Else set selection to blank at top of list.
-                If holdSelection.FC_ID = currentCtgID Then
+                'Else set selection to blank at top of list (a new row has no selection yet).
+                If holdSelection IsNot Nothing AndAlso holdSelection.FC_ID = currentCtgID Then
                     comboValue.SelectedItem = holdSelection
                 Else
                     comboValue.SelectedIndex = 0

@@ -481,7 +481,7 @@ Public WriteOnly Property FoodRuleService() As IFoodRuleService
             ' The adjustment is corrected minus card. For example, if the card held 5 and the
             ' corrected row says 3, the record carries -2.
             newvalue.Quantity = item.ItemQuantityDecimal - temp.ItemQuantityDecimal
-            newvalue.Prod_ID = item.ContainerID
+            newvalue.Prod_ID = GetProdIDForFood(item.CategoryNr, item.SubCategoryNr)
             'New Lines of Code Starts Here
             newvalue.PCon_ID = GetPConIDForFood(item)
             newvalue.FirstUseDt = Convert.ToDateTime(_benefitsOnCard.StartDate)
@@ -499,7 +499,7 @@ Public WriteOnly Property FoodRuleService() As IFoodRuleService
         ' adjustment. For example, a newly added row of 4 gives +4.
         Dim newvalue As New cEBTAdjustmentFood
         newvalue.Quantity = item.ItemQuantityDecimal
-        newvalue.Prod_ID = item.ContainerID
+        newvalue.Prod_ID = GetProdIDForFood(item.CategoryNr, item.SubCategoryNr)
         'New Lines of Code Starts Here
         newvalue.PCon_ID = GetPConIDForFood(item)
         newvalue.FirstUseDt = Convert.ToDateTime(_originalBenefit.StartDate)
@@ -529,7 +529,7 @@ Public WriteOnly Property FoodRuleService() As IFoodRuleService
         ' The removed container's whole card quantity is recorded as negative. For example, 4 on
         ' the card gives -4.
         newValue.Quantity = item.ItemQuantityDecimal * -1
-        newValue.Prod_ID = item.ContainerID
+        newValue.Prod_ID = GetProdIDForFood(item.CategoryNr, item.SubCategoryNr)
         'New Lines of Code Starts Here
         newValue.PCon_ID = GetPConIDForFood(item)
         newValue.FirstUseDt = Convert.ToDateTime(_originalBenefit.StartDate)

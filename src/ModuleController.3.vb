@@ -181,7 +181,8 @@ Partial Public Class ModuleController
                         If Not IsNothing(cardData) AndAlso Not IsNothing(cardData.EBTCard) Then
                             DisplayStatus("Checking for hot card...")
                             ' A correction is refused when the card is hot or the EU has
-                            ' unsent benefits. Both cases fall to the same message below.
+                            ' unsent benefits; the hot-card message below is for a hot card
+                            ' only, as the unsent-benefits check shows its own.
                             If Not cardData.EBTCard.IsAHotCard AndAlso Not DoesEUHaveUnsentBenefits(ReadCardNumber, cardData.BenefitFamilyDatasetEntity) Then
                                 ' When the flag is set, the lookup is repeated once after the
                                 ' unsent-benefits check, and the flag is cleared so later
@@ -353,7 +354,7 @@ Partial Public Class ModuleController
                                     errCardType.PublicErrorDc &= ErrorMessage
                                     MessageBox.Show(errCardType.PublicErrorCd.ToString & " " & errCardType.PublicErrorDc, "Card Balance Correction", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                 End If
-                            Else
+                            ElseIf cardData.EBTCard.IsAHotCard Then
                                 DisplayStatus("Card is a hot card. Correction not allowed")
                                 ' Lets the status text repaint before the modal message box
                                 ' blocks the UI thread.

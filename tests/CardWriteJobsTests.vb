@@ -1,0 +1,236 @@
+Imports System.IO
+Imports System.Xml.Linq
+Imports Host
+Imports Microsoft.Practices.CompositeUI.EventBroker
+Imports Shell
+Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
+Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
+Imports TALMEBEX.EBTCardReader
+Imports TALMEBEX.FoodRuleController.Interface.Services
+Imports TALMEBEX.Infrastructure.Interface
+Imports Xunit
+
+''' <summary>
+''' The smart-card jobs that write the card: 2 CardBalanceCorrection (with its popup), 3
+''' CardChangePIN, 5 CardForgottenPIN, 8 CardUnlock and 14 WriteBenefitsToCard.
+''' </summary>
+Public Class CardWriteJobsTests
+
+    Private Const PAN As String = "6009000000000001"
+
+#Region "PIN jobs"
+
+    <Theory>
+    <InlineData("CardChangePIN", "card.xml", "5678", "CPIN")>
+    <InlineData("CardForgottenPIN", "card-locked.xml", "5678", "FPIN")>
+    <InlineData("CardUnlock", "card-locked.xml", "1234", "UNLK")>
+    Public Sub PinJobUpdatesTheCardAndSavesItsAuditTransaction(ByVal topic As String, ByVal cardFile As String, ByVal pin As String, ByVal transType As String)
+        Using run As New JobRun()
+            If cardFile <> "card.xml" Then File.Copy(run.DataFile(cardFile), run.DataFile("card.xml"), True)
+
+            Assert.StartsWith("10105 ", run.Fire(topic, EventArgs.Empty, DialogResult.OK).Last())
+
+            Dim card As XElement = XElement.Load(run.DataFile("card.xml"))
+            Assert.Equal(pin, card.@PIN)
+            Assert.Equal("false", card.@PINLocked)
+            Assert.Contains("Saved EBT card " & PAN & ": " & transType & " transaction of " & Date.Today.ToString("yyyy-MM-dd"), Saved(run))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CardChangePINWithAWrongPinCountsTheTryAndChangesNothing()
+        Using run As New JobRun()
+            Dim reader As XElement = XElement.Load(run.DataFile("reader.xml"))
+            reader.@KeyedPIN = "9999"
+            reader.Save(run.DataFile("reader.xml"))
+
+            Assert.StartsWith("10106 ", run.Fire("CardChangePIN", EventArgs.Empty, DialogResult.OK).Last())
+
+            Dim card As XElement = XElement.Load(run.DataFile("card.xml"))
+            Assert.Equal("1234", card.@PIN)
+            Assert.Equal("1", card.@PINTries)
+            Assert.Empty(Saved(run))
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("CardChangePIN")>
+    <InlineData("CardForgottenPIN")>
+    <InlineData("CardUnlock")>
+    <InlineData("CardBalanceCorrection")>
+    Public Sub NoCardInTheReaderShowsTheReadMessage(ByVal topic As String)
+        Using run As New JobRun()
+            File.Delete(run.DataFile("card.xml"))
+
+            Assert.StartsWith("10104 ", run.Fire(topic, EventArgs.Empty, DialogResult.OK).Last())
+            Assert.Empty(Saved(run))
+        End Using
+    End Sub
+
+#End Region
+
+#Region "Card balance correction"
+
+    <Fact>
+    Public Sub CardBalanceCorrectionWritesTheEditedPeriodAndSavesTheAdjustment()
+        Using run As New JobRun()
+            Dim texts As List(Of String)
+            Using New PopupDriver(
+                Sub(popup)
+                    Dim grid As DataGridView = Find(Of DataGridView)(popup, "grdCardBenefits")
+                    ' Milk (02 015) from 2 to 3, then a new row of 2 whole grains (16 000).
+                    EditCell(grid, 0, 2, Sub(editor) editor.Text = "3")
+                    Find(Of Button)(popup, "btnAddRow").PerformClick()
+                    Dim newRow As Integer = grid.Rows.Count - 1
+                    EditCell(grid, newRow, 0, Sub(editor) PickItem(editor, "16 - Whole grains"))
+                    EditCell(grid, newRow, 1, Sub(editor) PickItem(editor, "000 - Whole grain bread, rice or pasta"))
+                    EditCell(grid, newRow, 2, Sub(editor) editor.Text = "2")
+                    Find(Of Button)(popup, "btnOverwrite").PerformClick()
+                End Sub)
+                texts = run.Fire("CardBalanceCorrection", EventArgs.Empty, DialogResult.OK)
+            End Using
+
+            Assert.StartsWith("10105 ", texts.Last())
+            Dim december As XElement = XElement.Load(run.DataFile("card.xml")).<Benefits>.<Period>.Single(Function(p) p.@StartDate = "2026-12-01")
+            Assert.Equal({"02015=300", "03001=100", "05002=100", "06002=3600", "19001=1100", "16000=200"}, december.<Food>.Select(Function(f) f.@ItemCode & "=" & f.@Units))
+
+            Dim data As IClinicServicesDataModuleService = run.Host.RootWorkItem.Services.Get(Of IClinicServicesDataModuleService)(True)
+            data.GetEBTCardByCardNumber(CDec(PAN))
+            Dim adjustment As cEBTAdjustmentTransaction = data.EBTCardDataSetEntity.cEBTCardList(0).cEBTAdjustmentTransactionList.Single()
+            Assert.Equal("DAMG", adjustment.ManAdjReasonCd)
+            Dim products = run.Host.RootWorkItem.Services.Get(Of IFoodRuleService)(True).GetProducts(False, True)
+            Dim milk = products.Single(Function(p) p.CategoryNr = 2 AndAlso p.SubCategoryNr = 15)
+            Dim grains = products.Single(Function(p) p.CategoryNr = 16 AndAlso p.SubCategoryNr = 0)
+            ' One food per changed container: its product, its container and the change in units.
+            Assert.Equal({milk.ID.ToString() & " " & milk.cProdContainerReadOnlyList(0).ID.ToString() & " 1",
+                          grains.ID.ToString() & " " & grains.cProdContainerReadOnlyList(0).ID.ToString() & " 2"},
+                         adjustment.cEBTAdjustmentFoodList.Select(Function(f) f.Prod_ID.ToString() & " " & f.PCon_ID.ToString() & " " & f.Quantity.Value.ToString("0.##")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CardBalanceCorrectionRefusesAnUnchangedOverwriteAndCancelWritesNothing()
+        Using run As New JobRun()
+            Dim cardBefore As String = File.ReadAllText(run.DataFile("card.xml"))
+            Dim status As String = Nothing
+            Using New PopupDriver(
+                Sub(popup)
+                    Find(Of Button)(popup, "btnOverwrite").PerformClick()
+                    status = Find(Of Label)(popup, "lblBaseStatus").Text
+                    Find(Of Button)(popup, "btnCancel").PerformClick()
+                End Sub)
+                run.Fire("CardBalanceCorrection", EventArgs.Empty, DialogResult.OK)
+            End Using
+
+            Assert.Equal("A change in a food is required for the overwrite action.", status)
+            Assert.Equal(cardBefore, File.ReadAllText(run.DataFile("card.xml")))
+            Assert.Empty(Saved(run))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CardBalanceCorrectionWithUnsentBenefitsShowsOnlyThePendingBenefitsMessage()
+        Using run As New JobRun()
+            run.Host.RootWorkItem.EventTopics("OnValidateBenefits").AddSubscription(New BenefitsValidator(), GetType(BenefitsValidator).GetMethod("OnValidateBenefits"), ThreadOption.Publisher)
+
+            Dim texts As List(Of String) = run.Fire("CardBalanceCorrection", EventArgs.Empty, DialogResult.OK)
+
+            Assert.Equal(2, texts.Count)
+            Assert.StartsWith("The family has pending benefits", texts(1))
+            Assert.Empty(Saved(run))
+        End Using
+    End Sub
+
+#End Region
+
+#Region "Write benefits to card"
+
+    <Fact>
+    Public Sub WriteBenefitsToCardWritesTheHouseholdAndItsBenefits()
+        Using run As New JobRun()
+            run.Fire("WriteBenefitsToCard", New TopicArguments(run.Host.RootWorkItem).Build("WriteBenefitsToCard", {"100001", PAN, "benefits.xml"}), DialogResult.OK)
+
+            Assert.True(DirectCast(run.Published("CardReaderTransactionSuccess").Single(), EventArgs(Of Boolean)).Data)
+            Dim card As XElement = XElement.Load(run.DataFile("card.xml"))
+            Assert.Equal({"1000011", "1000012", "1000013"}, card.<Demographics>.<Participant>.Select(Function(p) p.@ParticipantID))
+            Dim february As XElement = card.<Benefits>.<Period>.Single()
+            Assert.Equal("2027-02-01", february.@StartDate)
+            Assert.Equal(5, february.<Food>.Count())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WriteBenefitsToCardRefusesAnotherCard()
+        Using run As New JobRun()
+            Dim cardBefore As String = File.ReadAllText(run.DataFile("card.xml"))
+
+            Dim texts As List(Of String) = run.Fire("WriteBenefitsToCard", New TopicArguments(run.Host.RootWorkItem).Build("WriteBenefitsToCard", {"100001", "6009000000000004", "benefits.xml"}), DialogResult.OK)
+
+            Assert.Equal("Card in the card reader does not match the active card number of the economic unit", texts.Last())
+            Assert.False(DirectCast(run.Published("CardReaderTransactionSuccess").Single(), EventArgs(Of Boolean)).Data)
+            Assert.Equal(cardBefore, File.ReadAllText(run.DataFile("card.xml")))
+        End Using
+    End Sub
+
+#End Region
+
+#Region "Helpers"
+
+    Private Shared Function Saved(ByVal run As JobRun) As List(Of String)
+        Return DirectCast(run.Host.RootWorkItem.Services.Get(Of IClinicServicesDataModuleService)(True), ClinicServicesDataModuleService).SavedRecords
+    End Function
+
+    Private Shared Function Find(Of T As Control)(ByVal form As Control, ByVal name As String) As T
+        Return DirectCast(form.Controls.Find(name, True).Single(), T)
+    End Function
+
+    ''' <summary>Edits a grid cell as a user does: enters it, sets its editor, leaves it.</summary>
+    Private Shared Sub EditCell(ByVal grid As DataGridView, ByVal row As Integer, ByVal column As Integer, ByVal edit As Action(Of Control))
+        grid.CurrentCell = grid.Rows(row).Cells(column)
+        grid.BeginEdit(True)
+        edit(grid.EditingControl)
+        grid.EndEdit()
+    End Sub
+
+    Private Shared Sub PickItem(ByVal editor As Control, ByVal text As String)
+        Dim list As ComboBox = DirectCast(editor, ComboBox)
+        list.SelectedIndex = list.FindStringExact(text)
+    End Sub
+
+    ''' <summary>The family module's check of the benefits: it finds them not validated.</summary>
+    Public Class BenefitsValidator
+        Public Sub OnValidateBenefits(ByVal sender As Object, ByVal e As EventArgs(Of cBenefitFamilyDatasetEntity, Decimal, String))
+            e.Third = "NotValidated"
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Works the modal balance correction popup once it is shown, from a Windows Forms timer that
+    ''' ticks inside the popup's message loop.
+    ''' </summary>
+    Private NotInheritable Class PopupDriver
+        Implements IDisposable
+
+        Private ReadOnly _work As Action(Of Form)
+        Private WithEvents _timer As New Timer With {.Interval = 200}
+
+        Public Sub New(ByVal work As Action(Of Form))
+            _work = work
+            _timer.Start()
+        End Sub
+
+        Private Sub OnTick(ByVal sender As Object, ByVal e As EventArgs) Handles _timer.Tick
+            Dim popup As Form = Application.OpenForms.Cast(Of Form)().SelectMany(Function(f) f.Controls.OfType(Of CardBalanceCorrectionPopup)()).FirstOrDefault()
+            If popup Is Nothing OrElse Not popup.Visible Then Return
+            _timer.Stop()
+            _work(popup)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _timer.Dispose()
+        End Sub
+    End Class
+
+#End Region
+
+End Class
