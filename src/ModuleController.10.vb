@@ -65,7 +65,8 @@ Partial Public Class ModuleController
                     If _currentIncomeFamily IsNot Nothing AndAlso (_currentIncomeFamily.ActiveCardNr IsNot Nothing OrElse _currentIncomeFamily.HotCardNr IsNot Nothing) Then
                         ' One timestamp is used for the whole carry-over, set one minute ahead
                         ' of now. Every copied benefit and the issuance record use it.
-                        ' IssueTime is 24-hour "HHmm", so 2:05 PM becomes "1405".
+                        ' IssueDate is "yyyy/MM/dd", the form CheckForCurrentTRANPeriod
+                        ' matches, and IssueTime is 24-hour "HHmm", so 2:05 PM becomes "1405".
                         Dim issueDtTm As DateTime = DateTime.Now.AddMinutes(1)
 
                         ' EDIS is initialized once and then reused. InitializeEDIS returns
@@ -91,11 +92,11 @@ Partial Public Class ModuleController
                                 End If
                             End If
 
-                            ' And binds tighter than OrElse, so this reads as: the PAN equals
-                            ' the active card number, or there is no active card and the
-                            ' trimmed PAN equals the hot card number. Only the hot-card
+                            ' And binds tighter than OrElse, so this reads as: a PAN was read
+                            ' and equals the active card number, or there is no active card
+                            ' and the trimmed PAN equals the hot card number. Only the hot-card
                             ' comparison trims the PAN.
-                            If cardPan = activeCardText OrElse activeCardText = String.Empty And cardPan.Trim() = hotCardText Then
+                            If cardPan.Length > 0 AndAlso (cardPan = activeCardText OrElse activeCardText = String.Empty And cardPan.Trim() = hotCardText) Then
                                 Dim cardBenefits As List(Of BenefitsData) = _edis.ReadBenefits()
                                 Dim newBenefits As List(Of BenefitsData) = New List(Of BenefitsData)
 
@@ -118,7 +119,7 @@ Partial Public Class ModuleController
                                                 copiedBenefit.StartDate = benefit.StartDate
                                                 copiedBenefit.EndDate = benefit.EndDate
                                                 copiedBenefit.IssuingSiteID = benefit.IssuingSiteID
-                                                copiedBenefit.IssueDate = issueDtTm.Date.ToString()
+                                                copiedBenefit.IssueDate = issueDtTm.ToString("yyyy/MM/dd")
                                                 copiedBenefit.IssueTime = issueDtTm.ToString("HHmm")
                                                 ' ItemCode and AvailableUnits are parallel lists. A
                                                 ' blank item code drops the unit at the same index

@@ -49,6 +49,7 @@ Partial Public Class ModuleController
                 ' Because that happens before HotCardNr is cleared, a failed conversion leaves
                 ' the hot card in place and goes to the Catch.
                 _currentIncomeFamily.ActiveCardNr = CType(hotCardNo, Decimal)
+                _currentIncomeFamily.CardNr = _currentIncomeFamily.ActiveCardNr
                 _currentIncomeFamily.HotCardNr = Nothing
                 CreateNewEBTCardTrans("REIN", Nothing, Nothing, False)
                 'Change Mar 20, 2018 - Active Card Changes

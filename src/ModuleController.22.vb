@@ -139,7 +139,7 @@ Partial Public Class ModuleController
             pgn.ParticipantID = participant.FamilyMember.FFMemberID
             pgn.LastName = participant.LastName + " " + participant.LastNameSuffix
             pgn.FirstName = participant.FirstName
-            pgn.MiddleInitial = If(participant.MiddleName IsNot Nothing, participant.MiddleName.Substring(0, 1), Nothing)
+            pgn.MiddleInitial = If(Not String.IsNullOrWhiteSpace(participant.MiddleName), participant.MiddleName.Substring(0, 1), Nothing)
             ' noDate fills the certification start and end when there is no certification, while a
             ' missing birth date becomes DateTime.MinValue.
             pgn.CertificationDate = If(participant.LatestCertification IsNot Nothing, participant.LatestCertification.StartDt.Date, noDate)

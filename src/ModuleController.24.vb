@@ -61,8 +61,8 @@ Partial Public Class ModuleController
             End If
 
             ' Rejects the card being replaced, so the same card cannot be set up again as its
-            ' own replacement.
-            If (newCardNumber = oldCardNumber) Then
+            ' own replacement. A failed read (no PAN) goes on to the read error below.
+            If Not String.IsNullOrEmpty(newCardNumber) AndAlso newCardNumber = oldCardNumber Then
 
                 DisplayStatus("Attempting To re-initialize a previously issued card ...")
                 validate = False

@@ -1,0 +1,208 @@
+Imports System.IO
+Imports System.Xml.Linq
+Imports Host
+Imports Shell
+Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
+Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
+Imports TALMEBEX.Infrastructure.Interface
+Imports Xunit
+
+''' <summary>
+''' Jobs 9-12: card setup, hot card, card replacement and reinstatement, fired as the family
+''' screen fires them on the sample families (100001 with the active card ...0001 holding two
+''' benefit periods, 100002 with the hot card ...0002, 100003 with no card) and the card stock
+''' (...0003 and ...0004 of local agency 1, ...0005 of local agency 2).
+''' </summary>
+Public Class CardSetupJobsTests
+
+    Private Const Success As String = "10105 The card transaction completed successfully."
+
+#Region "Jobs"
+
+    <Fact>
+    Public Sub CardSetupWritesTheNewCardAndSavesItsSetup()
+        Using run As New JobRun()
+            InsertCard(run, "6009000000000003")
+            ' Family 100001 as before its first card: three participants, one middle name empty.
+            Dim e = DirectCast(Args(run, "CardSetup", "100001"), EventArgs(Of cIncomeFamily, cFamilyClinic))
+            e.First.ActiveCardNr = Nothing
+            e.First.CardNr = Nothing
+            Data(run).BenefitFamily.cFamilyMemberList.Single(Function(m) m.FirstName = "Diego").cParticipantList(0).MiddleName = String.Empty
+
+            Assert.Equal(Success, run.Fire("CardSetup", e, DialogResult.OK).Last())
+            Dim card As XElement = XElement.Load(run.DataFile("card.xml"))
+            Assert.Equal("5678", card.@PIN)
+            Assert.Equal({"Ana", "Diego", "Sofia"}, card.<Demographics>.<Participant>.Select(Function(p) p.@FirstName))
+            Assert.Equal(6009000000000003D, e.First.ActiveCardNr)
+            Assert.Contains(Saved(run), Function(line) line.StartsWith("Saved EBT card 6009000000000003: SETP transaction"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HotCardMakesTheActiveCardHot()
+        Using run As New JobRun()
+            Dim e = DirectCast(Args(run, "HotCard", "100001", "3"), EventArgs(Of Boolean, Integer, DateTimeOffset, cIncomeFamily))
+
+            Assert.Empty(run.Fire("HotCard", e))
+            Assert.Null(e.Fourth.ActiveCardNr)
+            Assert.Equal(6009000000000001D, e.Fourth.HotCardNr)
+            Assert.Contains(Saved(run), Function(line) line.StartsWith("Saved EBT card 6009000000000001: HOTC transaction") AndAlso line.EndsWith("reason 3"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CardReplaceSetupMovesTheOldCardsBenefitsToTheNewCard()
+        Using run As New JobRun()
+            Dim e = DirectCast(Args(run, "CardReplaceSetup", "100001", "3"), EventArgs(Of cIncomeFamily, cFamilyClinic, Integer, Integer))
+            Dim texts As List(Of String) = Fire(run, "CardReplaceSetup", e, "6009000000000003", DialogResult.OK, DialogResult.Yes)
+
+            Assert.Equal(Success, texts.Last())
+            Dim card As XElement = XElement.Load(run.DataFile("card.xml"))
+            Assert.Equal("6009000000000003", card.@PAN)
+            Assert.Equal({5, 5}, card.<Benefits>.<Period>.Select(Function(p) p.<Food>.Count()))
+            Assert.Equal(6009000000000003D, e.First.ActiveCardNr)
+            Assert.Equal(6009000000000001D, e.First.HotCardNr)
+            Dim lines As List(Of String) = Saved(run)
+            Assert.Contains(lines, Function(line) line.StartsWith("Saved EBT card 6009000000000001: HOTC transaction"))
+            Assert.Contains(lines, Function(line) line.StartsWith("Saved EBT card 6009000000000003: REPL transaction"))
+            ' The two periods moved, one food record each: no period is added for this month.
+            Assert.Contains(lines, Function(line) line.StartsWith("Saved EBT card 6009000000000003: TRAN issuance") AndAlso line.EndsWith(", 10 foods"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CardReinstateMakesTheHotCardTheFamilysCardAgain()
+        Using run As New JobRun()
+            run.Fire("HotCard", Args(run, "HotCard", "100001", "3"))
+            Dim e = DirectCast(Args(run, "CardReinstate", "100001"), EventArgs(Of cIncomeFamily, cFamilyClinic))
+
+            Assert.Empty(run.Fire("CardReinstate", e))
+            Assert.Equal(6009000000000001D, e.First.ActiveCardNr)
+            Assert.Equal(6009000000000001D, e.First.CardNr)
+            Assert.Null(e.First.HotCardNr)
+            Assert.Contains(Saved(run), Function(line) line.StartsWith("Saved EBT card 6009000000000001: REIN transaction"))
+        End Using
+    End Sub
+
+#End Region
+
+#Region "Rules and error paths"
+
+    ''' <summary>A card setup refuses a card it cannot set up with its message, and saves nothing.</summary>
+    <Theory>
+    <InlineData("100003", Nothing, "10104 ")>
+    <InlineData("100003", "5999000000000003", "Card has invalid BIN Or Type")>
+    <InlineData("100002", "6009000000000002", "10604 ")>
+    <InlineData("100003", "6009000000000005", "10116 ")>
+    <InlineData("100003", "6009000000000001", "10115 ")>
+    Public Sub CardSetupRefusesACardItCannotSetUp(ByVal familyID As String, ByVal pan As String, ByVal message As String)
+        Using run As New JobRun()
+            InsertCard(run, pan)
+
+            Assert.Contains(run.Fire("CardSetup", Args(run, "CardSetup", familyID), DialogResult.OK), Function(text) text.StartsWith(message))
+            Assert.Empty(run.Published("SaveFamilyRequest"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CardReplaceSetupWithoutTheOldCardLeavesItsBenefitsToTransfer()
+        Using run As New JobRun()
+            InsertCard(run, "6009000000000003")
+            Dim e = DirectCast(Args(run, "CardReplaceSetup", "100001", "3"), EventArgs(Of cIncomeFamily, cFamilyClinic, Integer, Integer))
+
+            Assert.EndsWith("Transfer any available benefits.", Fire(run, "CardReplaceSetup", e, Nothing, DialogResult.OK, DialogResult.No).Last())
+            Assert.Empty(XElement.Load(run.DataFile("card.xml")).<Benefits>)
+            Assert.Equal(6009000000000001D, e.First.HotCardNr)
+            Assert.Contains(Saved(run), Function(line) line.StartsWith("Saved EBT card 6009000000000003: REPL transaction"))
+            Assert.DoesNotContain(Saved(run), Function(line) line.Contains("TRAN issuance"))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A replacement refuses a card that is not the family's (Yes: the old card is in the
+    ''' reader) and the old card given as the new one (No), and saves nothing.
+    ''' </summary>
+    <Theory>
+    <InlineData("100001", "6009000000000002", DialogResult.Yes, "10111 ")>
+    <InlineData("100001", Nothing, DialogResult.Yes, "10104 ")>
+    <InlineData("100002", "5999000000000002", DialogResult.Yes, "Card is not an active card for this family")>
+    <InlineData("100001", "6009000000000001", DialogResult.No, "10121 ")>
+    Public Sub CardReplaceSetupRefusesAWrongCard(ByVal familyID As String, ByVal pan As String, ByVal oldCardAvailable As DialogResult, ByVal message As String)
+        Using run As New JobRun()
+            InsertCard(run, pan)
+
+            Dim texts As List(Of String) = Fire(run, "CardReplaceSetup", Args(run, "CardReplaceSetup", familyID, "3"), Nothing, DialogResult.OK, oldCardAvailable)
+            Assert.Contains(texts, Function(text) text.StartsWith(message))
+            Assert.Empty(run.Published("SaveFamilyRequest"))
+        End Using
+    End Sub
+
+    ''' <summary>A family without the card a job needs is told so, and nothing is saved.</summary>
+    <Theory>
+    <InlineData("HotCard", "100003 3", "There is no active card for this income family")>
+    <InlineData("CardReinstate", "100001", "There is no Hotcarded card for this income family to Reinstate")>
+    <InlineData("CardReplaceSetup", "100003 3", "No card is issued, Please use Initial Setup")>
+    Public Sub AJobWithoutTheCardItNeedsSaysSo(ByVal topic As String, ByVal arguments As String, ByVal message As String)
+        Using run As New JobRun()
+            Assert.Equal(message, run.Fire(topic, Args(run, topic, arguments.Split(" "c)), DialogResult.OK, DialogResult.Yes).Last())
+            Assert.Empty(run.Published("SaveFamilyRequest"))
+        End Using
+    End Sub
+
+#End Region
+
+#Region "Helpers"
+
+    ''' <summary>The topic's event arguments as the shell builds them from its command line.</summary>
+    Private Shared Function Args(ByVal run As JobRun, ByVal topic As String, ByVal ParamArray values As String()) As EventArgs
+        Return New TopicArguments(run.Host.RootWorkItem).Build(topic, values)
+    End Function
+
+    Private Shared Function Data(ByVal run As JobRun) As ClinicServicesDataModuleService
+        Return DirectCast(run.Host.RootWorkItem.Services.Get(Of IClinicServicesDataModuleService)(True), ClinicServicesDataModuleService)
+    End Function
+
+    Private Shared Function Saved(ByVal run As JobRun) As List(Of String)
+        Return Data(run).SavedRecords
+    End Function
+
+    ''' <summary>Puts a blank card with this PAN in the reader; Nothing leaves the reader empty.</summary>
+    Private Shared Sub InsertCard(ByVal run As JobRun, ByVal pan As String)
+        File.Delete(run.DataFile("card.xml"))
+        If pan IsNot Nothing Then
+            Dim card As XElement = <Card PAN=<%= pan %>/>
+            card.Save(run.DataFile("card.xml"))
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Fires the topic as JobRun.Fire does, helped by a timer made first so that it ticks ahead
+    ''' of the answerer's: it gives each message-box button the result its text names (Mono's
+    ''' buttons carry none, or Cancel on a No button, so the answerer could not find No), and it
+    ''' swaps the card in the reader for a blank card with newCardPAN, when given, while a
+    ''' replacement asks for the new card (its "New Card" box).
+    ''' </summary>
+    Private Shared Function Fire(ByVal run As JobRun, ByVal topic As String, ByVal e As EventArgs, ByVal newCardPAN As String, ByVal ParamArray answers As DialogResult()) As List(Of String)
+        Dim swapped As Boolean = newCardPAN Is Nothing
+        Using helper As New Timer With {.Interval = 1}
+            AddHandler helper.Tick,
+                Sub()
+                    For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                        For Each button As Button In box.Controls.OfType(Of Button)()
+                            Dim result As DialogResult
+                            If [Enum].TryParse(button.Text, result) Then button.DialogResult = result
+                        Next
+                        If Not swapped AndAlso box.Text = "New Card" Then
+                            InsertCard(run, newCardPAN)
+                            swapped = True
+                        End If
+                    Next
+                End Sub
+            helper.Start()
+            Return run.Fire(topic, e, answers)
+        End Using
+    End Function
+
+#End Region
+
+End Class
