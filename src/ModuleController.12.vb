@@ -354,7 +354,7 @@ Partial Public Class ModuleController
                     responseString = "9999"
                 Else
                     responseString = ebtHostResponse.Result
-                    _securityToken = ebtHostResponse.Result
+                    _securityToken = ebtHostResponse.SecurityToken
                 End If
             ElseIf _emulatorSubDir = "CDP" Then
                 messageID = "1700"

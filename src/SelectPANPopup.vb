@@ -125,7 +125,7 @@ Public Class SelectPANPopup
         HandleHotKeys(e)
     End Sub
 
-    Private Sub PANTextBox_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+    Private Sub PANTextBox_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles PANTextBox.KeyDown
         HandleHotKeys(e)
     End Sub
 
@@ -133,7 +133,7 @@ Public Class SelectPANPopup
         HandleHotKeys(e)
     End Sub
 
-    Private Sub PANTextBox_Changed(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub PANTextBox_Changed(ByVal sender As Object, ByVal e As System.EventArgs) Handles PANTextBox.TextChanged
         ' Text excludes the mask's dash and prompts, so a length of 16 means every digit is
         ' entered; e.g. "12345678-9012345" gives 15 and keeps Search disabled.
         If PANTextBox.Text.Length > 15 Then

@@ -32,6 +32,22 @@ Namespace Infrastructure.Control
             End Property
         End Class
 
+        ''' <summary>
+        ''' The text in the form <see cref="MaskedTextBox.TextMaskFormat"/> sets, also while the box
+        ''' raises TextChanged for a key typed (where Mono's box gives the displayed text, with the
+        ''' mask's prompts and literals).
+        ''' </summary>
+        Public Overrides Property Text As String
+            Get
+                Dim provider As System.ComponentModel.MaskedTextProvider = Me.MaskedTextProvider
+                If provider Is Nothing Then Return MyBase.Text
+                Return provider.ToString((Me.TextMaskFormat And MaskFormat.IncludePrompt) <> 0, (Me.TextMaskFormat And MaskFormat.IncludeLiterals) <> 0)
+            End Get
+            Set(ByVal value As String)
+                MyBase.Text = value
+            End Set
+        End Property
+
 #Region " Magnetic stripe "
 
         ' Track 1 reads "%B<PAN>^<NAME>^<YYMM>...?", track 2 ";<PAN>=<YYMM>...?".
