@@ -28,7 +28,8 @@ Public Class MessageBoxAnswerer
             Dim answer As Button = Nothing
             If _answers.Count > 0 Then
                 Dim result As DialogResult = _answers.Dequeue()
-                answer = buttons.FirstOrDefault(Function(b) b.DialogResult = result)
+                ' Mono's message box buttons carry no result of their own: find the button by its text.
+                answer = buttons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = result.ToString())
             End If
             If answer Is Nothing Then answer = buttons.First()
             answer.PerformClick()
