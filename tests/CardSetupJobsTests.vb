@@ -176,27 +176,19 @@ Public Class CardSetupJobsTests
     End Sub
 
     ''' <summary>
-    ''' Fires the topic as JobRun.Fire does, helped by a timer made first so that it ticks ahead
-    ''' of the answerer's: it gives each message-box button the result its text names (Mono's
-    ''' buttons carry none, or Cancel on a No button, so the answerer could not find No), and it
-    ''' swaps the card in the reader for a blank card with newCardPAN, when given, while a
-    ''' replacement asks for the new card (its "New Card" box).
+    ''' Fires the topic as JobRun.Fire does, with a timer that swaps the card in the reader for a
+    ''' blank card with newCardPAN, when given, while a replacement asks for the new card (its
+    ''' "New Card" box).
     ''' </summary>
     Private Shared Function Fire(ByVal run As JobRun, ByVal topic As String, ByVal e As EventArgs, ByVal newCardPAN As String, ByVal ParamArray answers As DialogResult()) As List(Of String)
         Dim swapped As Boolean = newCardPAN Is Nothing
         Using helper As New Timer With {.Interval = 1}
             AddHandler helper.Tick,
                 Sub()
-                    For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
-                        For Each button As Button In box.Controls.OfType(Of Button)()
-                            Dim result As DialogResult
-                            If [Enum].TryParse(button.Text, result) Then button.DialogResult = result
-                        Next
-                        If Not swapped AndAlso box.Text = "New Card" Then
-                            InsertCard(run, newCardPAN)
-                            swapped = True
-                        End If
-                    Next
+                    If Not swapped AndAlso Application.OpenForms.Cast(Of Form)().Any(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Text = "New Card") Then
+                        InsertCard(run, newCardPAN)
+                        swapped = True
+                    End If
                 End Sub
             helper.Start()
             Return run.Fire(topic, e, answers)
