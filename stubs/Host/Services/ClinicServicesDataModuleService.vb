@@ -123,6 +123,7 @@ Namespace Host
                     For Each card As cEBTCard In incomeFamily.cEBTCardList
                         StoreCard(card, True)
                     Next
+                    SetActiveCard(incomeFamily)
                     StoreIncomeFamily(incomeFamily, True)
                 Next
                 family.AcceptChanges()
@@ -163,6 +164,21 @@ Namespace Host
                 participant.LastName = member.LastName
                 participant.LastNameSuffix = member.LastNameSuffix
                 participant.BirthDt = member.BirthDt
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Keeps the income family's active card number with its cards, as the database does: the
+        ''' family's card made active last (SETP, REPL, REIN) and not made hot since, which is also
+        ''' its card number; none when there is no such card (e.g. a setup taken back).
+        ''' </summary>
+        Private Sub SetActiveCard(ByVal incomeFamily As cIncomeFamily)
+            Dim card As cEBTCard = incomeFamily.MostRecentActiveCard
+            If card IsNot Nothing AndAlso card.IsAnActiveCard AndAlso card.IncF_ID.Equals(incomeFamily.ID) Then
+                incomeFamily.CardNr = card.CardNr
+                incomeFamily.ActiveCardNr = card.CardNr
+            Else
+                incomeFamily.ActiveCardNr = Nothing
             End If
         End Sub
 

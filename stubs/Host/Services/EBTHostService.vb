@@ -123,6 +123,10 @@ Namespace Host
         Public Function UpdateCardHolder(ByVal incFID As Guid, ByVal householdID As String, ByVal eWICCardNr As String, ByVal cardStatusCode As String, ByVal cardStatusReasonCode As String, ByVal cardStatusDate As Date, ByVal replacementCardNr As String, ByVal cardholderTypeCode As String, ByVal cardholderPerson As cCardholderPerson, ByVal security As cSecurityAuthorization) As cXeroxEBTHostResponse(Of String) Implements IEBTHostService.UpdateCardHolder
             Dim household As EBTHostHousehold = FindHousehold(householdID)
             If household Is Nothing Then Return XeroxReply(HouseholdNotFound)
+            ' Without a card number a replacement card is only added: the old card was made hot before.
+            If String.IsNullOrWhiteSpace(eWICCardNr) AndAlso Not String.IsNullOrWhiteSpace(replacementCardNr) Then
+                Return XeroxReply(AddCard("XEROX", household, replacementCardNr, cardholderTypeCode, ToHouseholdPerson(cardholderPerson), Nothing, Nothing))
+            End If
             Dim card As EBTHostCard = FindCard(household, eWICCardNr)
             If card Is Nothing Then Return XeroxReply(CardNotFound)
             Return XeroxReply(UpdateCard("XEROX", household, card, cardStatusCode, cardStatusReasonCode, cardStatusDate, replacementCardNr, cardholderTypeCode, ToHouseholdPerson(cardholderPerson), Nothing, Nothing))
