@@ -127,7 +127,6 @@ Partial Public Class ModuleController
 
         Dim strResponse As String = String.Empty
         Dim incf As cIncomeFamily
-        Dim oldCardNr As String = oldCard
         DisplayStatus("Replacing Card")
 
         incf = household.GetIncomeFamily(incFID)
@@ -181,7 +180,7 @@ Partial Public Class ModuleController
 
             ebtHostResp = _ebtHostController.UpdateCardHolder(incFID, _
                                                               householdID, _
-                                                              oldCardNr, _
+                                                              oldCard, _
                                                               "A002", _
                                                               replCardReasonCd, _
                                                               DateTime.Now, _

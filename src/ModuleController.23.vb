@@ -220,9 +220,8 @@ Partial Public Class ModuleController
                 ' On a timeout SendDt is left empty, so the record is stored as not yet sent.
                 If IsEqual(EBTDeliveryMode, "Online") AndAlso IsTimeout = False Then
                     oldCardTrans.SendDt = DateTimeOffset.Now
-                    ' Here the hot-card record is always tagged Xerox and the replacement
-                    ' record CDP. CreateNewEBTCardTrans instead chooses the tag from
-                    ' _emulatorSubDir.
+                    ' Here the hot-card record is always tagged Xerox; the replacement record
+                    ' below is tagged by host, as CreateNewEBTCardTrans does.
                     oldCardTrans.SendFileNm = "Xerox"
                 End If
 
@@ -258,7 +257,7 @@ Partial Public Class ModuleController
 
         If IsEqual(EBTDeliveryMode, "Online") AndAlso IsTimeout = False Then
             replCardTrans.SendDt = DateTimeOffset.Now
-            replCardTrans.SendFileNm = "CDP"
+            replCardTrans.SendFileNm = If(_emulatorSubDir = "XEROX", "Xerox", "CDP")
         End If
 
         replCard.cEBTCardTransactionList.Add(replCardTrans)
