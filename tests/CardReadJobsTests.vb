@@ -123,73 +123,48 @@ Public Class CardReadJobsTests
 
 #Region "Rules and error paths"
 
+    ''' <summary>
+    ''' A card the jobs may not read is refused with its message, and nothing read is published:
+    ''' no card, a card of another system, another card than the one selected, the family's hot
+    ''' card (family B's, reported lost), a deactivated card (status change reason 1), a card
+    ''' without benefits (the inquiry clears the board).
+    ''' </summary>
     <Theory>
-    <InlineData("CardBenefitInquiry", "", "10104 The card could not be read. No card in the card reader")>
-    <InlineData("CardDiagnostics", "", "10104 The card could not be read. No card in the card reader")>
+    <InlineData("CardBenefitInquiry", "none", "10104 The card could not be read. No card in the card reader")>
+    <InlineData("CardDiagnostics", "none", "10104 The card could not be read. No card in the card reader")>
     <InlineData("CardPrintBenefits", "5000000000000001", "Card has invalid BIN or Type, Valid BIN - 600900, Valid Type -  for the system ")>
-    Public Sub NoCardOrACardOfAnotherSystemIsNotRead(ByVal topic As String, ByVal pan As String, ByVal expected As String)
+    <InlineData("ReadBenefitsFromCard", "6009000000000004", "10111 ")>
+    <InlineData("GetCardStatus", "6009000000000004", "10111 ")>
+    <InlineData("CardBenefitInquiry", "6009000000000002", "Card is deactivated. Benefit Inquiry is not allowed")>
+    <InlineData("CardPrintBenefits", "6009000000000002", "Card is deactivated. Print Receipt is not allowed")>
+    <InlineData("CardBenefitInquiry", "deactivated", "4844 ")>
+    <InlineData("CardPrintBenefits", "deactivated", "4844 ")>
+    <InlineData("ReadBenefitsFromCard", "deactivated", "4844 ")>
+    <InlineData("CardBenefitInquiry", "empty", "10108 ")>
+    <InlineData("CardPrintBenefits", "empty", "10108 ")>
+    <InlineData("ReadBenefitsFromCard", "empty", "10108 ")>
+    Public Sub ACardThatMayNotBeReadIsRefused(ByVal topic As String, ByVal card As String, ByVal expected As String)
         Using run As New JobRun()
-            If pan.Length = 0 Then
-                File.Delete(run.DataFile("card.xml"))
-            Else
-                InsertCard(run, {Month(0, Foods)}, Sub(card) card.@PAN = pan)
-            End If
-            Assert.StartsWith(expected, run.Fire(topic, EventArgs.Empty).Last())
-            Assert.Empty(run.Published("ShowCardBenefits"))
-        End Using
-    End Sub
+            Select Case card
+                Case "none"
+                    File.Delete(run.DataFile("card.xml"))
+                Case "deactivated"
+                    InsertCard(run, {Month(0, Foods)}, Sub(c) c.<CardState>.Single().@StatusChangeReason = "1")
+                Case "empty"
+                    InsertCard(run, {})
+                Case Else
+                    InsertCard(run, {Month(0, Foods)}, Sub(c) c.@PAN = card)
+            End Select
+            Dim e As EventArgs = EventArgs.Empty
+            If topic = "ReadBenefitsFromCard" Then e = New EventArgs(Of String, Boolean)(SamplePAN, False)
+            If topic = "GetCardStatus" Then e = New EventArgs(Of String)(SamplePAN)
 
-    <Theory>
-    <InlineData("ReadBenefitsFromCard")>
-    <InlineData("GetCardStatus")>
-    Public Sub AnotherCardThanTheOneSelectedIsRefused(ByVal topic As String)
-        Using run As New JobRun()
-            Dim e As EventArgs = If(topic = "GetCardStatus", New EventArgs(Of String)("6009000000000002"), New EventArgs(Of String, Boolean)("6009000000000002", False))
-            Assert.StartsWith("10111 ", run.Fire(topic, e).Last())
-            Assert.False(CType(run.Published("CardReaderTransactionSuccess").Last(), EventArgs(Of Boolean)).Data)
-            Assert.Empty(run.Published("GetCardReadBenefitList"))
-            Assert.Empty(run.Published("CardStatusNumber"))
-        End Using
-    End Sub
-
-    ''' <summary>The family's hot card (family B's card reported lost) is not read.</summary>
-    <Theory>
-    <InlineData("CardBenefitInquiry", "Card is deactivated. Benefit Inquiry is not allowed")>
-    <InlineData("CardPrintBenefits", "Card is deactivated. Print Receipt is not allowed")>
-    Public Sub AHotCardIsNotRead(ByVal topic As String, ByVal expected As String)
-        Using run As New JobRun()
-            InsertCard(run, {Month(0, Foods)}, Sub(card) card.@PAN = "6009000000000002")
-            Assert.Equal(expected, run.Fire(topic, EventArgs.Empty).Last())
-            Assert.Empty(run.Published("ShowCardBenefits"))
-        End Using
-    End Sub
-
-    ''' <summary>A card whose state was deactivated (status change reason 1) is not read.</summary>
-    <Theory>
-    <InlineData("CardBenefitInquiry")>
-    <InlineData("CardPrintBenefits")>
-    <InlineData("ReadBenefitsFromCard")>
-    Public Sub ADeactivatedCardStateBlocksTheRead(ByVal topic As String)
-        Using run As New JobRun()
-            InsertCard(run, {Month(0, Foods)}, Sub(card) card.<CardState>.Single().@StatusChangeReason = "1")
-            Dim e As EventArgs = If(topic = "ReadBenefitsFromCard", New EventArgs(Of String, Boolean)(SamplePAN, False), EventArgs.Empty)
-            Assert.StartsWith("4844 ", run.Fire(topic, e).Last())
-            Assert.Empty(run.Published("ShowCardBenefits"))
-            Assert.Empty(run.Published("GetCardReadBenefitList"))
-        End Using
-    End Sub
-
-    <Theory>
-    <InlineData("CardBenefitInquiry")>
-    <InlineData("CardPrintBenefits")>
-    <InlineData("ReadBenefitsFromCard")>
-    Public Sub ACardWithoutBenefitsIsReportedEmpty(ByVal topic As String)
-        Using run As New JobRun()
-            InsertCard(run, {})
-            Dim e As EventArgs = If(topic = "ReadBenefitsFromCard", New EventArgs(Of String, Boolean)(SamplePAN, False), EventArgs.Empty)
-            Assert.StartsWith("10108 ", run.Fire(topic, e).Last())
-            Assert.Equal(If(topic = "CardBenefitInquiry", 1, 0), run.Published("ClearCardBenefits").Count)
-            Assert.Empty(run.Published("GetCardReadBenefitList"))
+            Assert.StartsWith(expected, run.Fire(topic, e).Last())
+            For Each result As String In {"ShowCardBenefits", "GetCardReadBenefits", "GetCardReadBenefitList", "CardStatusNumber"}
+                Assert.Empty(run.Published(result))
+            Next
+            Assert.All(run.Published("CardReaderTransactionSuccess"), Sub(r) Assert.False(CType(r, EventArgs(Of Boolean)).Data))
+            Assert.Equal(If(topic = "CardBenefitInquiry" AndAlso card = "empty", 1, 0), run.Published("ClearCardBenefits").Count)
         End Using
     End Sub
 
