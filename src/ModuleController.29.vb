@@ -91,26 +91,27 @@ Partial Public Class ModuleController
             adjList.AddRange(ccard.cEBTAdjustmentTransactionList)
         Next
 
-        ' Issuance numbers are ordered newest first by full time. A unique issuance number repeats
-        ' once per issued food row, which only matters to callers that count rather than test with
-        ' Contains.
+        ' The numbers of the issuances and adjustments with a food whose first use is fdtu (the
+        ' period's start). Issuance numbers are ordered newest first by full time. A unique
+        ' issuance number repeats once per issued food row, which only matters to callers that
+        ' count rather than test with Contains.
         Dim iss As IEnumerable(Of Long) = issList.
             SelectMany(Function(t) t.cEBTIssuedFoodList, Function(t, f) _
            New With {Key .t = t, Key .f = f}).
            SelectMany(Function(t) t.t.cEBTUniqueIssuanceList, Function(t, u) _
            New With {Key .wl = t, Key .u = u}).
-           Where(Function(t) t.wl.t.IssueDtAsSaved.Date = fdtu).
+           Where(Function(t) t.wl.f.FirstUseDtAsSaved.Date = fdtu).
            OrderByDescending(Function(t) t.wl.t.IssueDtAsSaved).
            Select(Function(t) t.u.UniqueIssuanceNr).ToList()
         result.AddRange(iss)
 
 
         ' Adjustment numbers follow all issuance numbers. They sort by date only, so same-day
-        ' adjustments keep no time order. A Nothing TransactionDtAsSaved throws.
+        ' adjustments keep no time order. A Nothing FirstUseDt or TransactionDtAsSaved throws.
         Dim adj As IEnumerable(Of Long) = adjList.
             SelectMany(Function(t) t.cEBTAdjustmentFoodList, Function(t, f) _
            New With {Key .t = t, Key .f = f}).
-            Where(Function(t) t.t.TransactionDtAsSaved.Value.Date = fdtu).
+            Where(Function(t) t.f.FirstUseDt.Value.Date = fdtu).
             OrderByDescending(Function(t) t.t.TransactionDtAsSaved.Value.Date).
             Select(Function(t) Convert.ToInt64(t.t.UniqueNr)).ToList()
         result.AddRange(adj)
@@ -138,9 +139,9 @@ Partial Public Class ModuleController
             For Each dt As DateTime In dates
                 Dim ubenefit As List(Of Long) = GetUniqueBenefitID(dt, incF)
                 ' FirstOrDefault takes the first match in _onlineBenefits order, not in the order
-                ' of ubenefit. With And rather than AndAlso, BenefitId is converted for every
-                ' benefit, even when the dates differ.
-                Dim recentbenefit = _onlineBenefits.Where(Function(b) Date.Parse(b.StartDate) = dt.Date And ubenefit.Contains(Convert.ToInt64(b.BenefitId))).Select(Function(b) b).FirstOrDefault()
+                ' of ubenefit. With And rather than AndAlso, IssuingSiteID (the unique benefit ID)
+                ' is converted for every benefit, even when the dates differ.
+                Dim recentbenefit = _onlineBenefits.Where(Function(b) Date.Parse(b.StartDate) = dt.Date And ubenefit.Contains(Convert.ToInt64(b.IssuingSiteID))).Select(Function(b) b).FirstOrDefault()
 
                 'Get Most Recent benefit for the respective date
                 If Not recentbenefit Is Nothing Then

@@ -145,21 +145,19 @@ Partial Public Class ModuleController
                         dgs.HeadOfHouseholdMiddleInitial = selPan.hohMiddleName.Substring(0, 1)
                     End If
 
-                    ' With "CDP", a period must also match the unique benefit ID, and the highest
-                    ' IssuingSiteID wins. Otherwise the first matching entry in list order is
-                    ' used.
+                    ' With "CDP", a period must also match the unique benefit ID (IssuingSiteID),
+                    ' and the highest IssuingSiteID wins. Otherwise the first matching entry in
+                    ' list order is used. The host sends no issue date, so none is compared.
                     If _emulatorSubDir = "CDP" Then
                         Dim siteIds = GetUniqueBenefitID(curBenefitDate.Date, selPan.incomeFamily)
                         issuedBenefits = (From hc In _onlineBenefits
                                           Where DateValue(hc.StartDate) = curBenefitDate.Date AndAlso
-                                          DateValue(hc.IssueDate) <= curBenefitDate.Date AndAlso
-                                          hc.issaID = siteIds
+                                          siteIds.Contains(Convert.ToInt64(hc.IssuingSiteID))
                                           Order By hc.IssuingSiteID Descending
                                           ).FirstOrDefault
                     Else
                         issuedBenefits = (From hc In _onlineBenefits
-                                          Where DateValue(hc.StartDate) = curBenefitDate.Date AndAlso
-                                          DateValue(hc.IssueDate) <= curBenefitDate.Date
+                                          Where DateValue(hc.StartDate) = curBenefitDate.Date
                                           ).FirstOrDefault
                     End If
 
@@ -263,8 +261,8 @@ Partial Public Class ModuleController
                         If overwrite Then
 
                             Dim bbddsc As New BenefitsDateComparer
-                            ' This sort decides the final order. Index 0 is the entry that gets
-                            ' the transaction ID and is sent as the credit.
+                            ' This sort decides the final order (oldest first). The edited period
+                            ' gets the transaction ID and is sent as the credit.
                             benefitEntity.Sort(bbddsc)
 
                             DisplayStatus("Saving Benefit Data and writing xml...")
@@ -283,7 +281,7 @@ Partial Public Class ModuleController
                                 adjustmentEDIS.IssuingSiteID = "99" & paddedSiteId
                             End If
 
-                            benefitEntity(0).IssuingSiteID = FFID.ToString
+                            balanceCorrectionPopUp.BenefitsOnCard.IssuingSiteID = FFID.ToString
 
                             Dim benefitSuccess As Boolean = True
 
@@ -316,7 +314,7 @@ Partial Public Class ModuleController
                                 End If
                             End If
 
-                            Dim newIssuedInfo As BenefitsData = benefitEntity(0)
+                            Dim newIssuedInfo As BenefitsData = balanceCorrectionPopUp.BenefitsOnCard
                             ' The credit is sent only if some unit parses above zero. If every
                             ' unit is blank or "0", no credit goes to the host.
                             Dim emptyBenefits As Boolean = True
@@ -331,7 +329,7 @@ Partial Public Class ModuleController
                             If emptyBenefits = False And benefitSuccess Then
                                 DisplayStatus("Crediting Benefit Balance")
 
-                                path = AdjustBenefitBalance(houseHoldID, incFamId, cardNumber, selPan.Agency, selPan.Clinic, "001", benefitEntity(0))
+                                path = AdjustBenefitBalance(houseHoldID, incFamId, cardNumber, selPan.Agency, selPan.Clinic, "001", newIssuedInfo)
 
                                 hostErrorMessage = GetHostErrorMessage(path, errMsgBool)
 
@@ -351,10 +349,10 @@ Partial Public Class ModuleController
                             End If
 
 
-                            Dim failureMsg As String = String.Empty
-
+                            ' The receipt is printed only when neither the debit nor the credit
+                            ' failed; otherwise 10113 is shown.
                             If String.IsNullOrWhiteSpace(response) Then
-                                If String.IsNullOrWhiteSpace(failureMsg) Then
+                                If benefitSuccess Then
                                     Dim cardData As cEBTCardBenefits = EDISBenefitsToTALMEBEX(benefitEntity, dgs, cardNumber)
                                     PrintCardBenefitsReceipt(cardData, selPan)
                                 Else

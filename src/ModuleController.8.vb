@@ -406,12 +406,12 @@ Partial Public Class ModuleController : Inherits WorkItemController
 
                 If getCurrentBenefits Then
                     ' This uses the current year and month with day PeriodStartDay at
-                    ' midnight. Only a benefit whose BeginDt equals that exact value is
-                    ' returned, otherwise Nothing. A PeriodStartDay past the month's last day
-                    ' makes the DateTime constructor throw.
+                    ' midnight. Only a benefit whose StartDate is that day is returned,
+                    ' otherwise Nothing. A PeriodStartDay past the month's last day makes the
+                    ' DateTime constructor throw.
                     Dim periodStart As DateTime = New DateTime(Date.Now.Year, Date.Now.Month, PeriodStartDay)
                     Dim cardReadbenefits = (From m In mostRecentBenefits _
-                                    Where m.BeginDt = periodStart _
+                                    Where Date.Parse(m.StartDate) = periodStart _
                                     Select m).FirstOrDefault()
 
                     RaiseEvent GetCardReadBenefits(Me, New Infrastructure.Interface.EventArgs(Of BenefitsData)(cardReadbenefits))

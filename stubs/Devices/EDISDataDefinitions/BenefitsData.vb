@@ -21,9 +21,6 @@ Namespace EDISDataDefinitions
         Public Property AvailableUnits As New List(Of String)
         ''' <summary>The EBT host's unique benefit IDs applied to the period (online cards).</summary>
         Public Property AllUniqueBenefitIDs As New List(Of Long)
-        Public Property BeginDt As Date
-        Public Property BenefitId As String
-        Public Property issaID As Object
 
         ''' <summary>A copy of the period with lists of its own.</summary>
         Public Function Clone() As BenefitsData
