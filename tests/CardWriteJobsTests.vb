@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Xml.Linq
+Imports EBTCardReader.Tests.PopupDriver
 Imports Host
 Imports Microsoft.Practices.CompositeUI.EventBroker
 Imports Shell
@@ -75,18 +76,18 @@ Public Class CardWriteJobsTests
     Public Sub CardBalanceCorrectionWritesTheEditedPeriodAndSavesTheAdjustment()
         Using run As New JobRun()
             Dim texts As List(Of String)
-            Using New PopupDriver(
+            Using New PopupDriver(Work(Of CardBalanceCorrectionPopup)(
                 Sub(popup)
                     Dim grid As DataGridView = Find(Of DataGridView)(popup, "grdCardBenefits")
                     ' Milk (02 015) from 2 to 3, then a new row of 2 whole grains (16 000).
                     EditCell(grid, 0, 2, Sub(editor) editor.Text = "3")
-                    Find(Of Button)(popup, "btnAddRow").PerformClick()
+                    ClickButton(popup, "btnAddRow")
                     Dim newRow As Integer = grid.Rows.Count - 1
                     EditCell(grid, newRow, 0, Sub(editor) PickItem(editor, "16 - Whole grains"))
                     EditCell(grid, newRow, 1, Sub(editor) PickItem(editor, "000 - Whole grain bread, rice or pasta"))
                     EditCell(grid, newRow, 2, Sub(editor) editor.Text = "2")
-                    Find(Of Button)(popup, "btnOverwrite").PerformClick()
-                End Sub)
+                    ClickButton(popup, "btnOverwrite")
+                End Sub))
                 texts = run.Fire("CardBalanceCorrection", EventArgs.Empty, DialogResult.OK)
             End Using
 
@@ -113,12 +114,12 @@ Public Class CardWriteJobsTests
         Using run As New JobRun()
             Dim cardBefore As String = File.ReadAllText(run.DataFile("card.xml"))
             Dim status As String = Nothing
-            Using New PopupDriver(
+            Using New PopupDriver(Work(Of CardBalanceCorrectionPopup)(
                 Sub(popup)
-                    Find(Of Button)(popup, "btnOverwrite").PerformClick()
+                    ClickButton(popup, "btnOverwrite")
                     status = Find(Of Label)(popup, "lblBaseStatus").Text
-                    Find(Of Button)(popup, "btnCancel").PerformClick()
-                End Sub)
+                    ClickButton(popup, "btnCancel")
+                End Sub))
                 run.Fire("CardBalanceCorrection", EventArgs.Empty, DialogResult.OK)
             End Using
 
@@ -180,10 +181,6 @@ Public Class CardWriteJobsTests
         Return DirectCast(run.Host.RootWorkItem.Services.Get(Of IClinicServicesDataModuleService)(True), ClinicServicesDataModuleService).SavedRecords
     End Function
 
-    Private Shared Function Find(Of T As Control)(ByVal form As Control, ByVal name As String) As T
-        Return DirectCast(form.Controls.Find(name, True).Single(), T)
-    End Function
-
     ''' <summary>Edits a grid cell as a user does: enters it, sets its editor, leaves it.</summary>
     Private Shared Sub EditCell(ByVal grid As DataGridView, ByVal row As Integer, ByVal column As Integer, ByVal edit As Action(Of Control))
         grid.CurrentCell = grid.Rows(row).Cells(column)
@@ -201,33 +198,6 @@ Public Class CardWriteJobsTests
     Public Class BenefitsValidator
         Public Sub OnValidateBenefits(ByVal sender As Object, ByVal e As EventArgs(Of cBenefitFamilyDatasetEntity, Decimal, String))
             e.Third = "NotValidated"
-        End Sub
-    End Class
-
-    ''' <summary>
-    ''' Works the modal balance correction popup once it is shown, from a Windows Forms timer that
-    ''' ticks inside the popup's message loop.
-    ''' </summary>
-    Private NotInheritable Class PopupDriver
-        Implements IDisposable
-
-        Private ReadOnly _work As Action(Of Form)
-        Private WithEvents _timer As New Timer With {.Interval = 200}
-
-        Public Sub New(ByVal work As Action(Of Form))
-            _work = work
-            _timer.Start()
-        End Sub
-
-        Private Sub OnTick(ByVal sender As Object, ByVal e As EventArgs) Handles _timer.Tick
-            Dim popup As Form = Application.OpenForms.Cast(Of Form)().SelectMany(Function(f) f.Controls.OfType(Of CardBalanceCorrectionPopup)()).FirstOrDefault()
-            If popup Is Nothing OrElse Not popup.Visible Then Return
-            _timer.Stop()
-            _work(popup)
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _timer.Dispose()
         End Sub
     End Class
 

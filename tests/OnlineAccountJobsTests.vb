@@ -1,9 +1,8 @@
 Imports System.IO
-Imports System.Reflection
+Imports EBTCardReader.Tests.PopupDriver
 Imports Host
 Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
 Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
-Imports TALMEBEX.EBTCardReader
 Imports TALMEBEX.EBTHostController.Interface.Services
 Imports TALMEBEX.Infrastructure.Interface
 Imports TALMEBEX.SystemAdminProxyService
@@ -27,7 +26,7 @@ Public Class OnlineAccountJobsTests
     <Theory>
     <MemberData(NameOf(Modes))>
     Public Sub CardSetupOnlineSetsUpTheSwipedCardForTheFamily(ByVal mode As String, ByVal host As String)
-        Using run As New JobRun(Parameters(mode, host)), swiper As New PANSwiper(StockPAN)
+        Using run As New JobRun(Parameters(mode, host)), popups As New PopupDriver(Swipe(StockPAN))
             ' On CDP the cardholder then keys a PIN on the PIN pad.
             Dim texts As List(Of String) = run.Fire("CardSetupOnline", SetupArgs(run, 100003))
 
@@ -57,7 +56,7 @@ Public Class OnlineAccountJobsTests
     <Theory>
     <MemberData(NameOf(Modes))>
     Public Sub CardReplaceSetupOnlineReplacesTheActiveCardByTheSwipedOne(ByVal mode As String, ByVal host As String)
-        Using run As New JobRun(Parameters(mode, host)), swiper As New PANSwiper(StockPAN)
+        Using run As New JobRun(Parameters(mode, host)), popups As New PopupDriver(Swipe(StockPAN))
             Assert.Empty(run.Fire("CardReplaceSetupOnline", ReplaceArgs(run, 100001)))
 
             Dim incomeFamily As cIncomeFamily = Family(run, 100001)
@@ -95,7 +94,7 @@ Public Class OnlineAccountJobsTests
     <InlineData("AddCardAndCardholder", "<AddCardholderResponse><AddCardholderResult>1403</AddCardholderResult></AddCardholderResponse>", "EBT Host Error: 1403 - Card belongs to another household")>
     <InlineData("CreateEBA", Nothing, "EBT Host Error: Timeout")>
     Public Sub CardSetupOnlineRefusedByTheHostIsTakenBack(ByVal replyName As String, ByVal reply As String, ByVal message As String)
-        Using run As New JobRun(Parameters("TEST", "XEROX")), swiper As New PANSwiper(StockPAN)
+        Using run As New JobRun(Parameters("TEST", "XEROX")), popups As New PopupDriver(Swipe(StockPAN))
             Dim replyFile As String = "c:\MPSCWIC\XEROX\" & replyName & ".xml"
             If reply Is Nothing Then File.Delete(replyFile) Else File.WriteAllText(replyFile, reply)
 
@@ -109,7 +108,7 @@ Public Class OnlineAccountJobsTests
     ''' <summary>A card given to a family can neither replace itself nor be set up for another family.</summary>
     <Fact>
     Public Sub ACardOfAFamilyIsRefusedForAReplacementOrAnotherSetup()
-        Using run As New JobRun(Parameters("TEST", "XEROX")), swiper As New PANSwiper(StockPAN)
+        Using run As New JobRun(Parameters("TEST", "XEROX")), popups As New PopupDriver(Swipe(StockPAN), Swipe(StockPAN), Swipe(StockPAN))
             run.Fire("CardSetupOnline", SetupArgs(run, 100003))
             Dim savedCount As Integer = Saved(run).Count
 
@@ -122,7 +121,7 @@ Public Class OnlineAccountJobsTests
     ''' <summary>On Xerox a card already made hot for good is not sent again: the host only gets the new card.</summary>
     <Fact>
     Public Sub XeroxReplacementOfAPermanentHotCardSendsOnlyTheNewCard()
-        Using run As New JobRun(Parameters("PROD", "XEROX")), swiper As New PANSwiper(StockPAN)
+        Using run As New JobRun(Parameters("PROD", "XEROX")), popups As New PopupDriver(Swipe(StockPAN))
             run.Fire("HotCardOnline", HotCardArgs(Family(run, 100001)))
             Family(run, 100001).PermanantHotCard = True
 
@@ -205,41 +204,5 @@ Public Class OnlineAccountJobsTests
     End Function
 
 #End Region
-
-End Class
-
-''' <summary>
-''' Swipes a card through the PAN popup (SelectPANPopup, shown modally in "ModalWindows") and
-''' presses Search: a Windows Forms timer finds each popup shown and types the card's track 2 into
-''' its PAN box key by key, as a magnetic stripe reader does.
-''' </summary>
-Public Class PANSwiper
-    Implements IDisposable
-
-    Private ReadOnly _pan As String
-    Private ReadOnly _swiped As New List(Of SelectPANPopup)
-    Private WithEvents _timer As New Timer With {.Interval = 100}
-
-    Public Sub New(ByVal pan As String)
-        _pan = pan
-        _timer.Start()
-    End Sub
-
-    Private Sub OnTick(ByVal sender As Object, ByVal e As EventArgs) Handles _timer.Tick
-        ' The workspace enables the popup once its window is shown.
-        Dim popup As SelectPANPopup = Application.OpenForms.Cast(Of Form)().SelectMany(Function(f) f.Controls.OfType(Of SelectPANPopup)()).FirstOrDefault(Function(p) p.Enabled AndAlso Not _swiped.Contains(p))
-        If popup Is Nothing Then Return
-        _swiped.Add(popup)
-        Dim box As Control = popup.Controls.Find("PANTextBox", True).Single()
-        Dim keyPress As MethodInfo = box.GetType().GetMethod("OnKeyPress", BindingFlags.Instance Or BindingFlags.NonPublic)
-        For Each key As Char In ";" & _pan & "=2912101?"
-            keyPress.Invoke(box, {New KeyPressEventArgs(key)})
-        Next
-        DirectCast(popup.Controls.Find("btnSearch", True).Single(), Button).PerformClick()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _timer.Dispose()
-    End Sub
 
 End Class

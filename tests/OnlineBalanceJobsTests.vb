@@ -1,4 +1,5 @@
 Imports System.Reflection
+Imports EBTCardReader.Tests.PopupDriver
 Imports EDISDataDefinitions
 Imports Host
 Imports Shell
@@ -6,7 +7,6 @@ Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
 Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
 Imports TALMEBEX.EBTCardReader
 Imports TALMEBEX.EBTHostController.Interface.Services
-Imports TALMEBEX.Infrastructure.Control
 Imports TALMEBEX.ErrorMessageController.Interface.BusinessEntities
 Imports TALMEBEX.Infrastructure.Interface
 Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
@@ -276,63 +276,16 @@ Public Class OnlineBalanceJobsTests
 
 #Region " Popups "
 
-    ''' <summary>Swipes a card's track 2 through the PAN popup's box (each character sent as WM_CHAR) and clicks Search.</summary>
-    Private Shared Function Swipe(ByVal cardNumber As String) As Tuple(Of Type, Action(Of Control))
-        Return Tuple.Create(Of Type, Action(Of Control))(GetType(SelectPANPopup), Sub(popup)
-            Dim box As OnlineEBTPANEntry = popup.Controls.Find("PANTextBox", True).OfType(Of OnlineEBTPANEntry)().Single()
-            Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.Instance Or BindingFlags.NonPublic)
-            For Each key As Char In ";" & cardNumber & "=2712?"
-                wndProc.Invoke(box, New Object() {Message.Create(box.Handle, &H102, New IntPtr(AscW(key)), IntPtr.Zero)})
-            Next
-            CType(popup.Controls.Find("btnSearch", True).Single(), Button).PerformClick()
-        End Sub)
-    End Function
-
     ''' <summary>Sets the current period's milk (2-15) in the correction popup and clicks Overwrite.</summary>
     Private Shared Function SetMilk(ByVal units As Decimal) As Tuple(Of Type, Action(Of Control))
-        Return Tuple.Create(Of Type, Action(Of Control))(GetType(CardBalanceCorrectionPopup), Sub(popup)
-            Dim grid As DataGridView = CType(popup.Controls.Find("grdCardBenefits", True).Single(), DataGridView)
-            Dim milk As cEBTAdjustmentFood = grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) TryCast(r.DataBoundItem, cEBTAdjustmentFood)).Single(Function(f) f IsNot Nothing AndAlso f.Category = 2 AndAlso f.SubCategory = 15)
-            milk.Quantity = units
-            CType(popup.Controls.Find("btnOverwrite", True).Single(), Button).PerformClick()
-        End Sub)
+        Return Work(Of CardBalanceCorrectionPopup)(
+            Sub(popup)
+                Dim grid As DataGridView = Find(Of DataGridView)(popup, "grdCardBenefits")
+                Dim milk As cEBTAdjustmentFood = grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) TryCast(r.DataBoundItem, cEBTAdjustmentFood)).Single(Function(f) f IsNot Nothing AndAlso f.Category = 2 AndAlso f.SubCategory = 15)
+                milk.Quantity = units
+                ClickButton(popup, "btnOverwrite")
+            End Sub)
     End Function
-
-    Private Shared Function Click(Of T As Control)(ByVal buttonName As String) As Tuple(Of Type, Action(Of Control))
-        Return Tuple.Create(Of Type, Action(Of Control))(GetType(T), Sub(popup) CType(popup.Controls.Find(buttonName, True).Single(), Button).PerformClick())
-    End Function
-
-    ''' <summary>
-    ''' Works the module's popups, which the "ModalWindows" workspace shows modally: a Windows
-    ''' Forms timer (it ticks inside the popup's message loop) finds the next open popup of the
-    ''' next step's type and does that step on it.
-    ''' </summary>
-    Private Class PopupDriver
-        Implements IDisposable
-
-        Private ReadOnly _steps As Queue(Of Tuple(Of Type, Action(Of Control)))
-        Private ReadOnly _done As New List(Of Control)
-        Private WithEvents _timer As New Timer With {.Interval = 100}
-
-        Public Sub New(ByVal ParamArray steps As Tuple(Of Type, Action(Of Control))())
-            _steps = New Queue(Of Tuple(Of Type, Action(Of Control)))(steps)
-            _timer.Start()
-        End Sub
-
-        Private Sub OnTick(ByVal sender As Object, ByVal e As EventArgs) Handles _timer.Tick
-            If _steps.Count = 0 Then Return
-            Dim popup As Control = Application.OpenForms.Cast(Of Form)().SelectMany(Function(f) f.Controls.Cast(Of Control)()).
-                FirstOrDefault(Function(c) c.GetType() Is _steps.Peek().Item1 AndAlso c.Visible AndAlso Not _done.Contains(c))
-            If popup Is Nothing Then Return
-            _done.Add(popup)
-            _steps.Dequeue().Item2.Invoke(popup)
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _timer.Dispose()
-        End Sub
-
-    End Class
 
 #End Region
 

@@ -1,5 +1,5 @@
 Imports System.IO
-Imports System.Reflection
+Imports EBTCardReader.Tests.PopupDriver
 Imports Host
 Imports Shell
 Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
@@ -113,9 +113,15 @@ Public Class OnlineCardJobsTests
     ''' <summary>Fifteen digits leave Search disabled; Close ends the job with no message and nothing saved.</summary>
     <Fact>
     Public Sub CardUnlockOnlineEndsQuietlyWhenTheDialogIsClosed()
-        Using run As New JobRun(), dialog As New PANDialogAnswerer(OnlinePAN.Substring(0, 15))
+        Dim searchEnabled As Boolean
+        Using run As New JobRun(), popups As New PopupDriver(Work(Of SelectPANPopup)(
+            Sub(popup)
+                TypeKeys(Find(Of Control)(popup, "PANTextBox"), OnlinePAN.Substring(0, 15))
+                searchEnabled = Find(Of Button)(popup, "btnSearch").Enabled
+                ClickButton(popup, "btnClose")
+            End Sub))
             Assert.Empty(run.Fire("CardUnlockOnline", EventArgs.Empty))
-            Assert.False(dialog.SearchEnabled)
+            Assert.False(searchEnabled)
             Assert.Empty(run.Published("MagStripePANRead"))
             Assert.Empty(SavedRecords(run))
         End Using
@@ -161,7 +167,7 @@ Public Class OnlineCardJobsTests
 
     ''' <summary>Fires the topic while the Select PAN dialog is answered with the keys given.</summary>
     Private Shared Function FireWithPAN(ByVal run As JobRun, ByVal topic As String, ByVal e As EventArgs, ByVal keys As String) As List(Of String)
-        Using New PANDialogAnswerer(keys)
+        Using New PopupDriver(EnterPAN(keys))
             Return run.Fire(topic, e)
         End Using
     End Function
@@ -179,46 +185,6 @@ Public Class OnlineCardJobsTests
     Private Shared Function HostChanges(ByVal run As JobRun) As List(Of String)
         Return DirectCast(run.Host.RootWorkItem.Services.Get(Of IEBTHostService)(True), EBTHostService).Changes
     End Function
-
-    ''' <summary>
-    ''' Answers the Select PAN dialog, which is modal: a Windows Forms timer finds it, types the
-    ''' keys into its PAN box one WM_CHAR at a time (digits as keyed, or a card's tracks as a
-    ''' mag-stripe reader sends them), then clicks Search when it is enabled, else Close.
-    ''' </summary>
-    Private Class PANDialogAnswerer
-        Implements IDisposable
-
-        Private Const WM_CHAR As Integer = &H102
-        Private ReadOnly _keys As String
-        Private WithEvents _timer As New Timer With {.Interval = 100}
-
-        Public Sub New(ByVal keys As String)
-            _keys = keys
-            _timer.Start()
-        End Sub
-
-        ''' <summary>Whether Search was enabled once the keys were in.</summary>
-        Public Property SearchEnabled As Boolean
-
-        Private Sub OnTick(ByVal sender As Object, ByVal e As EventArgs) Handles _timer.Tick
-            Dim popup As SelectPANPopup = Application.OpenForms.Cast(Of Form)().SelectMany(Function(f) f.Controls.OfType(Of SelectPANPopup)()).FirstOrDefault(Function(p) p.Visible)
-            If popup Is Nothing Then Return
-            _timer.Stop()
-            Dim box As Control = popup.Controls.Find("PANTextBox", True).Single()
-            Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.Instance Or BindingFlags.NonPublic)
-            For Each key As Char In _keys
-                wndProc.Invoke(box, {Message.Create(box.Handle, WM_CHAR, New IntPtr(AscW(key)), IntPtr.Zero)})
-            Next
-            Dim search As Button = DirectCast(popup.Controls.Find("btnSearch", True).Single(), Button)
-            SearchEnabled = search.Enabled
-            If SearchEnabled Then search.PerformClick() Else DirectCast(popup.Controls.Find("btnClose", True).Single(), Button).PerformClick()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _timer.Dispose()
-        End Sub
-
-    End Class
 
 #End Region
 
