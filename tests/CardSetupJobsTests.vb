@@ -24,7 +24,7 @@ Public Class CardSetupJobsTests
         Using run As New JobRun()
             InsertCard(run, "6009000000000003")
             ' Family 100001 as before its first card: three participants, one middle name empty.
-            Dim e = DirectCast(Args(run, "CardSetup", "100001"), EventArgs(Of cIncomeFamily, cFamilyClinic))
+            Dim e = DirectCast(run.Arguments("CardSetup", "100001"), EventArgs(Of cIncomeFamily, cFamilyClinic))
             e.First.ActiveCardNr = Nothing
             e.First.CardNr = Nothing
             Data(run).BenefitFamily.cFamilyMemberList.Single(Function(m) m.FirstName = "Diego").cParticipantList(0).MiddleName = String.Empty
@@ -34,26 +34,26 @@ Public Class CardSetupJobsTests
             Assert.Equal("5678", card.@PIN)
             Assert.Equal({"Ana", "Diego", "Sofia"}, card.<Demographics>.<Participant>.Select(Function(p) p.@FirstName))
             Assert.Equal(6009000000000003D, e.First.ActiveCardNr)
-            Assert.Contains(Saved(run), Function(line) line.StartsWith("Saved EBT card 6009000000000003: SETP transaction"))
+            Assert.Contains(run.SavedRecords(), Function(line) line.StartsWith("Saved EBT card 6009000000000003: SETP transaction"))
         End Using
     End Sub
 
     <Fact>
     Public Sub HotCardMakesTheActiveCardHot()
         Using run As New JobRun()
-            Dim e = DirectCast(Args(run, "HotCard", "100001", "3"), EventArgs(Of Boolean, Integer, DateTimeOffset, cIncomeFamily))
+            Dim e = DirectCast(run.Arguments("HotCard", "100001", "3"), EventArgs(Of Boolean, Integer, DateTimeOffset, cIncomeFamily))
 
             Assert.Empty(run.Fire("HotCard", e))
             Assert.Null(e.Fourth.ActiveCardNr)
             Assert.Equal(6009000000000001D, e.Fourth.HotCardNr)
-            Assert.Contains(Saved(run), Function(line) line.StartsWith("Saved EBT card 6009000000000001: HOTC transaction") AndAlso line.EndsWith("reason 3"))
+            Assert.Contains(run.SavedRecords(), Function(line) line.StartsWith("Saved EBT card 6009000000000001: HOTC transaction") AndAlso line.EndsWith("reason 3"))
         End Using
     End Sub
 
     <Fact>
     Public Sub CardReplaceSetupMovesTheOldCardsBenefitsToTheNewCard()
         Using run As New JobRun()
-            Dim e = DirectCast(Args(run, "CardReplaceSetup", "100001", "3"), EventArgs(Of cIncomeFamily, cFamilyClinic, Integer, Integer))
+            Dim e = DirectCast(run.Arguments("CardReplaceSetup", "100001", "3"), EventArgs(Of cIncomeFamily, cFamilyClinic, Integer, Integer))
             Dim texts As List(Of String) = Fire(run, "CardReplaceSetup", e, "6009000000000003", DialogResult.OK, DialogResult.Yes)
 
             Assert.Equal(Success, texts.Last())
@@ -62,7 +62,7 @@ Public Class CardSetupJobsTests
             Assert.Equal({5, 5}, card.<Benefits>.<Period>.Select(Function(p) p.<Food>.Count()))
             Assert.Equal(6009000000000003D, e.First.ActiveCardNr)
             Assert.Equal(6009000000000001D, e.First.HotCardNr)
-            Dim lines As List(Of String) = Saved(run)
+            Dim lines As List(Of String) = run.SavedRecords()
             Assert.Contains(lines, Function(line) line.StartsWith("Saved EBT card 6009000000000001: HOTC transaction"))
             Assert.Contains(lines, Function(line) line.StartsWith("Saved EBT card 6009000000000003: REPL transaction"))
             ' The two periods moved, one food record each: no period is added for this month.
@@ -73,14 +73,14 @@ Public Class CardSetupJobsTests
     <Fact>
     Public Sub CardReinstateMakesTheHotCardTheFamilysCardAgain()
         Using run As New JobRun()
-            run.Fire("HotCard", Args(run, "HotCard", "100001", "3"))
-            Dim e = DirectCast(Args(run, "CardReinstate", "100001"), EventArgs(Of cIncomeFamily, cFamilyClinic))
+            run.Fire("HotCard", run.Arguments("HotCard", "100001", "3"))
+            Dim e = DirectCast(run.Arguments("CardReinstate", "100001"), EventArgs(Of cIncomeFamily, cFamilyClinic))
 
             Assert.Empty(run.Fire("CardReinstate", e))
             Assert.Equal(6009000000000001D, e.First.ActiveCardNr)
             Assert.Equal(6009000000000001D, e.First.CardNr)
             Assert.Null(e.First.HotCardNr)
-            Assert.Contains(Saved(run), Function(line) line.StartsWith("Saved EBT card 6009000000000001: REIN transaction"))
+            Assert.Contains(run.SavedRecords(), Function(line) line.StartsWith("Saved EBT card 6009000000000001: REIN transaction"))
         End Using
     End Sub
 
@@ -99,7 +99,7 @@ Public Class CardSetupJobsTests
         Using run As New JobRun()
             InsertCard(run, pan)
 
-            Assert.Contains(run.Fire("CardSetup", Args(run, "CardSetup", familyID), DialogResult.OK), Function(text) text.StartsWith(message))
+            Assert.Contains(run.Fire("CardSetup", run.Arguments("CardSetup", familyID), DialogResult.OK), Function(text) text.StartsWith(message))
             Assert.Empty(run.Published("SaveFamilyRequest"))
         End Using
     End Sub
@@ -108,13 +108,13 @@ Public Class CardSetupJobsTests
     Public Sub CardReplaceSetupWithoutTheOldCardLeavesItsBenefitsToTransfer()
         Using run As New JobRun()
             InsertCard(run, "6009000000000003")
-            Dim e = DirectCast(Args(run, "CardReplaceSetup", "100001", "3"), EventArgs(Of cIncomeFamily, cFamilyClinic, Integer, Integer))
+            Dim e = DirectCast(run.Arguments("CardReplaceSetup", "100001", "3"), EventArgs(Of cIncomeFamily, cFamilyClinic, Integer, Integer))
 
             Assert.EndsWith("Transfer any available benefits.", Fire(run, "CardReplaceSetup", e, Nothing, DialogResult.OK, DialogResult.No).Last())
             Assert.Empty(XElement.Load(run.DataFile("card.xml")).<Benefits>)
             Assert.Equal(6009000000000001D, e.First.HotCardNr)
-            Assert.Contains(Saved(run), Function(line) line.StartsWith("Saved EBT card 6009000000000003: REPL transaction"))
-            Assert.DoesNotContain(Saved(run), Function(line) line.Contains("TRAN issuance"))
+            Assert.Contains(run.SavedRecords(), Function(line) line.StartsWith("Saved EBT card 6009000000000003: REPL transaction"))
+            Assert.DoesNotContain(run.SavedRecords(), Function(line) line.Contains("TRAN issuance"))
         End Using
     End Sub
 
@@ -131,7 +131,7 @@ Public Class CardSetupJobsTests
         Using run As New JobRun()
             InsertCard(run, pan)
 
-            Dim texts As List(Of String) = Fire(run, "CardReplaceSetup", Args(run, "CardReplaceSetup", familyID, "3"), Nothing, DialogResult.OK, oldCardAvailable)
+            Dim texts As List(Of String) = Fire(run, "CardReplaceSetup", run.Arguments("CardReplaceSetup", familyID, "3"), Nothing, DialogResult.OK, oldCardAvailable)
             Assert.Contains(texts, Function(text) text.StartsWith(message))
             Assert.Empty(run.Published("SaveFamilyRequest"))
         End Using
@@ -144,7 +144,7 @@ Public Class CardSetupJobsTests
     <InlineData("CardReplaceSetup", "100003 3", "No card is issued, Please use Initial Setup")>
     Public Sub AJobWithoutTheCardItNeedsSaysSo(ByVal topic As String, ByVal arguments As String, ByVal message As String)
         Using run As New JobRun()
-            Assert.Equal(message, run.Fire(topic, Args(run, topic, arguments.Split(" "c)), DialogResult.OK, DialogResult.Yes).Last())
+            Assert.Equal(message, run.Fire(topic, run.Arguments(topic, arguments.Split(" "c)), DialogResult.OK, DialogResult.Yes).Last())
             Assert.Empty(run.Published("SaveFamilyRequest"))
         End Using
     End Sub
@@ -153,17 +153,8 @@ Public Class CardSetupJobsTests
 
 #Region "Helpers"
 
-    ''' <summary>The topic's event arguments as the shell builds them from its command line.</summary>
-    Private Shared Function Args(ByVal run As JobRun, ByVal topic As String, ByVal ParamArray values As String()) As EventArgs
-        Return New TopicArguments(run.Host.RootWorkItem).Build(topic, values)
-    End Function
-
     Private Shared Function Data(ByVal run As JobRun) As ClinicServicesDataModuleService
         Return DirectCast(run.Host.RootWorkItem.Services.Get(Of IClinicServicesDataModuleService)(True), ClinicServicesDataModuleService)
-    End Function
-
-    Private Shared Function Saved(ByVal run As JobRun) As List(Of String)
-        Return Data(run).SavedRecords
     End Function
 
     ''' <summary>Puts a blank card with this PAN in the reader; Nothing leaves the reader empty.</summary>

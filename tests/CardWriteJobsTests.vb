@@ -34,7 +34,7 @@ Public Class CardWriteJobsTests
             Dim card As XElement = XElement.Load(run.DataFile("card.xml"))
             Assert.Equal(pin, card.@PIN)
             Assert.Equal("false", card.@PINLocked)
-            Assert.Contains("Saved EBT card " & PAN & ": " & transType & " transaction of " & Date.Today.ToString("yyyy-MM-dd"), Saved(run))
+            Assert.Contains("Saved EBT card " & PAN & ": " & transType & " transaction of " & Date.Today.ToString("yyyy-MM-dd"), run.SavedRecords())
         End Using
     End Sub
 
@@ -50,7 +50,7 @@ Public Class CardWriteJobsTests
             Dim card As XElement = XElement.Load(run.DataFile("card.xml"))
             Assert.Equal("1234", card.@PIN)
             Assert.Equal("1", card.@PINTries)
-            Assert.Empty(Saved(run))
+            Assert.Empty(run.SavedRecords())
         End Using
     End Sub
 
@@ -64,7 +64,7 @@ Public Class CardWriteJobsTests
             File.Delete(run.DataFile("card.xml"))
 
             Assert.StartsWith("10104 ", run.Fire(topic, EventArgs.Empty, DialogResult.OK).Last())
-            Assert.Empty(Saved(run))
+            Assert.Empty(run.SavedRecords())
         End Using
     End Sub
 
@@ -125,7 +125,7 @@ Public Class CardWriteJobsTests
 
             Assert.Equal("A change in a food is required for the overwrite action.", status)
             Assert.Equal(cardBefore, File.ReadAllText(run.DataFile("card.xml")))
-            Assert.Empty(Saved(run))
+            Assert.Empty(run.SavedRecords())
         End Using
     End Sub
 
@@ -138,7 +138,7 @@ Public Class CardWriteJobsTests
 
             Assert.Equal(2, texts.Count)
             Assert.StartsWith("The family has pending benefits", texts(1))
-            Assert.Empty(Saved(run))
+            Assert.Empty(run.SavedRecords())
         End Using
     End Sub
 
@@ -176,10 +176,6 @@ Public Class CardWriteJobsTests
 #End Region
 
 #Region "Helpers"
-
-    Private Shared Function Saved(ByVal run As JobRun) As List(Of String)
-        Return DirectCast(run.Host.RootWorkItem.Services.Get(Of IClinicServicesDataModuleService)(True), ClinicServicesDataModuleService).SavedRecords
-    End Function
 
     ''' <summary>Edits a grid cell as a user does: enters it, sets its editor, leaves it.</summary>
     Private Shared Sub EditCell(ByVal grid As DataGridView, ByVal row As Integer, ByVal column As Integer, ByVal edit As Action(Of Control))

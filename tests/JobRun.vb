@@ -1,6 +1,8 @@
 Imports System.IO
 Imports System.Xml.Linq
 Imports Host
+Imports TALMEBEX.ClinicServicesDataModule.Interface.Services
+Imports TALMEBEX.EBTHostController.Interface.Services
 Imports Shell
 
 ''' <summary>
@@ -63,6 +65,21 @@ Public Class JobRun
     ''' <summary>The arguments of each event published on that topic.</summary>
     Public Function Published(ByVal topic As String) As List(Of EventArgs)
         Return _host.Published.Where(Function(p) p.Topic = topic).Select(Function(p) p.Args).ToList()
+    End Function
+
+    ''' <summary>The topic's event arguments as the shell builds them from its command line.</summary>
+    Public Function Arguments(ByVal topic As String, ByVal ParamArray values As String()) As EventArgs
+        Return New TopicArguments(_host.RootWorkItem).Build(topic, values)
+    End Function
+
+    ''' <summary>What the clinic data stand-in saved in this run.</summary>
+    Public Function SavedRecords() As List(Of String)
+        Return DirectCast(_host.RootWorkItem.Services.Get(Of IClinicServicesDataModuleService)(True), ClinicServicesDataModuleService).SavedRecords
+    End Function
+
+    ''' <summary>What the EBT host stand-in changed in this run.</summary>
+    Public Function HostChanges() As List(Of String)
+        Return DirectCast(_host.RootWorkItem.Services.Get(Of IEBTHostService)(True), EBTHostService).Changes
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -32,7 +32,7 @@ Public Class OnlineAccountJobsTests
 
             Assert.Equal(If(host = "CDP", {"10105 The card transaction completed successfully."}, New String() {}), texts)
             Assert.Equal(CDec(StockPAN), Family(run, 100003).ActiveCardNr)
-            Assert.Contains(Saved(run), Function(line) line.StartsWith("Saved EBT card " & StockPAN & ": SETP transaction") AndAlso line.EndsWith("sent to " & Tag(host)))
+            Assert.Contains(run.SavedRecords(), Function(line) line.StartsWith("Saved EBT card " & StockPAN & ": SETP transaction") AndAlso line.EndsWith("sent to " & Tag(host)))
             Dim expected As String() = If(mode = "PROD", {"created EBT account for household 100003 (Nguyen, David)", "added card " & StockPAN & " of household 100003 for cardholder Nguyen, David"}, {"1000", "1300"})
             If host = "CDP" Then expected = expected.Concat({"changed the PIN of card " & StockPAN}).ToArray()
             Assert.Equal(expected, Sent(run))
@@ -48,7 +48,7 @@ Public Class OnlineAccountJobsTests
             Dim incomeFamily As cIncomeFamily = Family(run, 100001)
             Assert.Null(incomeFamily.ActiveCardNr)
             Assert.Equal(CDec(ActivePAN), incomeFamily.HotCardNr)
-            Assert.Contains(Saved(run), Function(line) line.StartsWith("Saved EBT card " & ActivePAN & ": HOTC transaction") AndAlso line.EndsWith("reason STOL, sent to " & Tag(host)))
+            Assert.Contains(run.SavedRecords(), Function(line) line.StartsWith("Saved EBT card " & ActivePAN & ": HOTC transaction") AndAlso line.EndsWith("reason STOL, sent to " & Tag(host)))
             Assert.Equal(If(mode = "PROD", {"deactivated card " & ActivePAN & " of household 100001, reason STOL"}, {"1400"}), Sent(run))
         End Using
     End Sub
@@ -62,8 +62,8 @@ Public Class OnlineAccountJobsTests
             Dim incomeFamily As cIncomeFamily = Family(run, 100001)
             Assert.Equal(CDec(StockPAN), incomeFamily.ActiveCardNr)
             Assert.Equal(CDec(ActivePAN), incomeFamily.HotCardNr)
-            Assert.Contains(Saved(run), Function(line) line.StartsWith("Saved EBT card " & ActivePAN & ": HOTC transaction"))
-            Assert.Contains(Saved(run), Function(line) line.StartsWith("Saved EBT card " & StockPAN & ": REPL transaction") AndAlso line.EndsWith("reason DAMG, sent to " & Tag(host)))
+            Assert.Contains(run.SavedRecords(), Function(line) line.StartsWith("Saved EBT card " & ActivePAN & ": HOTC transaction"))
+            Assert.Contains(run.SavedRecords(), Function(line) line.StartsWith("Saved EBT card " & StockPAN & ": REPL transaction") AndAlso line.EndsWith("reason DAMG, sent to " & Tag(host)))
             If mode = "PROD" Then
                 Assert.Contains("replaced card " & ActivePAN & " of household 100001 by card " & StockPAN & ", reason DAMG", Sent(run))
             Else
@@ -100,8 +100,8 @@ Public Class OnlineAccountJobsTests
 
             Assert.StartsWith(message, run.Fire("CardSetupOnline", SetupArgs(run, 100003)).Single())
             Assert.Null(Family(run, 100003).ActiveCardNr)
-            Assert.Contains("Deleted EBT card " & StockPAN & ": SETP transaction of " & Date.Today.ToString("yyyy-MM-dd"), Saved(run))
-            Assert.Equal("Saved EBT card " & StockPAN & ": income family none", Saved(run).Last(Function(line) line.StartsWith("Saved EBT card " & StockPAN & ": income")))
+            Assert.Contains("Deleted EBT card " & StockPAN & ": SETP transaction of " & Date.Today.ToString("yyyy-MM-dd"), run.SavedRecords())
+            Assert.Equal("Saved EBT card " & StockPAN & ": income family none", run.SavedRecords().Last(Function(line) line.StartsWith("Saved EBT card " & StockPAN & ": income")))
         End Using
     End Sub
 
@@ -110,11 +110,11 @@ Public Class OnlineAccountJobsTests
     Public Sub ACardOfAFamilyIsRefusedForAReplacementOrAnotherSetup()
         Using run As New JobRun(Parameters("TEST", "XEROX")), popups As New PopupDriver(Swipe(StockPAN), Swipe(StockPAN), Swipe(StockPAN))
             run.Fire("CardSetupOnline", SetupArgs(run, 100003))
-            Dim savedCount As Integer = Saved(run).Count
+            Dim savedCount As Integer = run.SavedRecords().Count
 
             Assert.Equal({"10121 Card " & StockPAN & " was issued before and cannot be set up again."}, run.Fire("CardReplaceSetupOnline", ReplaceArgs(run, 100003)))
             Assert.Equal({"10115 This card belongs to another family.", "10106 The card could not be updated. "}, run.Fire("CardSetupOnline", SetupArgs(run, 100001)))
-            Assert.Equal(savedCount, Saved(run).Count)
+            Assert.Equal(savedCount, run.SavedRecords().Count)
         End Using
     End Sub
 
@@ -141,7 +141,7 @@ Public Class OnlineAccountJobsTests
 
             Assert.Equal({"EBT Host Error: 1004 - Household account not found"}, run.Fire(topic, e))
             Assert.Equal(CDec("6009000000000006"), Family(run, 100004).ActiveCardNr)
-            Assert.Empty(Saved(run))
+            Assert.Empty(run.SavedRecords())
         End Using
     End Sub
 
@@ -182,10 +182,6 @@ Public Class OnlineAccountJobsTests
     Private Shared Function UpdateEBAArgs(ByVal run As JobRun, ByVal familyID As Long) As EventArgs
         Dim incomeFamilyID As Guid = Family(run, familyID).ID
         Return New EventArgs(Of cBenefitFamily, Guid)(Service(Of IClinicServicesDataModuleService)(run).BenefitFamily, incomeFamilyID)
-    End Function
-
-    Private Shared Function Saved(ByVal run As JobRun) As List(Of String)
-        Return DirectCast(Service(Of IClinicServicesDataModuleService)(run), ClinicServicesDataModuleService).SavedRecords
     End Function
 
     ''' <summary>The host name a record sent to it is tagged with.</summary>

@@ -51,10 +51,10 @@ Public Class OnlineBalanceJobsTests
         Using run As JobRun = Start(mode, host), popups As New PopupDriver(Swipe(PAN), SetMilk(1))
             Assert.Empty(run.Fire("CardBalanceCorrectionOnline", EventArgs.Empty))
 
-            Assert.Matches("^Saved EBT card 6009000000000008: MAN adjustment \d+ of .*, 1 foods, sent to " & host & "$", SavedRecords(run).Last())
+            Assert.Matches("^Saved EBT card 6009000000000008: MAN adjustment \d+ of .*, 1 foods, sent to " & host & "$", run.SavedRecords().Last())
             If mode = "PROD" Then
                 Assert.Equal({"EBT host " & host & ": debited household 100006, month 2026-12-01 to 2026-12-31: 02015 -3, 03001 -1, 05002 -2, 06002 -36, 19001 -8",
-                              "EBT host " & host & ": credited household 100006, month 2026-12-01 to 2026-12-31: 02015 +1, 03001 +1, 05002 +2, 06002 +36, 19001 +8"}, HostChanges(run))
+                              "EBT host " & host & ": credited household 100006, month 2026-12-01 to 2026-12-31: 02015 +1, 03001 +1, 05002 +2, 06002 +36, 19001 +8"}, run.HostChanges())
             Else
                 Assert.Equal({"003", "001"}, SentAdjustments(run).Select(Function(a) a.Element("BenefitActionCode").Value))
             End If
@@ -77,7 +77,7 @@ Public Class OnlineBalanceJobsTests
     <Fact>
     Public Sub PrintJustIssuedBenefitsPrintsTheBenefitsItIsGiven()
         Using run As JobRun = Start("TEST", "XEROX")
-            Assert.Empty(run.Fire("PrintJustIssuedBenefitsOnline", Arguments(run, "PrintJustIssuedBenefitsOnline", PAN, "benefits-online.xml")))
+            Assert.Empty(run.Fire("PrintJustIssuedBenefitsOnline", run.Arguments("PrintJustIssuedBenefitsOnline", PAN, "benefits-online.xml")))
 
             Dim printed As List(Of String) = Receipt(run)
             Assert.Contains(Food("2027-02-01", "PEANUT BUTTER 36 oz"), printed)
@@ -92,7 +92,7 @@ Public Class OnlineBalanceJobsTests
     <InlineData("PROD", "CDP", True)>
     Public Sub ReadBenefitsPublishesTheCurrentPeriodOrAllOfThem(ByVal mode As String, ByVal host As String, ByVal currentOnly As Boolean)
         Using run As JobRun = Start(mode, host)
-            Assert.Empty(run.Fire("ReadBenefits", Arguments(run, "ReadBenefits", "100006", PAN, currentOnly.ToString)))
+            Assert.Empty(run.Fire("ReadBenefits", run.Arguments("ReadBenefits", "100006", PAN, currentOnly.ToString)))
 
             Assert.Equal(True, CType(run.Published("CardReaderTransactionSuccess").Single(), EventArgs(Of Boolean)).Data)
             If currentOnly Then
@@ -106,12 +106,12 @@ Public Class OnlineBalanceJobsTests
     <Theory, MemberData(NameOf(Modes))>
     Public Sub UpdateBenefitsSendsTheIssuedMonthsToTheHost(ByVal mode As String, ByVal host As String)
         Using run As JobRun = Start(mode, host)
-            Assert.Empty(run.Fire("UpdateBenefits", Arguments(run, "UpdateBenefits", "100006", PAN, "benefits-online.xml", "001")))
+            Assert.Empty(run.Fire("UpdateBenefits", run.Arguments("UpdateBenefits", "100006", PAN, "benefits-online.xml", "001")))
 
             Assert.Equal({"S"}, run.Published("OnlineCardTransactionResult").Select(Function(e) CType(e, EventArgs(Of String)).Data))
             If mode = "PROD" Then
                 Assert.Equal({"EBT host " & host & ": credited household 100006, month 2027-02-01 to 2027-02-28: 02015 +4, 03001 +1, 06002 +36, 19001 +11",
-                              "EBT host " & host & ": credited household 100006, month 2027-03-01 to 2027-03-31: 02015 +4, 05002 +2, 19001 +11"}, HostChanges(run))
+                              "EBT host " & host & ": credited household 100006, month 2027-03-01 to 2027-03-31: 02015 +4, 05002 +2, 19001 +11"}, run.HostChanges())
             Else
                 Assert.Equal({"2027-02-01", "2027-03-01"}, SentAdjustments(run).Select(Function(a) a.Element("BenefitStartDate").Value))
             End If
@@ -142,8 +142,8 @@ Public Class OnlineBalanceJobsTests
         Using run As JobRun = Start("PROD", "XEROX"), popups As New PopupDriver(Swipe(PAN), Click(Of CardBalanceCorrectionPopup)("btnCancel"))
             Assert.Empty(run.Fire("CardBalanceCorrectionOnline", EventArgs.Empty))
 
-            Assert.Empty(SavedRecords(run))
-            Assert.Empty(HostChanges(run))
+            Assert.Empty(run.SavedRecords())
+            Assert.Empty(run.HostChanges())
             Assert.Empty(Receipt(run))
         End Using
     End Sub
@@ -153,13 +153,13 @@ Public Class OnlineBalanceJobsTests
     <InlineData("UpdateBenefits", "OnlineCardTransactionResult", "A")>
     Public Sub AHostRefusingTheCardIsShownAndReported(ByVal topic As String, ByVal resultTopic As String, ByVal result As String)
         Using run As JobRun = Start("PROD", "CDP")
-            Dim e As EventArgs = If(topic = "ReadBenefits", Arguments(run, topic, "100006", "6009000000000006", "True"),
-                                    Arguments(run, topic, "100006", "6009000000000006", "benefits-online.xml", "001"))
+            Dim e As EventArgs = If(topic = "ReadBenefits", run.Arguments(topic, "100006", "6009000000000006", "True"),
+                                    run.Arguments(topic, "100006", "6009000000000006", "benefits-online.xml", "001"))
             Assert.Equal({"EBT Host Error: 1401 - Card not found"}, run.Fire(topic, e))
 
             Dim reported As Object = run.Published(resultTopic).Last()
             Assert.Equal(result, CStr(reported.Data))
-            Assert.Empty(HostChanges(run))
+            Assert.Empty(run.HostChanges())
         End Using
     End Sub
 
@@ -173,7 +173,7 @@ Public Class OnlineBalanceJobsTests
             Assert.Equal("EBT Host Error: Timeout", boxes(0))
             Assert.StartsWith("10113 ", boxes(1))
             Assert.Empty(Receipt(run))
-            Assert.DoesNotContain(SavedRecords(run), Function(line) line.Contains("sent to"))
+            Assert.DoesNotContain(run.SavedRecords(), Function(line) line.Contains("sent to"))
         End Using
     End Sub
 
@@ -196,7 +196,7 @@ Public Class OnlineBalanceJobsTests
 
             Dim credit As XElement = SentAdjustments(run).Last()
             Assert.Equal({"001", "2026-12-01"}, {credit.Element("BenefitActionCode").Value, credit.Element("BenefitStartDate").Value})
-            Assert.EndsWith("sent to XEROX", SavedRecords(run).Last())
+            Assert.EndsWith("sent to XEROX", run.SavedRecords().Last())
         End Using
     End Sub
 
@@ -210,7 +210,7 @@ Public Class OnlineBalanceJobsTests
             Assert.Empty(run.Fire("CardBalanceCorrectionOnline", EventArgs.Empty))
             Assert.Empty(run.Fire("CardBenefitInquiryOnine", EventArgs.Empty))
 
-            Assert.StartsWith("EBT host " & host & ": debited household 100006, month 2026-12-01 to 2026-12-31: 02015 -1,", HostChanges(run)(2))
+            Assert.StartsWith("EBT host " & host & ": debited household 100006, month 2026-12-01 to 2026-12-31: 02015 -1,", run.HostChanges()(2))
             Assert.Equal({January, December.Replace("2-15 3", "2-15 2")}, Periods(CType(run.Published("ShowCardBenefits").Single(), EventArgs(Of cEBTCardBenefits, Boolean)).First))
         End Using
     End Sub
@@ -222,11 +222,6 @@ Public Class OnlineBalanceJobsTests
     ''' <summary>A run of the shell with online EBT, in a mode (PROD or the emulator) against a host.</summary>
     Private Shared Function Start(ByVal mode As String, ByVal host As String) As JobRun
         Return New JobRun("System.RunOnlineEBTMode=" & mode, "EBT.EBTDeliveryHost=" & host, "EBT.EBTDeliveryMethod=Online")
-    End Function
-
-    ''' <summary>A topic's arguments as the shell builds them from its command line.</summary>
-    Private Shared Function Arguments(ByVal run As JobRun, ByVal topic As String, ByVal ParamArray values As String()) As EventArgs
-        Return New TopicArguments(run.Host.RootWorkItem).Build(topic, values)
     End Function
 
     ''' <summary>Each period as "yyyy-MM-dd: category-subcategory units, ...".</summary>
@@ -256,14 +251,6 @@ Public Class OnlineBalanceJobsTests
         Dim columns As String() = {"Month", "DisplayCategory", "DisplayQuantity", "UOM", "ParticipantMessage", "Message"}
         Return grid.Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).
             Select(Function(r) String.Join(" ", columns.Select(Function(c) CStr(r.Cells(c).Value)).Where(Function(v) Not String.IsNullOrEmpty(v)))).ToList()
-    End Function
-
-    Private Shared Function HostChanges(ByVal run As JobRun) As List(Of String)
-        Return CType(run.Host.RootWorkItem.Services.Get(Of IEBTHostService)(True), EBTHostService).Changes
-    End Function
-
-    Private Shared Function SavedRecords(ByVal run As JobRun) As List(Of String)
-        Return CType(run.Host.RootWorkItem.Services.Get(Of IClinicServicesDataModuleService)(True), ClinicServicesDataModuleService).SavedRecords
     End Function
 
     ''' <summary>The monthly benefits of each AdjustBenefits message the emulator was sent.</summary>

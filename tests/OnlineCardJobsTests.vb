@@ -31,7 +31,7 @@ Public Class OnlineCardJobsTests
         Using run As New JobRun("System.RunOnlineEBTMode=" & mode, "EBT.EBTDeliveryHost=" & host)
             Assert.Equal({"10105 The card transaction completed successfully."}, FireWithPAN(run, "CardUnlockOnline", EventArgs.Empty, OnlinePAN))
             Assert.Contains("Saved EBT card 6009000000000016: UNLK transaction", SavedRecords(run).Single())
-            Assert.Equal(If(hostChange Is Nothing, New String() {}, {hostChange}), HostChanges(run).ToArray())
+            Assert.Equal(If(hostChange Is Nothing, New String() {}, {hostChange}), run.HostChanges().ToArray())
         End Using
     End Sub
 
@@ -42,7 +42,7 @@ Public Class OnlineCardJobsTests
         Using run As New JobRun("System.RunOnlineEBTMode=" & mode, "EBT.EBTDeliveryHost=CDP")
             Assert.Equal({"10105 The card transaction completed successfully."}, FireWithPAN(run, "CardChangePINOnline", EventArgs.Empty, OnlinePAN))
             Assert.Contains("Saved EBT card 6009000000000016: CPIN transaction", SavedRecords(run).Single())
-            Assert.Equal(pinChanges, HostChanges(run).Where(Function(c) c = "EBT host CDP: changed the PIN of card 6009000000000016").Count())
+            Assert.Equal(pinChanges, run.HostChanges().Where(Function(c) c = "EBT host CDP: changed the PIN of card 6009000000000016").Count())
         End Using
     End Sub
 
@@ -54,7 +54,7 @@ Public Class OnlineCardJobsTests
             Dim e = DirectCast(New TopicArguments(run.Host.RootWorkItem).Build("ResendBenefits", {"100005"}), EventArgs(Of Guid, Long))
             run.Fire("ResendBenefits", e)
             Assert.Equal(count, e.Second)
-            Assert.Equal(CInt(If(mode = "PROD", count, 0)), HostChanges(run).Count)
+            Assert.Equal(CInt(If(mode = "PROD", count, 0)), run.HostChanges().Count)
         End Using
     End Sub
 
@@ -145,7 +145,7 @@ Public Class OnlineCardJobsTests
             File.WriteAllText(run.DataFile("pinpad.xml"), "<PinPad Device="""" KeyedPIN=""1234"" Ksn=""FFFF9876543210E00001"" />")
             Assert.Equal({"10140 The PIN could not be changed. "}, FireWithPAN(run, "CardChangePINOnline", EventArgs.Empty, OnlinePAN))
             Assert.Empty(SavedRecords(run))
-            Assert.Empty(HostChanges(run))
+            Assert.Empty(run.HostChanges())
         End Using
     End Sub
 
@@ -179,11 +179,7 @@ Public Class OnlineCardJobsTests
     End Function
 
     Private Shared Function SavedRecords(ByVal run As JobRun) As List(Of String)
-        Return DirectCast(run.Host.RootWorkItem.Services.Get(Of IClinicServicesDataModuleService)(True), ClinicServicesDataModuleService).SavedRecords.Where(Function(r) r.StartsWith("Saved EBT card")).ToList()
-    End Function
-
-    Private Shared Function HostChanges(ByVal run As JobRun) As List(Of String)
-        Return DirectCast(run.Host.RootWorkItem.Services.Get(Of IEBTHostService)(True), EBTHostService).Changes
+        Return run.SavedRecords().Where(Function(r) r.StartsWith("Saved EBT card")).ToList()
     End Function
 
 #End Region
