@@ -41,7 +41,7 @@ Partial Public Class ModuleController
             End If
         End If
 
-        If Not VGHardcardThisMonth Then
+        If Not VGHardcardThisMonth AndAlso VGHardcard IsNot Nothing Then
             Dim allAdjustmentFoodList As List(Of cEBTAdjustmentFood) = (From VCon In CurrentIncomeFamily.cEBTCardList Where VCon.IsAHotCard OrElse VCon.IsAnActiveCard From adjust In VCon.cEBTAdjustmentTransactionList From food In adjust.cEBTAdjustmentFoodList Where food.IssueDt = VGHardcard.IssueDt Select food).ToList
             ' Sums quantities per PCon_ID, so returned quantities offset issued ones. For example,
             ' 2 and -2 net to 0 and drop out.

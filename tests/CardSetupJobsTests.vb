@@ -71,6 +71,21 @@ Public Class CardSetupJobsTests
     End Sub
 
     <Fact>
+    Public Sub CardReplaceSetupOfAFamilyWithAdjustmentsButNoIssuance()
+        Using run As New JobRun()
+            Dim e = DirectCast(run.Arguments("CardReplaceSetup", "100001", "3"), EventArgs(Of cIncomeFamily, cFamilyClinic, Integer, Integer))
+            Dim oldCard As cEBTCard = e.First.CurrentActiveCard
+            oldCard.cEBTIssuanceList.Clear()
+            Dim adjustment As New cEBTAdjustmentTransaction With {.ID = Guid.NewGuid(), .EBTC_ID = oldCard.ID, .UniqueNr = 7, .ManAdjReasonCd = "DAMG", .TransTypeCd = "MAN", .TransactionDt = DateTimeOffset.Now, .TransactionDtAsSaved = DateTimeOffset.Now}
+            adjustment.cEBTAdjustmentFoodList.Add(New cEBTAdjustmentFood With {.Quantity = 2D, .PCon_ID = New Guid("cc002015-0000-0000-0000-000000000000"), .IssueDt = DateTimeOffset.Now, .FirstUseDt = DateTimeOffset.Now, .LastUseDt = DateTimeOffset.Now})
+            oldCard.cEBTAdjustmentTransactionList.Add(adjustment)
+
+            Assert.Equal(Success, Fire(run, "CardReplaceSetup", e, "6009000000000003", DialogResult.OK, DialogResult.Yes).Last())
+            Assert.Contains(run.SavedRecords(), Function(line) line.StartsWith("Saved EBT card 6009000000000003: TRAN issuance"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CardReinstateMakesTheHotCardTheFamilysCardAgain()
         Using run As New JobRun()
             run.Fire("HotCard", run.Arguments("HotCard", "100001", "3"))
