@@ -30,10 +30,6 @@ Namespace Microsoft.Practices.CompositeUI.Collections
             Return service
         End Function
 
-        Public Sub Remove(Of TService)()
-            _services.Remove(GetType(TService))
-        End Sub
-
         Public Function [Get](Of TService)() As TService
             Return CType([Get](GetType(TService), False), TService)
         End Function
@@ -71,12 +67,6 @@ Namespace Microsoft.Practices.CompositeUI.Collections
         Public Sub New(ByVal owner As WorkItem)
             _owner = owner
         End Sub
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
 
         Public ReadOnly Property Values() As List(Of TItem)
             Get

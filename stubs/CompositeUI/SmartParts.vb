@@ -1,5 +1,4 @@
 ' Stand-in for the Composite UI Application Block: smart parts and workspaces.
-Imports System.Drawing
 Imports System.Windows.Forms
 Imports Microsoft.Practices.CompositeUI.SmartParts
 
@@ -19,14 +18,12 @@ End Namespace
 
 Namespace Microsoft.Practices.CompositeUI.WinForms
 
-    ''' <summary>How a window workspace shows a smart part: title, modality and size.</summary>
+    ''' <summary>How a window workspace shows a smart part: title and modality.</summary>
     Public Class WindowSmartPartInfo
         Implements ISmartPartInfo
 
         Public Property Title() As String Implements ISmartPartInfo.Title
         Public Property Modal() As Boolean
-        Public Property Width() As Integer
-        Public Property Height() As Integer
     End Class
 
     ''' <summary>
@@ -49,7 +46,7 @@ Namespace Microsoft.Practices.CompositeUI.WinForms
                 AddHandler partForm.FormClosed, Sub(s, e) window.Close()
             End If
             AddHandler part.Disposed, Sub(s, e) If Not window.IsDisposed Then window.Close()
-            window.ClientSize = If(info IsNot Nothing AndAlso info.Width > 0, New Size(info.Width, info.Height), part.Size)
+            window.ClientSize = part.Size
             part.Dock = DockStyle.Fill
             window.Controls.Add(part)
             part.Visible = True

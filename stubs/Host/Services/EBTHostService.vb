@@ -36,15 +36,11 @@ Namespace Host
         Private _securityToken As String
         Private _changes As New List(Of String)
 
+        ''' <summary>Reads the host's accounts from ebthost.xml in the data folder.</summary>
         Public Sub New()
-            Me.New("ebthost.xml")
-        End Sub
-
-        ''' <summary>Reads the host's accounts from a data file (a name in the data folder, or a full path).</summary>
-        Public Sub New(ByVal dataFile As String)
-            _signOn = HostData.Load(Of EBTHostSignOn)(dataFile, "SignOn").FirstOrDefault()
-            _households = HostData.Load(Of EBTHostHousehold)(dataFile, "Household")
-            _unsentMessages = HostData.Load(Of EBTHostUnsentMessage)(dataFile, "UnsentMessage")
+            _signOn = HostData.Load(Of EBTHostSignOn)("ebthost.xml", "SignOn").FirstOrDefault()
+            _households = HostData.Load(Of EBTHostHousehold)("ebthost.xml", "Household")
+            _unsentMessages = HostData.Load(Of EBTHostUnsentMessage)("ebthost.xml", "UnsentMessage")
         End Sub
 
         ''' <summary>One line for each change the host applied, in order.</summary>
