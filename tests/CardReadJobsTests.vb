@@ -209,10 +209,10 @@ Public Class CardReadJobsTests
                </Period>
     End Function
 
-    ''' <summary>Where cups-pdf writes the PDFs of the default printer.</summary>
+    ''' <summary>Where cups-pdf writes the PDFs of the default printer (made here: cups-pdf makes it with its first PDF).</summary>
     Private Shared ReadOnly Property ReceiptFolder As String
         Get
-            Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
+            Return Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")).FullName
         End Get
     End Property
 
