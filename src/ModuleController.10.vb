@@ -222,8 +222,8 @@ Partial Public Class ModuleController
                                                                 Next
                                                             End If
                                                         Next
-                                                        CreateEBTIssuanceRecord(issueDtTm, newBenefits, EBTCardItem)
                                                         PrintSmartCardBenefits("", newBenefits, Nothing)
+                                                        CreateEBTIssuanceRecord(issueDtTm, newBenefits, EBTCardItem)
                                                     End If
 
                                                     ' With benefits carried onto the new card there is

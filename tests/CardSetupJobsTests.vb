@@ -54,6 +54,10 @@ Public Class CardSetupJobsTests
     Public Sub CardReplaceSetupMovesTheOldCardsBenefitsToTheNewCard()
         Using run As New JobRun()
             Dim e = DirectCast(run.Arguments("CardReplaceSetup", "100001", "3"), EventArgs(Of cIncomeFamily, cFamilyClinic, Integer, Integer))
+            ' The old card's first period has its milk used up.
+            Dim oldCard As XElement = XElement.Load(run.DataFile("card.xml"))
+            oldCard.<Benefits>.<Period>.First().<Food>.First().@Units = "0"
+            oldCard.Save(run.DataFile("card.xml"))
             Dim texts As List(Of String) = Fire(run, "CardReplaceSetup", e, "6009000000000003", DialogResult.OK, DialogResult.Yes)
 
             Assert.Equal(Success, texts.Last())
@@ -67,6 +71,8 @@ Public Class CardSetupJobsTests
             Assert.Contains(lines, Function(line) line.StartsWith("Saved EBT card 6009000000000003: REPL transaction"))
             ' The two periods moved, one food record each: no period is added for this month.
             Assert.Contains(lines, Function(line) line.StartsWith("Saved EBT card 6009000000000003: TRAN issuance") AndAlso line.EndsWith(", 10 foods"))
+            ' The receipt lists only the foods with units left: not the used-up milk.
+            Assert.DoesNotContain(OnlineBalanceJobsTests.Receipt(run), Function(line) line.Contains("LACT FREE MILK -"))
         End Using
     End Sub
 

@@ -245,7 +245,7 @@ Public Class OnlineBalanceJobsTests
     ''' The lines of the receipt the module printed last (its print grid: food lines, then the
     ''' certification and family messages); none when it has printed nothing.
     ''' </summary>
-    Private Shared Function Receipt(ByVal run As JobRun) As List(Of String)
+    Friend Shared Function Receipt(ByVal run As JobRun) As List(Of String)
         Dim controller As ModuleController = run.Host.RootWorkItem.WorkItems.Values.OfType(Of ControlledWorkItem(Of ModuleController))().Single().Controller
         Dim grid As DataGridView = CType(GetType(ModuleController).GetField("_grdData", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(controller), DataGridView)
         Dim columns As String() = {"Month", "DisplayCategory", "DisplayQuantity", "UOM", "ParticipantMessage", "Message"}
