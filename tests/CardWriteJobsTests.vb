@@ -106,6 +106,20 @@ Public Class CardWriteJobsTests
             Assert.Equal({milk.ID.ToString() & " " & milk.cProdContainerReadOnlyList(0).ID.ToString() & " 1",
                           grains.ID.ToString() & " " & grains.cProdContainerReadOnlyList(0).ID.ToString() & " 2"},
                          adjustment.cEBTAdjustmentFoodList.Select(Function(f) f.Prod_ID.ToString() & " " & f.PCon_ID.ToString() & " " & f.Quantity.Value.ToString("0.##")))
+
+            ' Every food of the period removed: the period is written with no units (the module's placeholder food 1).
+            Using New PopupDriver(Work(Of CardBalanceCorrectionPopup)(
+                Sub(popup)
+                    Do While Find(Of Button)(popup, "btnRemoveRow").Enabled
+                        ClickButton(popup, "btnRemoveRow")
+                    Loop
+                    ClickButton(popup, "btnOverwrite")
+                End Sub))
+                texts = run.Fire("CardBalanceCorrection", EventArgs.Empty, DialogResult.OK)
+            End Using
+            Assert.StartsWith("10105 ", texts.Last())
+            december = XElement.Load(run.DataFile("card.xml")).<Benefits>.<Period>.Single(Function(p) p.@StartDate = "2026-12-01")
+            Assert.Equal({"00001=0"}, december.<Food>.Select(Function(f) f.@ItemCode & "=" & f.@Units))
         End Using
     End Sub
 

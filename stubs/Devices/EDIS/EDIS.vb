@@ -213,7 +213,7 @@ Namespace EDIS
                                              IssueDate=<%= b.IssueDate %> IssueTime=<%= b.IssueTime %>
                                              IssuingSiteID=<%= b.IssuingSiteID %>>
                                              <%= From i In Enumerable.Range(0, b.ItemCode.Count)
-                                                 Select <Food ItemCode=<%= b.ItemCode(i) %> Units=<%= b.AvailableUnits(i) %>/> %>
+                                                 Select <Food ItemCode=<%= CardItemCode(b.ItemCode(i)) %> Units=<%= b.AvailableUnits(i) %>/> %>
                                          </Period> %>
                           </Benefits>)
             Return SaveCard(card, benefits.Count & " benefit period(s) written")
@@ -356,7 +356,7 @@ Namespace EDIS
                     .IssueTime = period.@IssueTime,
                     .IssuingSiteID = period.@IssuingSiteID}
                 For Each food As XElement In period.<Food>
-                    benefit.ItemCode.Add(If(food.@ItemCode, String.Empty))
+                    benefit.ItemCode.Add(CardItemCode(If(food.@ItemCode, String.Empty)))
                     benefit.AvailableUnits.Add(If(food.@Units, String.Empty))
                 Next
                 CheckFoodStructure(benefit)
@@ -367,17 +367,22 @@ Namespace EDIS
 
         ''' <summary>
         ''' Throws FoodStructureException when a period does not fit a card's food structure: as
-        ''' many units as item codes, each code blank or a 2-digit category and 3-digit subcategory.
+        ''' many units as item codes, each code blank or a number of up to 5 digits.
         ''' </summary>
         Private Shared Sub CheckFoodStructure(ByVal benefit As BenefitsData)
             If benefit.ItemCode.Count <> benefit.AvailableUnits.Count Then
                 Throw New FoodStructureException("The benefits from " & benefit.StartDate & " hold " & benefit.ItemCode.Count & " item codes but " & benefit.AvailableUnits.Count & " units")
             End If
-            Dim badCode As String = benefit.ItemCode.FirstOrDefault(Function(code) Not String.IsNullOrWhiteSpace(code) AndAlso code.Length <> 5)
+            Dim badCode As String = benefit.ItemCode.FirstOrDefault(Function(code) Not String.IsNullOrWhiteSpace(code) AndAlso (code.Length > 5 OrElse Not code.All(AddressOf Char.IsDigit)))
             If badCode IsNot Nothing Then
-                Throw New FoodStructureException("Item code " & badCode & " of the benefits from " & benefit.StartDate & " is not a 2-digit category and 3-digit subcategory")
+                Throw New FoodStructureException("Item code " & badCode & " of the benefits from " & benefit.StartDate & " is not a number of up to 5 digits (2-digit category, 3-digit subcategory)")
             End If
         End Sub
+
+        ''' <summary>An item code as the card holds it, a 5-digit number: 1 becomes 00001; blank stays blank.</summary>
+        Private Shared Function CardItemCode(ByVal code As String) As String
+            Return If(String.IsNullOrWhiteSpace(code), code, code.PadLeft(5, "0"c))
+        End Function
 
         ''' <summary>"unit category subcategory" of an item code by the reader's food names, else the code.</summary>
         Private Function FoodName(ByVal itemCode As String) As String

@@ -4,7 +4,7 @@ Namespace EDISDataDefinitions
 
     ''' <summary>
     ''' Raised when a benefit period does not fit the food structure of a card: its item codes and
-    ''' units differ in number, or an item code is not a 2-digit category and 3-digit subcategory.
+    ''' units differ in number, or an item code is not a number of up to 5 digits.
     ''' </summary>
     Public Class FoodStructureException
         Inherits Exception
