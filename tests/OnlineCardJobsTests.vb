@@ -66,7 +66,7 @@ Public Class OnlineCardJobsTests
         End Using
     End Sub
 
-    ''' <summary>The host reports family 100001's active card lost two days ago; the card is made hot.</summary>
+    ''' <summary>The host reports family 100001's active card lost two days ago; the card is made hot, and the family screen saves it.</summary>
     <Theory>
     <InlineData("TEST", "XEROX")>
     <InlineData("PROD", "XEROX")>
@@ -79,7 +79,8 @@ Public Class OnlineCardJobsTests
             Dim incomeFamily As cIncomeFamily = FireForFamily(run, "GetCardHoldersAndCards", "100001")
             Assert.Equal(6009000000000001D, incomeFamily.HotCardNr)
             Assert.Null(incomeFamily.ActiveCardNr)
-            Assert.Equal("HOTC", incomeFamily.cEBTCardList.Single().cEBTCardTransactionList.Last().EBTTransactionTypeCd)
+            Assert.Equal("HOTC", incomeFamily.cEBTCardList.Single().MostRecentCardTransaction.EBTTransactionTypeCd)
+            Assert.Contains("Saved EBT card 6009000000000001: HOTC transaction", SavedRecords(run).Single())
         End Using
     End Sub
 

@@ -87,9 +87,19 @@ Namespace Shell
             Return _rootWorkItem
         End Function
 
-        ''' <summary>Fires a topic to every work item, as the shell's other modules do.</summary>
+        ''' <summary>
+        ''' Fires a topic to every work item, as the shell's other modules do. The family screen
+        ''' that fires GetCardHoldersAndCards saves the open family after it, with any card the
+        ''' module made hot.
+        ''' </summary>
         Public Sub Fire(ByVal topic As String, ByVal e As EventArgs)
             _rootWorkItem.EventTopics(topic).Fire(Me, e, Nothing, PublicationScope.Global)
+            If topic = "GetCardHoldersAndCards" Then SaveFamily()
+        End Sub
+
+        ''' <summary>Saves the family open in the clinic data module, as the family screen's save does.</summary>
+        Private Sub SaveFamily()
+            _rootWorkItem.Services.Get(Of IClinicServicesDataModuleService)(True).SaveBenefitFamily()
         End Sub
 
         ''' <summary>The services of the shell's other modules, each registered as its interface.</summary>
@@ -151,9 +161,7 @@ Namespace Shell
                 _host._published.Add(New PublishedEvent(_topic, e))
                 Console.WriteLine("Published " & _topic & Describe(e))
                 ' The family module saves the loaded family when the module asks it to.
-                If _topic = "SaveFamilyRequest" Then
-                    _host._rootWorkItem.Services.Get(Of IClinicServicesDataModuleService)(True).SaveBenefitFamily()
-                End If
+                If _topic = "SaveFamilyRequest" Then _host.SaveFamily()
             End Sub
         End Class
 
