@@ -189,14 +189,17 @@ Namespace Shell
             Return String.Join(", ", parts)
         End Function
 
-        ''' <summary>A value as text: lists item by item, objects with their properties two levels deep.</summary>
+        ''' <summary>
+        ''' A value as text: lists item by item, objects with their properties three levels deep (a
+        ''' list's items at the list's level), so a benefit period shows its foods.
+        ''' </summary>
         Private Shared Function DescribeValue(ByVal value As Object, ByVal depth As Integer) As String
             If value Is Nothing Then Return "Nothing"
             If TypeOf value Is String OrElse value.GetType().IsValueType Then Return value.ToString()
             If TypeOf value Is IEnumerable Then
-                Return "[" & String.Join(", ", DirectCast(value, IEnumerable).Cast(Of Object)().Select(Function(item) DescribeValue(item, depth + 1))) & "]"
+                Return "[" & String.Join(", ", DirectCast(value, IEnumerable).Cast(Of Object)().Select(Function(item) DescribeValue(item, depth))) & "]"
             End If
-            If depth > 1 Then Return value.GetType().Name
+            If depth > 2 Then Return value.GetType().Name
             Return value.GetType().Name & " {" & DescribeProperties(value, depth + 1) & "}"
         End Function
 #End Region
