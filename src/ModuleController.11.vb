@@ -402,11 +402,11 @@ Partial Public Class ModuleController
                     MessageBox.Show(_error.PublicErrorCd.ToString & " " & _error.PublicErrorDc, "Benefit Inquiry", MessageBoxButtons.OK, MessageBoxIcon.Error)  ' Cannot read Card state from card.
                 End If
             Catch ex As Exception
-                ' Here the exception text and ErrorMessage are joined into the single argument
-                ' {0}.
+                ' The exception text fills {0} of message 10120 and ErrorMessage fills {1}.
                 Dim _error As cErrorMessage = WorkItem.Services.Get(Of IErrorMessageService)(True).GetErrorMessage(10120)
                 Dim strError As New List(Of String)
-                strError.Add(ex.Message & " " & ErrorMessage)
+                strError.Add(ex.Message)
+                strError.Add(ErrorMessage)
                 _error.PublicErrorDc = String.Format(_error.PublicErrorDc, strError.ToArray())
                 MessageBox.Show(_error.PublicErrorCd.ToString & " " & _error.PublicErrorDc, "EBT Card Reader Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally

@@ -135,9 +135,9 @@ Partial Public Class ModuleController
             Catch ex As Exception
                 Dim err As cErrorMessage = Me.WorkItem.Services.Get(Of TALMEBEX.ErrorMessageController.Interface.Services.IErrorMessageService)(True).GetErrorMessage(10120)
                 Dim args As New List(Of String)
-                ' Message 10120 is formatted here with a single argument that joins the
-                ' exception text and ErrorMessage.
-                args.Add(ex.Message & " " & ErrorMessage)
+                ' Message 10120 takes the exception text as {0} and ErrorMessage as {1}.
+                args.Add(ex.Message)
+                args.Add(ErrorMessage)
                 err.PublicErrorDc = String.Format(err.PublicErrorDc, args.ToArray)
                 MessageBox.Show(err.PublicErrorCd.ToString & " " & err.PublicErrorDc, "EBT Card Reader Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Exit Sub

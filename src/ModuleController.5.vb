@@ -119,7 +119,8 @@ Partial Public Class ModuleController
             Catch ex As Exception
                 Dim errMsg As cErrorMessage = WorkItem.Services.Get(Of IErrorMessageService)(True).GetErrorMessage(10120)
                 Dim strMsg As New List(Of String)
-                strMsg.Add($"{ex.Message} {ErrorMessage}")
+                strMsg.Add(ex.Message)
+                strMsg.Add(ErrorMessage)
                 errMsg.PublicErrorDc = String.Format(errMsg.PublicErrorDc, strMsg.ToArray)
                 MessageBox.Show($"{errMsg.PublicErrorCd.ToString} {errMsg.PublicErrorDc} {_edisService.ErrorMessage}", "EBT Card Reader Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally

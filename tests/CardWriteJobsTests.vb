@@ -187,6 +187,20 @@ Public Class CardWriteJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub WriteBenefitsToCardShowsAnUnexpectedErrorAndReportsFailure()
+        Using run As New JobRun()
+            Dim e = DirectCast(run.Arguments("WriteBenefitsToCard", "100001", PAN, "benefits.xml"), EventArgs(Of String, List(Of Boolean), List(Of EDISDataDefinitions.BenefitsData), cIncomeFamily, cFamilyClinic))
+            ' One food without its units: the card reader refuses the benefits.
+            e.Third(0).AvailableUnits.RemoveAt(4)
+
+            Dim texts As List(Of String) = run.Fire("WriteBenefitsToCard", e, DialogResult.OK)
+
+            Assert.StartsWith("10120 An unexpected error occurred: The benefits from 2027-02-01 hold 5 item codes but 4 units", texts.Last())
+            Assert.False(DirectCast(run.Published("CardReaderTransactionSuccess").Single(), EventArgs(Of Boolean)).Data)
+        End Using
+    End Sub
+
 #End Region
 
 #Region "Helpers"
