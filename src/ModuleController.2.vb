@@ -76,8 +76,8 @@ Partial Public Class ModuleController
 		Dim sysCharVal As cSystemParameter = Me._sysParamService.GetSystemParameter("System.RunOnlineEBTMode")
 
 		' Emulator mode is the default. Only a RunOnlineEBTMode value of exactly "PROD" keeps
-		' the online path, and a blank or whitespace value counts as not "PROD".
-		If (Not String.IsNullOrWhiteSpace(sysCharVal.CharacterValue)) Then
+		' the online path; a missing parameter or a blank or whitespace value counts as not "PROD".
+		If (Not String.IsNullOrWhiteSpace(sysCharVal?.CharacterValue)) Then
 			If (sysCharVal.CharacterValue <> "PROD") Then
 				Me._useEmulator = True
 			End If
@@ -85,11 +85,11 @@ Partial Public Class ModuleController
 			Me._useEmulator = True
 		End If
 
-		' These defaults stay in force when the matching parameter is not found: 3 retries and
-		' an empty web service address.
+		' These defaults stay in force when the matching parameter is not found: 3 retries, an
+		' empty web service address and no delivery host.
 		Me._retryCount = 3
 		Me._urlParam = String.Empty
-		Me._emulatorSubDir = Me._sysParamService.GetSystemParameter("EBT.EBTDeliveryHost").CharacterValue.Trim.ToUpper
+		Me._emulatorSubDir = String.Empty
 
 		If Me._sysParamService.GetSystemParameter("EBT.EBTMessageTimeoutRetries") IsNot Nothing Then
 			Me._retryCount = Me._sysParamService.GetSystemParameter("EBT.EBTMessageTimeoutRetries").IntegerValue.Value
@@ -105,8 +105,8 @@ Partial Public Class ModuleController
 
 		Me._canChangePIN = False
 		' PIN change is allowed only when the parameter is exactly "Yes". Any other value,
-		' such as "No" or "yes", leaves it False.
-		If (Me._sysParamService.GetSystemParameter("System.EBT.Online.StateUsesChangePIN").CharacterValue = "Yes") Then
+		' such as "No" or "yes", or no parameter at all, leaves it False.
+		If (Me._sysParamService.GetSystemParameter("System.EBT.Online.StateUsesChangePIN")?.CharacterValue = "Yes") Then
 			Me._canChangePIN = True
 		End If
 

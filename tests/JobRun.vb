@@ -17,7 +17,7 @@ Public Class JobRun
     Private ReadOnly _host As New ShellHost()
     Private ReadOnly _previousDirectory As String = Environment.CurrentDirectory
 
-    ''' <summary>Starts the shell; each parameter is "Name=CharacterValue".</summary>
+    ''' <summary>Starts the shell; each parameter is "Name=CharacterValue", or "Name" alone to leave it out.</summary>
     Public Sub New(ByVal ParamArray parameters As String())
         _folder = Path.Combine(Path.GetTempPath(), "ebt-" & Guid.NewGuid().ToString("N"))
         Dim source As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data")
@@ -29,6 +29,10 @@ Public Class JobRun
         If parameters.Length > 0 Then
             Dim doc As XElement = XElement.Load(DataFile("parameters.xml"))
             For Each setting As String In parameters
+                If Not setting.Contains("="c) Then
+                    doc.Elements("parameter").Single(Function(p) p.@Name = setting).Remove()
+                    Continue For
+                End If
                 Dim name As String = setting.Substring(0, setting.IndexOf("="c))
                 doc.Elements("parameter").Single(Function(p) p.@Name = name).SetAttributeValue("CharacterValue", setting.Substring(name.Length + 1))
             Next

@@ -25,6 +25,17 @@ Public Class ModuleStartTests
         Assert.IsType(Of EBTMessageLogDatasetEntity)(translator.Translate(Of EBTMessageLogDatasetEntity)(New cEBTMessageLogDatasetEntity()))
     End Sub
 
+    ''' <summary>A system parameter that is not set leaves its default, and the module starts.</summary>
+    <Theory>
+    <InlineData("System.RunOnlineEBTMode")>
+    <InlineData("EBT.EBTDeliveryHost")>
+    <InlineData("System.EBT.Online.StateUsesChangePIN")>
+    Public Sub TheModuleStartsWithoutAnOptionalParameter(ByVal parameter As String)
+        Using run As New JobRun(parameter)
+            Assert.StartsWith("10102 ", run.Fire("CardTerminalCheck", EventArgs.Empty).Last())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub CancellingTheReaderPromptDoesNothing()
         Using run As New JobRun()
