@@ -96,6 +96,7 @@ Partial Public Class ModuleController
                             errorInfo.PublicErrorDc += ErrorMessage
                             MessageBox.Show(errorInfo.PublicErrorCd.ToString + " " + errorInfo.PublicErrorDc, "Read Card Number", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         End If
+                        RaiseEvent CardReaderTransactionSuccess(Me, New TALMEBEX.Infrastructure.Interface.EventArgs(Of Boolean)(False))
                     End If
                 Else
                     Dim errorInfo As cErrorMessage = errorMessageService.GetErrorMessage(10106)

@@ -135,6 +135,7 @@ Public Class CardReadJobsTests
     <InlineData("CardPrintBenefits", "5000000000000001", "Card has invalid BIN or Type, Valid BIN - 600900, Valid Type -  for the system ")>
     <InlineData("ReadBenefitsFromCard", "6009000000000004", "10111 ")>
     <InlineData("GetCardStatus", "6009000000000004", "10111 ")>
+    <InlineData("GetCardStatus", "none", "10104 The card could not be read. No card in the card reader")>
     <InlineData("CardBenefitInquiry", "6009000000000002", "Card is deactivated. Benefit Inquiry is not allowed")>
     <InlineData("CardPrintBenefits", "6009000000000002", "Card is deactivated. Print Receipt is not allowed")>
     <InlineData("CardBenefitInquiry", "deactivated", "4844 ")>
@@ -164,6 +165,8 @@ Public Class CardReadJobsTests
                 Assert.Empty(run.Published(result))
             Next
             Assert.All(run.Published("CardReaderTransactionSuccess"), Sub(r) Assert.False(CType(r, EventArgs(Of Boolean)).Data))
+            ' The card status request always reports its outcome.
+            If topic = "GetCardStatus" Then Assert.Single(run.Published("CardReaderTransactionSuccess"))
             Assert.Equal(If(topic = "CardBenefitInquiry" AndAlso card = "empty", 1, 0), run.Published("ClearCardBenefits").Count)
         End Using
     End Sub
