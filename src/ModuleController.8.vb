@@ -606,9 +606,8 @@ Partial Public Class ModuleController : Inherits WorkItemController
 
         For i As Integer = 0 To BeginCardNumber.Length - 1
 
-            ' Parsing runs before the Try, so a non-digit character throws to the caller
-            ' instead of returning False.
-            digits(i) = Integer.Parse((BeginCardNumber(i)))
+            ' A character that is not a digit, such as a space left in the mask, fails the check.
+            If Not Integer.TryParse(BeginCardNumber(i), digits(i)) Then Return False
 
         Next
 

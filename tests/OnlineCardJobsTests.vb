@@ -88,9 +88,13 @@ Public Class OnlineCardJobsTests
 
 #Region " Rules and error paths "
 
-    ''' <summary>The dialog's checks: the Luhn check digit, and the card of the family that is open.</summary>
+    ''' <summary>
+    ''' The dialog's checks: the Luhn check digit (a space left in the number fails it), and the
+    ''' card of the family that is open.
+    ''' </summary>
     <Theory>
     <InlineData(0L, "6009000000000001", 9033)>
+    <InlineData(0L, "6009 00000000001", 9033)>
     <InlineData(100001L, OnlinePAN, 10137)>
     <InlineData(100005L, OnlinePAN, 0)>
     Public Sub SelectPANChecksTheNumberAndTheOpenFamily(ByVal openFamily As Long, ByVal pan As String, ByVal errorCode As Integer)
