@@ -400,9 +400,8 @@ Partial Public Class ModuleController
 
     Public ReadOnly Property EBTDeliveryMode() As String
         Get
-            ' GetSystemParameter result is dereferenced directly here, so "System.StateAbbrev"
-            ' must exist with a character value or this getter throws.
-            _sysParamService.GetSystemParameter("System.StateAbbrev").CharacterValue.Trim()
+            ' "System.StateAbbrev" is read and not used; a missing parameter or value is passed over.
+            _sysParamService.GetSystemParameter("System.StateAbbrev")?.CharacterValue?.Trim()
             ' "Smart Card" is used when "EBT.EBTDeliveryMethod" is missing or blank. Nothing
             ' is cached here, so each read queries the service again.
             Dim mode As String = "Smart Card"
