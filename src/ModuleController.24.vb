@@ -271,7 +271,7 @@ Partial Public Class ModuleController
                 ' the list decides which transaction is checked.
                 Dim lastTransaction As cEBTCardTransaction = cardOnly.cEBTCardTransactionList(0)
 
-                If (Nullable.Compare(cardOnly.IncF_ID, Guid.Empty) = 0) Then
+                If (Nullable.Compare(cardOnly.IncF_ID, Guid.Empty) = 0 OrElse cardOnly.IncF_ID Is Nothing) Then
 
                     ' A card not yet tied to a family passes only if its latest transaction is
                     ' at this clinic's local agency and its type code, trimmed and lowercased,
@@ -284,7 +284,7 @@ Partial Public Class ModuleController
                         Dim errorBC As cErrorMessage = errorMessageService.GetErrorMessage(10116)
                         MessageBox.Show(errorBC.PublicErrorCd.ToString() & " " & errorBC.PublicErrorDc, "Initial SetUp", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Else
-                        If (Not (_currentIncomeFamily Is Nothing)) AndAlso Nullable.Compare(cardOnly.IncF_ID, Guid.Empty) = 0 Then
+                        If (Not (_currentIncomeFamily Is Nothing)) AndAlso (Nullable.Compare(cardOnly.IncF_ID, Guid.Empty) = 0 OrElse cardOnly.IncF_ID Is Nothing) Then
                             ' Ties the unassigned card to the current family in memory, so
                             ' later checks see it as this family's card.
                             cardOnly.IncF_ID = _currentIncomeFamily.ID

@@ -148,7 +148,7 @@ Partial Public Class ModuleController
 
             Catch ex As Exception
 
-                '10120 = Unexpected Error encountered: {0}. Please note the error number {1} associated with line number {2} in procedure {3} and contact the help desk.
+                '10120 = Unexpected Error encountered: {0} {1}, the exception message and ErrorMessage.
                 Dim unexpectedError As cErrorMessage = WorkItem.Services.Get(Of IErrorMessageService)(True).GetErrorMessage(10120)
 
                 Dim lstParms As New List(Of String)
@@ -320,7 +320,7 @@ Partial Public Class ModuleController
 
             hotcarded = False
 
-            '10120 = Unexpected Error encountered: {0}. Please note the error number {1} associated with line number {2} in procedure {3} and contact the help desk.
+            '10120 = Unexpected Error encountered: {0} {1}, the exception message and ErrorMessage.
             Dim unexpectedError As cErrorMessage = WorkItem.Services.Get(Of IErrorMessageService)(True).GetErrorMessage(10120)
 
             Dim lstParms As New List(Of String)
@@ -356,7 +356,7 @@ Partial Public Class ModuleController
         Me._currentIncomeFamily = CType(e.Fourth, cIncomeFamily)
 
         'Hot Card and update elements in the cIncomeFamily object
-        Dim bIsHotCarded As Boolean = HotCard(False, intCodeHotCardReason, datHotCardEffectiveDate, addTimeout)
+        Dim bIsHotCarded As Boolean = HotCard(blnReplaceSetup, intCodeHotCardReason, datHotCardEffectiveDate, addTimeout)
 
         ' The transfer date is calculated and the family fields are updated even when the hot
         ' card failed. Only the save request below depends on bIsHotCarded.

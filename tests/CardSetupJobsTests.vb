@@ -50,6 +50,21 @@ Public Class CardSetupJobsTests
         End Using
     End Sub
 
+    ''' <summary>During a replacement the new card number is the active one already: the hot card number is made hot.</summary>
+    <Fact>
+    Public Sub HotCardOfAReplacementSetupMakesTheHotCardNumberHot()
+        Using run As New JobRun()
+            Dim e = DirectCast(run.Arguments("HotCard", "100001", "3"), EventArgs(Of Boolean, Integer, DateTimeOffset, cIncomeFamily))
+            e.First = True
+            e.Fourth.HotCardNr = e.Fourth.ActiveCardNr
+            e.Fourth.ActiveCardNr = 6009000000000003D
+
+            Assert.Empty(run.Fire("HotCard", e))
+            Assert.Equal(6009000000000001D, e.Fourth.HotCardNr)
+            Assert.Contains(run.SavedRecords(), Function(line) line.StartsWith("Saved EBT card 6009000000000001: HOTC transaction"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub CardReplaceSetupMovesTheOldCardsBenefitsToTheNewCard()
         Using run As New JobRun()
@@ -121,6 +136,19 @@ Public Class CardSetupJobsTests
             InsertCard(run, pan)
 
             Assert.Contains(run.Fire("CardSetup", run.Arguments("CardSetup", familyID), DialogResult.OK), Function(text) text.StartsWith(message))
+            Assert.Empty(run.Published("SaveFamilyRequest"))
+        End Using
+    End Sub
+
+    ''' <summary>A stock card whose family ID reads back empty (Nothing) is still checked for its local agency.</summary>
+    <Fact>
+    Public Sub CardSetupRefusesACardOfAnotherAgencyWithoutAFamilyID()
+        Using run As New JobRun()
+            InsertCard(run, "6009000000000005")
+            Data(run).GetEBTCardByCardNumber(6009000000000005D)
+            Data(run).EBTCardDataSetEntity.cEBTCardList(0).IncF_ID = Nothing
+
+            Assert.Contains(run.Fire("CardSetup", run.Arguments("CardSetup", "100003"), DialogResult.OK), Function(text) text.StartsWith("10116 "))
             Assert.Empty(run.Published("SaveFamilyRequest"))
         End Using
     End Sub
