@@ -357,13 +357,14 @@ Partial Public Class ModuleController
                         security = CreateXeroxSecurityObject(securityFunction, incF_ID)
 
                         ' Same card choice as the emulator path: active first, then hot, else no
-                        ' 1400 and the 1100 result stands.
+                        ' 1400 and the 1100 result stands, as it does for a card whose latest
+                        ' transaction has no date.
                         Dim ebtCard As cEBTCard = incF.CurrentActiveCard
                         If ebtCard Is Nothing Then
                             ebtCard = incF.CurrentHotCard
                         End If
 
-                        If ebtCard IsNot Nothing Then
+                        If ebtCard IsNot Nothing AndAlso ebtCard.MostRecentActiveOrHotTransaction.TransactionDt.HasValue Then
 
                             ' Sends only the day of the card's most recent active or hot
                             ' transaction, with the time removed.

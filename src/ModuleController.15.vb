@@ -128,12 +128,12 @@ Partial Public Class ModuleController
             Dim currentFamily As cIncomeFamily = household.GetIncomeFamily(incF_ID)
             HouseholdID = currentFamily.EconomicUnitNr
 
-            ' A card number passed in by the caller, or a family with no current active card, ends
-            ' the CDP path here. It shows "Ready" and returns success code "0000" without
-            ' contacting the host.
+            ' Without a card number from the caller the family's current active card is queried.
+            ' A family with neither ends the CDP path here. It shows "Ready" and returns success
+            ' code "0000" without contacting the host.
             If String.IsNullOrWhiteSpace(eWICCardNr) AndAlso currentFamily.CurrentActiveCard IsNot Nothing Then
                 eWICCardNr = currentFamily.CurrentActiveCard.CardNr.ToString()
-            Else
+            ElseIf String.IsNullOrWhiteSpace(eWICCardNr) Then
                 DisplayStatus("Ready")
                 Return "0000"
             End If

@@ -117,19 +117,18 @@ Partial Public Class ModuleController
         Dim person As cFamilyMember = Nothing
 
         Dim participants As ClientList(Of cParticipant) = benefitFam.GetCurrentParticipantsWithinEconmicUnit(incomeFam)
-        ' The first participant that is either a foster child or a parent/guardian ends the
-        ' search. If a parent/guardian comes before a foster child in the list, the endorser
-        ' becomes cardholder, and that parent's sex code is sent as Gender.
+        ' The first foster child ends the search. Until one is found, the endorser's own
+        ' participant record is kept, so its sex code is sent as Gender with the endorser as
+        ' cardholder.
         For Each pt As cParticipant In participants
             If pt.IsFosterChild Then
                 person = pt.FamilyMember
 
                 participent = pt
                 Exit For
-            ElseIf pt.FamilyMember.ParentGuardianIn Then
+            ElseIf pt.FamilyMember Is benefitFam.Endorser Then
                 participent = pt
                 person = benefitFam.Endorser
-                Exit For
             End If
         Next
 
@@ -221,7 +220,7 @@ Partial Public Class ModuleController
             cardHolder.CardholderPerson.LanguageCode = "eng"
         End If
 
-        ' Gender stays unset when no foster child or parent/guardian participant was found.
+        ' Gender stays unset when neither a foster child nor the endorser is a participant here.
         If Not participent Is Nothing Then
             cardHolder.CardholderPerson.Gender = participent.SexCd.Trim()
         End If

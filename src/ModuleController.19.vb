@@ -236,6 +236,7 @@ Partial Public Class ModuleController
                     If blnDataObjectAdded Then
                         _clinicServicesDataService.ClearBenefitFamilyDataset()
                     End If
+                    selectPANRecord.familyID = -1
                     Return selectPANRecord
                 End If
 

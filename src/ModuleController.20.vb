@@ -83,6 +83,10 @@ Partial Public Class ModuleController
                 panData.hohLastName += " " & r1(0).LastNameSuffix
             End If
             panData.hohFirstName = r1(0).FirstName
+            ' The earlier pick's middle initial and suffix are cleared, so none of them stays
+            ' beside this member's names.
+            panData.hohMiddleName = Nothing
+            panData.hohSuffix = Nothing
             If Not String.IsNullOrWhiteSpace(r1(0).MiddleName) Then
                 panData.hohMiddleName = r1(0).MiddleName.Substring(0, 1)
             End If

@@ -73,6 +73,18 @@ Public Class OnlineAccountJobsTests
         End Using
     End Sub
 
+    ''' <summary>A foster child listed after the endorser is the CDP cardholder of the new card.</summary>
+    <Fact>
+    Public Sub CDPReplacementNamesAFosterChildListedAfterTheEndorserAsCardholder()
+        Using run As New JobRun(Parameters("PROD", "CDP")), popups As New PopupDriver(Swipe(StockPAN))
+            Dim e As EventArgs = ReplaceArgs(run, 100001)
+            Service(Of IClinicServicesDataModuleService)(run).BenefitFamily.cFamilyMemberList.Single(Function(m) m.FirstName = "Diego").cParticipantList(0).IsFosterChild = True
+
+            Assert.Empty(run.Fire("CardReplaceSetupOnline", e))
+            Assert.Contains("added card " & StockPAN & " of household 100001 for cardholder Lopez, Diego", Sent(run))
+        End Using
+    End Sub
+
     ''' <summary>Only CDP keeps the household's demographics: UpdateEBA sends nothing to Xerox.</summary>
     <Theory>
     <InlineData("TEST", "CDP", "1100", "1400")>

@@ -150,6 +150,15 @@ Public Class OnlineCardJobsTests
         End Using
     End Sub
 
+    ''' <summary>A stock card of no family: the dialog says so once, and the PIN is not changed.</summary>
+    <Fact>
+    Public Sub CardChangePINOnlineOfACardOfNoFamilySaysSoOnce()
+        Using run As New JobRun("System.RunOnlineEBTMode=PROD", "EBT.EBTDeliveryHost=CDP")
+            Assert.Equal({"PAN 6009000000000032 is not assigned to an Economic Unit."}, FireWithPAN(run, "CardChangePINOnline", EventArgs.Empty, "6009000000000032"))
+            Assert.Empty(run.HostChanges())
+        End Using
+    End Sub
+
     ''' <summary>The sample host reports family 100001's card active: it stays the active card.</summary>
     <Theory>
     <InlineData("XEROX")>
