@@ -99,8 +99,8 @@ Partial Public Class ModuleController
                             Select member).FirstOrDefault
 
         ' This foster-care match runs after the first search and overwrites its names, so a
-        ' guardian of a foster child becomes head of household. The middle initial is only set
-        ' when present, so an initial from the earlier match can remain.
+        ' guardian of a foster child becomes head of household. The earlier match's middle
+        ' initial is cleared, so it cannot remain beside these names.
         If nextObject IsNot Nothing Then
             demos.HeadOfHouseholdLastName = nextObject.LastName
             If Not String.IsNullOrWhiteSpace(nextObject.LastNameSuffix) Then
@@ -108,6 +108,7 @@ Partial Public Class ModuleController
             End If
 
             demos.HeadOfHouseholdFirstName = nextObject.FirstName
+            demos.HeadOfHouseholdMiddleInitial = Nothing
 
             If Not String.IsNullOrWhiteSpace(nextObject.MiddleName) Then
                 demos.HeadOfHouseholdMiddleInitial = nextObject.MiddleName.Substring(0, 1)
@@ -137,7 +138,7 @@ Partial Public Class ModuleController
                 Exit For
             End If
             pgn.ParticipantID = participant.FamilyMember.FFMemberID
-            pgn.LastName = participant.LastName + " " + participant.LastNameSuffix
+            pgn.LastName = If(String.IsNullOrWhiteSpace(participant.LastNameSuffix), participant.LastName, participant.LastName + " " + participant.LastNameSuffix)
             pgn.FirstName = participant.FirstName
             pgn.MiddleInitial = If(Not String.IsNullOrWhiteSpace(participant.MiddleName), participant.MiddleName.Substring(0, 1), Nothing)
             ' noDate fills the certification start and end when there is no certification, while a
@@ -290,7 +291,7 @@ Partial Public Class ModuleController
     Private Sub UndoSendFileNmAndSendFileDt(ByVal card1 As String, ByVal card2 As String, ByVal tranStartTm As DateTimeOffset)
         Dim cardDataSet As New cEBTCard
         _clinicServicesDataService.GetEBTCardByCardNumber(CDec(card1))
-        If _clinicServicesDataService.NewEBTCardDataSetEntity IsNot Nothing AndAlso _clinicServicesDataService.NewEBTCardDataSetEntity.cEBTCardList.Count > 0 Then
+        If _clinicServicesDataService.EBTCardDataSetEntity IsNot Nothing AndAlso _clinicServicesDataService.EBTCardDataSetEntity.cEBTCardList.Count > 0 Then
             cardDataSet = _clinicServicesDataService.EBTCardDataSetEntity.cEBTCardList.Item(0)
             Dim lastTransactionTm As DateTimeOffset? = cardDataSet.MostRecentCardTransaction.TransactionDt
             ' Only a most recent transaction newer than tranStartTm has its markers cleared. A
@@ -304,7 +305,7 @@ Partial Public Class ModuleController
         ' The second card is optional and is skipped when blank.
         If Not String.IsNullOrWhiteSpace(card2) Then
             _clinicServicesDataService.GetEBTCardByCardNumber(CDec(card2))
-            If _clinicServicesDataService.NewEBTCardDataSetEntity IsNot Nothing AndAlso _clinicServicesDataService.NewEBTCardDataSetEntity.cEBTCardList.Count > 0 Then
+            If _clinicServicesDataService.EBTCardDataSetEntity IsNot Nothing AndAlso _clinicServicesDataService.EBTCardDataSetEntity.cEBTCardList.Count > 0 Then
                 cardDataSet = _clinicServicesDataService.EBTCardDataSetEntity.cEBTCardList.Item(0)
                 Dim lastTransactionTm As DateTimeOffset? = cardDataSet.MostRecentCardTransaction.TransactionDt
                 If lastTransactionTm > tranStartTm Then

@@ -197,6 +197,7 @@ Partial Public Class ModuleController
                     If card.IsAHotCard Then
                         If card.MostRecentCardTransaction.TransactionDt > MostRecentCardTransactionDt Then
                             oldCard = card
+                            MostRecentCardTransactionDt = card.MostRecentCardTransaction.TransactionDt.Value.LocalDateTime
                         End If
                     End If
                 Next
