@@ -148,7 +148,7 @@ Partial Public Class ModuleController
 
             Catch ex As Exception
 
-                '10120 = Unexpected Error encountered: {0} {1}, the exception message and ErrorMessage.
+                '10120 = An unexpected error occurred: {0} {1}, the exception message and ErrorMessage.
                 Dim unexpectedError As cErrorMessage = WorkItem.Services.Get(Of IErrorMessageService)(True).GetErrorMessage(10120)
 
                 Dim lstParms As New List(Of String)
@@ -320,7 +320,7 @@ Partial Public Class ModuleController
 
             hotcarded = False
 
-            '10120 = Unexpected Error encountered: {0} {1}, the exception message and ErrorMessage.
+            '10120 = An unexpected error occurred: {0} {1}, the exception message and ErrorMessage.
             Dim unexpectedError As cErrorMessage = WorkItem.Services.Get(Of IErrorMessageService)(True).GetErrorMessage(10120)
 
             Dim lstParms As New List(Of String)
