@@ -308,12 +308,13 @@ Public Class CardBalanceCorrectionPopup
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Private Sub grdCardBenefits_DataError(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewDataErrorEventArgs) Handles grdCardBenefits.DataError
-        Dim comboVal As ComboBox = DirectCast(grdCardBenefits.EditingControl, ComboBox)
-        Dim holdSelection As cProductReadOnly = comboVal.SelectedItem
-        ' Suppresses the grid's default error dialog and keeps the cell in edit. The editor is
-        ' then rebound to the filtered list with the blank entry selected.
+        Dim comboVal As ComboBox = TryCast(grdCardBenefits.EditingControl, ComboBox)
+        ' Suppresses the grid's default error dialog and keeps the cell in edit. A combo box
+        ' editor is then rebound to the filtered list with the blank entry selected.
         e.ThrowException = False
         e.Cancel = True
+        If comboVal Is Nothing Then Return
+        Dim holdSelection As cProductReadOnly = comboVal.SelectedItem
         comboVal.DisplayMember = "SubCategoryDisplayNumberAndName"
         comboVal.ValueMember = "ID"
         comboVal.DataSource = _presenter.FilteredProductList

@@ -359,7 +359,7 @@ Partial Public Class ModuleController : Inherits WorkItemController : Implements
 
         If demoEDIS Is Nothing Then
             With cardBenefits
-                .FamilyID = demoEDIS.FamilyID
+                .FamilyID = 0
             End With
         Else
             middleInitial = String.Empty
@@ -391,9 +391,9 @@ Partial Public Class ModuleController : Inherits WorkItemController : Implements
                 Dim beneBenefit As New cEBTCardBenefitsBenefit
                 If EBTDeliveryMode.IsEqual("Smart Card") Then
                     ' In smart card mode IssuingSiteID must be numeric for CInt. Other modes
-                    ' take the clinic from the demographics for every period.
+                    ' take the clinic from the demographics, when given, for every period.
                     beneBenefit.ClinicFFID = CInt(bene.IssuingSiteID)
-                Else
+                ElseIf demoEDIS IsNot Nothing Then
                     beneBenefit.ClinicFFID = demoEDIS.ClinicID
                 End If
 

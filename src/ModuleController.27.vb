@@ -60,8 +60,9 @@ Partial Public Class ModuleController
 
                     ' Positive quantities are added to an existing food record for the same
                     ' container and first use date. Only when none matches is a new record
-                    ' made, so items repeated within a period are summed.
-                    If itemQty > 0.0 Then
+                    ' made, so items repeated within a period are summed. A code too short for a
+                    ' category and subcategory gets a zero food record whatever its quantity.
+                    If itemQty > 0.0 AndAlso itemCode.Length >= 4 Then
                         Dim UsedIssuedFood As Boolean = False
                         For Each IssuanceFoodItems As cEBTIssuedFood In issuanceRec.cEBTIssuedFoodList
                             Dim sampleConID As Guid = GetContainerID(CType(fNum, Integer), CType(sNum, Integer))
@@ -94,7 +95,7 @@ Partial Public Class ModuleController
                             EbtiFood.Quantity = CType(itemQty, Decimal)
                             issuanceRec.cEBTIssuedFoodList.Add(EbtiFood)
                         End If
-                    ElseIf (itemQty < 0) Then
+                    ElseIf (itemQty < 0) AndAlso itemCode.Length >= 4 Then
                         Dim EbtiFood As New cEBTIssuedFood
                         EbtiFood.ID = Guid.NewGuid
                         EbtiFood.EBTI_ID = issuanceRec.ID

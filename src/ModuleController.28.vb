@@ -91,6 +91,11 @@ Partial Public Class ModuleController
                 benesList.Add(tranBene)
             Else
                 tranBene = CurrentTRANBene
+                ' The codes already on the entry are not direct-ship: a 0 flag each, so the flags
+                ' added below sit at the index of their codes.
+                Do While tranBene.AllUniqueBenefitIDs.Count < tranBene.ItemCode.Count
+                    tranBene.AllUniqueBenefitIDs.Add(0)
+                Loop
             End If
 
             'now update the calculations of which containers to include in the food card
@@ -99,13 +104,13 @@ Partial Public Class ModuleController
                 Dim [type] As Int16
                 GetCategoryFromContainer(issuedFood.PCon_ID.Value, category, [type])
 
-                ' One flag is added per food row, even for repeated item codes. Adjustment rows
-                ' always add 0.
-                tranBene.AllUniqueBenefitIDs.Add(IIf(issuedFood.DirectShipIn, 1, 0))
                 ' The code is a 2-digit category followed by a 3-digit type: category 3, type 12
                 ' gives "03012".
                 Dim itemID As String = category.ToString("00") + [type].ToString("000")
                 If Not tranBene.ItemCode.Contains(itemID) Then
+                    ' One flag is added per new item code, so flags stay in step with the codes.
+                    ' Adjustment rows always add 0.
+                    tranBene.AllUniqueBenefitIDs.Add(IIf(issuedFood.DirectShipIn, 1, 0))
                     tranBene.ItemCode.Add(category.ToString("00") + [type].ToString("000"))
                     ' AvailableUnits grows in step with ItemCode, with -1 for each new code.
                     tranBene.AvailableUnits.Add(-1)
@@ -118,9 +123,9 @@ Partial Public Class ModuleController
                 Dim [type] As Int16
                 GetCategoryFromContainer(adjustFood.PCon_ID.Value, category, [type])
 
-                tranBene.AllUniqueBenefitIDs.Add(0)
                 Dim itemID As String = category.ToString("00") + [type].ToString("000")
                 If Not tranBene.ItemCode.Contains(itemID) Then
+                    tranBene.AllUniqueBenefitIDs.Add(0)
                     tranBene.ItemCode.Add(category.ToString("00") + [type].ToString("000"))
                     tranBene.AvailableUnits.Add(-1)
                 End If

@@ -141,7 +141,7 @@ Partial Public Class ModuleController
                 ' FirstOrDefault takes the first match in _onlineBenefits order, not in the order
                 ' of ubenefit. With And rather than AndAlso, IssuingSiteID (the unique benefit ID)
                 ' is converted for every benefit, even when the dates differ.
-                Dim recentbenefit = _onlineBenefits.Where(Function(b) Date.Parse(b.StartDate) = dt.Date And ubenefit.Contains(Convert.ToInt64(b.IssuingSiteID))).Select(Function(b) b).FirstOrDefault()
+                Dim recentbenefit = _onlineBenefits.Where(Function(b) Date.Parse(b.StartDate).Date = dt.Date And ubenefit.Contains(Convert.ToInt64(b.IssuingSiteID))).Select(Function(b) b).FirstOrDefault()
 
                 'Get Most Recent benefit for the respective date
                 If Not recentbenefit Is Nothing Then

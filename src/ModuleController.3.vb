@@ -196,10 +196,10 @@ Partial Public Class ModuleController
                                 If Not IsNothing(cardStateData) AndAlso cardStateData.StatusChangeReason <> "1" AndAlso cardStateData.StatusChangeReason <> "12" Then
                                     DisplayMessage("Read_Data")
                                     demographicData = _edis.ReadDemographics
-                                    ' A FamilyID of zero or less stops the correction with
-                                    ' error 10134, formatted with the EDIS service's own error
-                                    ' text.
-                                    If demographicData.FamilyID > 0 Then
+                                    ' Unreadable demographics or a FamilyID of zero or less
+                                    ' stop the correction with error 10134, formatted with the
+                                    ' EDIS service's own error text.
+                                    If demographicData IsNot Nothing AndAlso demographicData.FamilyID > 0 Then
                                         Dim dateOfBenefits As Date
                                         DisplayMessage("Read_Data")
                                         Dim foodData As List(Of BenefitsData) = _edis.ReadBenefits
@@ -295,9 +295,9 @@ Partial Public Class ModuleController
                                                     AdjustedBenefits.ItemCode.Add("1")
                                                 End If
                                                 foodData.Add(AdjustedBenefits)
-                                                ' Entries are ordered by StartDate before the list
-                                                ' is written back to the card.
-                                                foodData = foodData.OrderBy(Function(Item) Item.StartDate).ToList
+                                                ' Entries are ordered by the date of StartDate before
+                                                ' the list is written back to the card.
+                                                foodData = foodData.OrderBy(Function(Item) CDate(Item.StartDate)).ToList
                                             End If
                                             TempReLockMouse()
                                             Me.WorkItem.SmartParts.Remove(viewObject)

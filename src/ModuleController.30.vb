@@ -256,12 +256,14 @@ Partial Public Class ModuleController
 
         'Draw a line between Approved and denied section
         e.Graphics.DrawLine(LinePen, 117, 50, 117, 759)
+        LinePen.Dispose()
 
         'draw the text
         Dim text As String = "Grid"
         Dim font As New Font("Arial", 10, FontStyle.Bold)
 
         Dim textSize As SizeF = e.Graphics.MeasureString(text, font)
+        font.Dispose()
 
         Dim nTop As Short = e.MarginBounds.Top + textSize.Height + 15
 
@@ -422,6 +424,9 @@ Partial Public Class ModuleController
 
 
         e.Graphics.DrawString(HeaderName.ToString.Trim(), fntHeader, brsHeader, rect, stringFormat)
+        fntHeader.Dispose()
+        brsHeader.Dispose()
+        stringFormat.Dispose()
 
     End Sub
 
@@ -443,6 +448,9 @@ Partial Public Class ModuleController
         End If
 
         e.Graphics.DrawString(CellValue.ToString.Trim(), FntBody, brsBody, rect, stringFormat)
+        FntBody.Dispose()
+        brsBody.Dispose()
+        stringFormat.Dispose()
 
 
     End Sub

@@ -42,6 +42,9 @@ Partial Public Class ModuleController
             ' the page-count text at y = 1050.
             e.Graphics.DrawImage(FooterImage, 320, 1000, FooterImage.Width, FooterImage.Height)
         End If
+        HeaderFont.Dispose()
+        mybrush.Dispose()
+        format.Dispose()
     End Sub
 
     Private Sub DrawHeader(ByVal e As PrintPageEventArgs, ByVal d As DateTime)
@@ -67,6 +70,9 @@ Partial Public Class ModuleController
         If (HeaderImage IsNot Nothing) Then
             e.Graphics.DrawImage(HeaderImage, 40, 20, HeaderImage.Width, HeaderImage.Height)
         End If
+        HeaderFont.Dispose()
+        mybrush.Dispose()
+        format.Dispose()
     End Sub
 
     ''' <summary>
@@ -284,10 +290,9 @@ Partial Public Class ModuleController
             ' The wrapper element and each child element are both named "FoodBenefitObject",
             ' so the output nests one inside the other.
             Dim parent As New XElement("FoodBenefitObject")
-            ' Only the FoodBenefitObject array is written out; items added to the foodObject
-            ' list do not appear in the XML. If the array is Nothing, the loop throws
-            ' NullReferenceException.
-            For Each child As FoodBenefitObject In FoodBenefitObject
+            ' The FoodBenefitObject array is written out, or the foodObject list when the array
+            ' is not set.
+            For Each child As FoodBenefitObject In If(FoodBenefitObject, foodObject.ToArray)
                 Dim eChild = New XElement("FoodBenefitObject",
                                New XElement("CategoryCode", child.CategoryCode),
                                New XElement("SubcategoryCode", child.SubcategoryCode),

@@ -92,6 +92,27 @@ Public Class CardSetupJobsTests
     End Sub
 
     <Fact>
+    Public Sub CardReplaceSetupKeepsEachDirectShipFlagWithItsFood()
+        Using run As New JobRun()
+            Dim e = DirectCast(run.Arguments("CardReplaceSetup", "100001", "3"), EventArgs(Of cIncomeFamily, cFamilyClinic, Integer, Integer))
+            ' The latest issuance, of this month: whole milk in two rows, then eggs shipped directly.
+            Dim issued As DateTimeOffset = DateTimeOffset.Now
+            Dim issuance As New cEBTIssuance With {.ID = Guid.NewGuid(), .EBTIssueTypeCd = "ISSU", .IssueDt = issued}
+            issuance.cEBTUniqueIssuanceList.Add(New cEBTUniqueIssuance With {.IssueDt = issued})
+            For Each container As String In {"cc002001", "cc002001", "cc001000"}
+                issuance.cEBTIssuedFoodList.Add(New cEBTIssuedFood With {.IssueDt = issued, .Quantity = 1D, .DirectShipIn = container = "cc001000",
+                                                                        .PCon_ID = New Guid(container & "-0000-0000-0000-000000000000")})
+            Next
+            e.First.CurrentActiveCard.cEBTIssuanceList.Add(issuance)
+
+            Assert.Equal(Success, Fire(run, "CardReplaceSetup", e, "6009000000000003", DialogResult.OK, DialogResult.Yes).Last())
+            ' Its foods not on the card join this month's period, with no quantity and their own flags.
+            Dim tran As cEBTIssuance = e.First.cEBTCardList.Single(Function(c) c.CardNr = 6009000000000003D).cEBTIssuanceList.Last()
+            Assert.Equal({"cc002001 False", "cc001000 True"}, tran.cEBTIssuedFoodList.Where(Function(f) f.Quantity = 0).Select(Function(f) f.PCon_ID.Value.ToString().Substring(0, 8) & " " & f.DirectShipIn))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CardReinstateMakesTheHotCardTheFamilysCardAgain()
         Using run As New JobRun()
             run.Fire("HotCard", run.Arguments("HotCard", "100001", "3"))

@@ -144,6 +144,50 @@ Public Class CardWriteJobsTests
     End Sub
 
     <Fact>
+    Public Sub CardBalanceCorrectionOfThisMonthWritesThePeriodsInDateOrder()
+        Using run As New JobRun()
+            ' The card holds November and January; this month, December, is added by the correction.
+            Dim oldCard As XElement = XElement.Load(run.DataFile("card.xml"))
+            oldCard.<Benefits>.<Period>.First().@StartDate = "2026-11-01"
+            oldCard.<Benefits>.<Period>.First().@EndDate = "2026-11-30"
+            oldCard.Save(run.DataFile("card.xml"))
+            Using New PopupDriver(Work(Of CardBalanceCorrectionPopup)(
+                Sub(popup)
+                    Dim grid As DataGridView = Find(Of DataGridView)(popup, "grdCardBenefits")
+                    ClickButton(popup, "btnAddRow")
+                    EditCell(grid, 0, 0, Sub(editor) PickItem(editor, "16 - Whole grains"))
+                    EditCell(grid, 0, 1, Sub(editor) PickItem(editor, "000 - Whole grain bread, rice or pasta"))
+                    EditCell(grid, 0, 2, Sub(editor) editor.Text = "2")
+                    ClickButton(popup, "btnOverwrite")
+                End Sub))
+                Assert.StartsWith("10105 ", run.Fire("CardBalanceCorrection", EventArgs.Empty, DialogResult.OK).Last())
+            End Using
+
+            Dim starts As IEnumerable(Of Date) = XElement.Load(run.DataFile("card.xml")).<Benefits>.<Period>.Select(Function(p) CDate(p.@StartDate))
+            Assert.Equal({#11/1/2026#, #12/1/2026#, #1/1/2027#}, starts)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CardBalanceCorrectionKeepsAUnitsEntryThatIsNoNumberInEdit()
+        Using run As New JobRun()
+            Dim inEdit As Boolean
+            Using New PopupDriver(Work(Of CardBalanceCorrectionPopup)(
+                Sub(popup)
+                    Dim grid As DataGridView = Find(Of DataGridView)(popup, "grdCardBenefits")
+                    EditCell(grid, 0, 2, Sub(editor) editor.Text = ".")
+                    inEdit = grid.IsCurrentCellInEditMode
+                    ClickButton(popup, "btnCancel")
+                End Sub))
+                run.Fire("CardBalanceCorrection", EventArgs.Empty, DialogResult.OK)
+            End Using
+
+            Assert.True(inEdit)
+            Assert.Empty(run.SavedRecords())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CardBalanceCorrectionWithUnsentBenefitsShowsOnlyThePendingBenefitsMessage()
         Using run As New JobRun()
             run.Host.RootWorkItem.EventTopics("OnValidateBenefits").AddSubscription(New BenefitsValidator(), GetType(BenefitsValidator).GetMethod("OnValidateBenefits"), ThreadOption.Publisher)
