@@ -28,6 +28,17 @@ Partial Public Class ModuleController
         Dim CardIssuanceFIFoodQty As New List(Of FIFoodQty)
         Dim _AggregateItemsSuccessfully As Boolean = True
         CheckForCurrentTRANPeriod(CardIssuanceList)
+        ' The foods of the latest issuance of the family's active or hot card, the one
+        ' CheckForCurrentTRANPeriod reads, tell which containers are shipped directly.
+        Dim lastIssuance As cEBTIssuance = (From card In CurrentIncomeFamily.cEBTCardList Where card.IsAHotCard OrElse card.IsAnActiveCard From issue In card.cEBTIssuanceList Order By issue.IssueDt Select issue).LastOrDefault
+        If lastIssuance IsNot Nothing Then
+            For Each issuedFood As cEBTIssuedFood In lastIssuance.cEBTIssuedFoodList.Where(Function(f) f.PCon_ID.HasValue)
+                Dim category As Int16
+                Dim [type] As Int16
+                GetCategoryFromContainer(issuedFood.PCon_ID.Value, category, [type])
+                CardIssuanceFIFoodQty.Add(New FIFoodQty With {.FIndex = category, .SIndex = [type], .ContainerID = issuedFood.PCon_ID.Value, .ItemQuantityDecimal = issuedFood.Quantity, .DirectShipInd = issuedFood.DirectShipIn})
+            Next
+        End If
         For Each BenefitsIssuanceData As BenefitsData In CardIssuanceList
             Dim uniqueIssuanceData As BenefitsData = BenefitsIssuanceData
             For i As Integer = 0 To BenefitsIssuanceData.ItemCode.Count - 1
@@ -52,7 +63,8 @@ Partial Public Class ModuleController
                         sNum = CStr(Convert.ToInt32(itemCode.Substring(2, 3)))
                         FIObj = CardIssuanceFIFoodQty.Find(Function(vr) vr.FIndex = fNum AndAlso vr.SIndex = sNum)
 
-                        If (FIObj IsNot Nothing AndAlso FIObj.DirectShipInd AndAlso Not directShipToRemove.Contains(itemCode)) Then
+                        ' One direct-ship item code is kept per period start date.
+                        If (FIObj IsNot Nothing AndAlso FIObj.DirectShipInd AndAlso Not directShipToRemove.Contains(uniqueIssuanceData.StartDate)) Then
                             directShipToRemove.Add(uniqueIssuanceData.StartDate, itemCode)
                         End If
                     End If

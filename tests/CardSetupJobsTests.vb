@@ -113,6 +113,23 @@ Public Class CardSetupJobsTests
     End Sub
 
     <Fact>
+    Public Sub CardReplaceSetupMarksTheFoodsTheLatestIssuanceShipsDirectly()
+        Using run As New JobRun()
+            Dim e = DirectCast(run.Arguments("CardReplaceSetup", "100001", "3"), EventArgs(Of cIncomeFamily, cFamilyClinic, Integer, Integer))
+            ' The latest issuance ships the cheese and the peanut butter directly.
+            Dim directShip As String() = {"cc003001", "cc006002"}
+            For Each food As cEBTIssuedFood In e.First.CurrentActiveCard.cEBTIssuanceList.Last().cEBTIssuedFoodList
+                food.DirectShipIn = directShip.Contains(food.PCon_ID.Value.ToString().Substring(0, 8))
+            Next
+
+            Assert.Equal(Success, Fire(run, "CardReplaceSetup", e, "6009000000000003", DialogResult.OK, DialogResult.Yes).Last())
+            ' Both periods moved to the new card, each with its cheese and peanut butter.
+            Dim tran As cEBTIssuance = e.First.cEBTCardList.Single(Function(c) c.CardNr = 6009000000000003D).cEBTIssuanceList.Last()
+            Assert.Equal(directShip.Concat(directShip), tran.cEBTIssuedFoodList.Where(Function(f) f.DirectShipIn).Select(Function(f) f.PCon_ID.Value.ToString().Substring(0, 8)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CardReinstateMakesTheHotCardTheFamilysCardAgain()
         Using run As New JobRun()
             run.Fire("HotCard", run.Arguments("HotCard", "100001", "3"))
