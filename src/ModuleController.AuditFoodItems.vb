@@ -82,7 +82,7 @@ Partial Public Class ModuleController
                             If sampCon Is Nothing OrElse sampCon.GetValueOrDefault() Then
                                 If (IssuanceFoodItems.FirstUseDt = CType(BenefitsIssuanceData.StartDate, Date)) AndAlso sampCon IsNot Nothing Then
                                     UsedIssuedFood = True
-                                    IssuanceFoodItems.Quantity += CType(itemQty, Decimal)
+                                    IssuanceFoodItems.Quantity += itemQty
                                     Exit For
                                 End If
                             End If
@@ -104,7 +104,7 @@ Partial Public Class ModuleController
                             EbtiFood.LastUseDtAsSaved = CType(BenefitsIssuanceData.EndDate, Date)
                             Dim conID As Guid = GetContainerID(CType(fNum, Integer), CType(sNum, Integer))
                             EbtiFood.PCon_ID = conID
-                            EbtiFood.Quantity = CType(itemQty, Decimal)
+                            EbtiFood.Quantity = itemQty
                             issuanceRec.cEBTIssuedFoodList.Add(EbtiFood)
                         End If
                     ElseIf (itemQty < 0) AndAlso itemCode.Length >= 4 Then

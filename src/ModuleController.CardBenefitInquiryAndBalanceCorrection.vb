@@ -233,7 +233,7 @@ Partial Public Class ModuleController
                                             smartPartInfo.Title = "Card Balance Correction"
                                             ' The popup is added to the WorkItem's SmartParts
                                             ' here and removed once it has closed.
-                                            Dim viewObject As CardBalanceCorrectionPopup = CType(WorkItem.SmartParts.AddNew(Of CardBalanceCorrectionPopup)(), CardBalanceCorrectionPopup)
+                                            Dim viewObject As CardBalanceCorrectionPopup = WorkItem.SmartParts.AddNew(Of CardBalanceCorrectionPopup)()
                                             viewObject.DemographicsOnCard = demographicData
                                             viewObject.BenefitsOnCard = CurrentMonthBenefits
                                             viewObject.CardNumber = PAN

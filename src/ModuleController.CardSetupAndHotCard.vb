@@ -45,11 +45,11 @@ Partial Public Class ModuleController
         'Now we have both values. Compare and see what changed
         If Not (household Is Nothing) Then
             With household
-                If .DoNotMailIn <> DirectCast(household, cWICBusinessObject).OriginalValues("DoNotMailIn") Then
+                If .DoNotMailIn <> household.OriginalValues("DoNotMailIn") Then
                     bDoSave = True
                 End If
 
-                If .EmailAddress <> DirectCast(household, cWICBusinessObject).OriginalValues("EmailAddress") Then
+                If .EmailAddress <> household.OriginalValues("EmailAddress") Then
                     ' With _emulatorSubDir set to "CDP", an email change alone does not cause
                     ' a save.
                     If Not Me._emulatorSubDir = "CDP" Then
@@ -71,15 +71,15 @@ Partial Public Class ModuleController
                         ' Plain And/Or do not short-circuit, so every OriginalValues lookup is
                         ' made. The last clause catches a mailing address ("M", case and
                         ' spaces ignored) that has just been given an EndDt.
-                        If Not (.StreetAddrLine1 = DirectCast(theFamilyAddress, cWICBusinessObject).OriginalValues("StreetAddrLine1") And _
-                                .StreetAddrLine2 = DirectCast(theFamilyAddress, cWICBusinessObject).OriginalValues("StreetAddrLine2") And _
-                                .State = DirectCast(theFamilyAddress, cWICBusinessObject).OriginalValues("State") And _
-                                .City = DirectCast(theFamilyAddress, cWICBusinessObject).OriginalValues("City") And _
-                                .ZipCode = DirectCast(theFamilyAddress, cWICBusinessObject).OriginalValues("ZipCode") And _
-                                .ZipPlus4 = DirectCast(theFamilyAddress, cWICBusinessObject).OriginalValues("ZipPlus4") And _
-                                .POBox = DirectCast(theFamilyAddress, cWICBusinessObject).OriginalValues("POBox") And _
-                                .Apartment = DirectCast(theFamilyAddress, cWICBusinessObject).OriginalValues("Apartment")) Or _
-                           (.AddressTypeCd.Trim.ToUpper = "M" And .EndDt.HasValue AndAlso IsNothing(DirectCast(theFamilyAddress, cWICBusinessObject).OriginalValues("EndDt"))) Then
+                        If Not (.StreetAddrLine1 = theFamilyAddress.OriginalValues("StreetAddrLine1") And _
+                                .StreetAddrLine2 = theFamilyAddress.OriginalValues("StreetAddrLine2") And _
+                                .State = theFamilyAddress.OriginalValues("State") And _
+                                .City = theFamilyAddress.OriginalValues("City") And _
+                                .ZipCode = theFamilyAddress.OriginalValues("ZipCode") And _
+                                .ZipPlus4 = theFamilyAddress.OriginalValues("ZipPlus4") And _
+                                .POBox = theFamilyAddress.OriginalValues("POBox") And _
+                                .Apartment = theFamilyAddress.OriginalValues("Apartment")) Or _
+                           (.AddressTypeCd.Trim.ToUpper = "M" And .EndDt.HasValue AndAlso IsNothing(theFamilyAddress.OriginalValues("EndDt"))) Then
                             'MailingAddress changes do NOT result in a Card Reader Setup Event
                             'so always save the IncomeFamily object.
                             bDoSave = True
@@ -353,7 +353,7 @@ Partial Public Class ModuleController
         Dim datHotCardEffectiveDate As DateTimeOffset = e.Third
         Dim addTimeout As Boolean = False
 
-        Me._currentIncomeFamily = CType(e.Fourth, cIncomeFamily)
+        Me._currentIncomeFamily = e.Fourth
 
         'Hot Card and update elements in the cIncomeFamily object
         Dim bIsHotCarded As Boolean = HotCard(blnReplaceSetup, intCodeHotCardReason, datHotCardEffectiveDate, addTimeout)

@@ -158,7 +158,7 @@ Partial Public Class ModuleController
                     Dim tokenRandom As New Random()
                     _securityToken = String.Concat(Enumerable.Range(1, 25).Select(Function(position As Integer) tokenRandom.Next(0, 10)))
                 Else
-                    Dim ebtHostResponse As cXeroxEBTHostResponse(Of String) = CType(_ebtHostController.SignOn(UserID, Password), cXeroxEBTHostResponse(Of String))
+                    Dim ebtHostResponse As cXeroxEBTHostResponse(Of String) = _ebtHostController.SignOn(UserID, Password)
                     ' A missing response keeps whatever token was held before.
                     If ebtHostResponse IsNot Nothing Then
                         _securityToken = ebtHostResponse.SecurityToken
@@ -197,7 +197,7 @@ Partial Public Class ModuleController
                 Dim secAuth = CreateXeroxSecurityObject(messageID, incFID.Value)
                 Dim ebtHostResponse As cXeroxEBTHostResponse(Of List(Of Xerox.cBenefitBalance)) = Nothing
                 Try
-                    ebtHostResponse = CType(_ebtHostController.GetBenefitBalance(incFID.Value, householdID, eWICCardNr, Date.MinValue, Date.MinValue, 1000, secAuth), cXeroxEBTHostResponse(Of List(Of Xerox.cBenefitBalance)))
+                    ebtHostResponse = _ebtHostController.GetBenefitBalance(incFID.Value, householdID, eWICCardNr, Date.MinValue, Date.MinValue, 1000, secAuth)
                 Catch ex As Exception
                     HandleCDPExceptions(ex, "Get Benefit Balance")
                 End Try
@@ -224,9 +224,9 @@ Partial Public Class ModuleController
                         If Not messageIsGood Then
                             For Each benefitBalance In response
                                 Dim newBenefitBalance As New BenefitsData
-                                Dim benefitBalanceDate = Date.Parse(CStr(benefitBalance.BenefitStartDate))
+                                Dim benefitBalanceDate = Date.Parse(benefitBalance.BenefitStartDate)
                                 newBenefitBalance.StartDate = benefitBalanceDate.Date.ToString("yyyy-MM-dd")
-                                benefitBalanceDate = Date.Parse(CStr(benefitBalance.BenefitEndDate))
+                                benefitBalanceDate = Date.Parse(benefitBalance.BenefitEndDate)
                                 Dim foodRulesState As Boolean = True
                                 newBenefitBalance.EndDate = benefitBalanceDate.Date.ToString("yyyy-MM-dd")
                                 newBenefitBalance.IssuingSiteID = CStr(benefitBalance.UniqueBenefitID)
@@ -273,7 +273,7 @@ Partial Public Class ModuleController
                 Dim endDate = startDate.AddMonths(5).AddDays(-1)
                 Dim participantID As Long? = 999999999999
                 Try
-                    ebtHostResponse = CType(_ebtHostController.GetBenefitBalance(incFID.Value, participantID, householdID, eWICCardNr, startDate, endDate, messageHeader), cCDPEBTHostResponse(Of cHouseholdBenefitBalance))
+                    ebtHostResponse = _ebtHostController.GetBenefitBalance(incFID.Value, participantID, householdID, eWICCardNr, startDate, endDate, messageHeader)
                 Catch ex As Exception
                     HandleCDPExceptions(ex, "Get Benefit Balance")
                 End Try
@@ -292,13 +292,13 @@ Partial Public Class ModuleController
                         ' Benefits are processed by start date ascending, and for the same start
                         ' date by UniqueBenefitID descending. Date.Parse throws on a start or end
                         ' date it cannot read.
-                        For Each benefitBalance In (From c In response.BenefitBalances Order By Date.Parse(CStr(c.BenefitStartDate)), c.UniqueBenefitID Descending Select c).ToList()
+                        For Each benefitBalance In (From c In response.BenefitBalances Order By Date.Parse(c.BenefitStartDate), c.UniqueBenefitID Descending Select c).ToList()
                             Dim newBenefitBalance As New BenefitsData
-                            Dim benefitBalanceDate = Date.Parse(CStr(benefitBalance.BenefitStartDate))
+                            Dim benefitBalanceDate = Date.Parse(benefitBalance.BenefitStartDate)
                             newBenefitBalance.StartDate = benefitBalanceDate.Date.ToString("yyyy-MM-dd")
                             newBenefitBalance.IssuingSiteID = CStr(benefitBalance.UniqueBenefitID.Value)
                             newBenefitBalance.AllUniqueBenefitIDs.AddRange(benefitBalance.AllUniqueBenefitIDs)
-                            benefitBalanceDate = Date.Parse(CStr(benefitBalance.BenefitEndDate))
+                            benefitBalanceDate = Date.Parse(benefitBalance.BenefitEndDate)
                             Dim foodRulesState As Boolean = True
                             newBenefitBalance.EndDate = benefitBalanceDate.Date.ToString("yyyy-MM-dd")
                             newBenefitBalance.ItemCode.Clear()

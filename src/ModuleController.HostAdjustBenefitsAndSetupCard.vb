@@ -258,7 +258,7 @@ Partial Public Class ModuleController
                                                 If CategoryCode.Trim = String.Empty Then
                                                     Exit For
                                                 End If
-                                                Dim stringToAdd As String = Convert.ToString(CategoryCode + SubcategoryCode) + BenefitQuantity
+                                                Dim stringToAdd As String = CategoryCode + SubcategoryCode + BenefitQuantity
                                                 If BenefitQuantity > 0 Then
                                                     sortedList.Add(stringToAdd)
                                                 End If

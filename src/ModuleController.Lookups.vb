@@ -36,7 +36,7 @@ Partial Public Class ModuleController
                                Where prod.ID = container.Prod_ID
                                From foodCat In allFoodCategories
                                Where foodCat.ID = container.FoodCategoryID
-                               Select New Tuple(Of Short, Short)(CShort(foodCat.CategoryNr), prod.SubCategoryNr)).FirstOrDefault
+                               Select New Tuple(Of Short, Short)(foodCat.CategoryNr, prod.SubCategoryNr)).FirstOrDefault
 
             If foodCategory IsNot Nothing Then
                 category = foodCategory.Item1

@@ -95,7 +95,7 @@ Partial Public Class ModuleController
                                     If selPanData.householdID.HasValue AndAlso Not isSameEconomicUnit Then
                                         demo.FamilyID = selPanData.householdID.Value
                                     Else
-                                        demo.FamilyID = CLng(selPanData.familyID)
+                                        demo.FamilyID = selPanData.familyID
                                     End If
 
                                     demo.HeadOfHouseholdFirstName = selPanData.hohFirstName

@@ -297,13 +297,13 @@ Partial Public Class ModuleController
             For Each itmColumn In _grdData.Columns
                 Select Case itmColumn.Name
                     Case "Month"
-                        DrawHeaderText(nMonthLeft, nMonthWidth, itmColumn.HeaderText.ToString(), e, StringAlignment.Center)
+                        DrawHeaderText(nMonthLeft, nMonthWidth, itmColumn.HeaderText, e, StringAlignment.Center)
 
                     Case "DisplayQuantity"
-                        DrawHeaderText(nQuantityLeft, nQuantityWidth, itmColumn.HeaderText.ToString(), e, StringAlignment.Far)
+                        DrawHeaderText(nQuantityLeft, nQuantityWidth, itmColumn.HeaderText, e, StringAlignment.Far)
 
                     Case "DisplayCategory"
-                        DrawHeaderText(nCategoryLeft, nCategoryWidth, itmColumn.HeaderText.ToString(), e, StringAlignment.Near)
+                        DrawHeaderText(nCategoryLeft, nCategoryWidth, itmColumn.HeaderText, e, StringAlignment.Near)
 
                 End Select
             Next
@@ -423,7 +423,7 @@ Partial Public Class ModuleController
         stringFormat.Alignment = alignment
 
 
-        e.Graphics.DrawString(HeaderName.ToString.Trim(), fntHeader, brsHeader, rect, stringFormat)
+        e.Graphics.DrawString(HeaderName.Trim(), fntHeader, brsHeader, rect, stringFormat)
         fntHeader.Dispose()
         brsHeader.Dispose()
         stringFormat.Dispose()
@@ -447,7 +447,7 @@ Partial Public Class ModuleController
             CellValue = String.Empty
         End If
 
-        e.Graphics.DrawString(CellValue.ToString.Trim(), FntBody, brsBody, rect, stringFormat)
+        e.Graphics.DrawString(CellValue.Trim(), FntBody, brsBody, rect, stringFormat)
         FntBody.Dispose()
         brsBody.Dispose()
         stringFormat.Dispose()

@@ -106,7 +106,7 @@ Partial Public Class ModuleController
             giveInvFamResults = New ClientList(Of cInvestigatorFamilySearch)
 
             ' Only the card number is passed, so every hit is a family holding that card.
-            searchResults = Me._simpleSearchService.SimpleSearch(Nothing, Nothing, String.Empty, String.Empty, String.Empty, Nothing, CDec(ebtcardno), Nothing)
+            searchResults = Me._simpleSearchService.SimpleSearch(Nothing, Nothing, String.Empty, String.Empty, String.Empty, Nothing, ebtcardno, Nothing)
 
             simpleSearchDataSet = _translator.Translate(Of cFamilySearchDatasetEntity)(searchResults)
             ' With no regular hit, both "STAT" and "LCL" investigator families are gathered into

@@ -20,7 +20,7 @@ Namespace Host
             Dim result As New InvestigatorFamilySearchDatasetEntity
             For Each family As cBenefitFamily In Families().Where(Function(f) f.InvestigatorCd = investigatorCd)
                 Dim numbers() As Integer = AgencyAndClinic(family)
-                result.InvestigatorFamilySearchList.Add(New InvestigatorFamilySearch With {.FFFamilyId = family.FFFamilyID, .FFLocalAgencyID = CInt(numbers(0)), .FFClinicID = CInt(numbers(1))})
+                result.InvestigatorFamilySearchList.Add(New InvestigatorFamilySearch With {.FFFamilyId = family.FFFamilyID, .FFLocalAgencyID = numbers(0), .FFClinicID = numbers(1)})
             Next
             Return result
         End Function
@@ -33,7 +33,7 @@ Namespace Host
             Dim result As New FamilySearchDatasetEntity
             For Each family As cBenefitFamily In Families().Where(Function(f) String.IsNullOrEmpty(f.InvestigatorCd) AndAlso HoldsCard(f, eWICCardNr))
                 Dim numbers() As Integer = AgencyAndClinic(family)
-                result.FamilySearchResultList.Add(New FamilySearchResult With {.FFFamilyID = family.FFFamilyID, .FFLocalAgencyID = CInt(numbers(0)), .FFClinicID = CInt(numbers(1))})
+                result.FamilySearchResultList.Add(New FamilySearchResult With {.FFFamilyID = family.FFFamilyID, .FFLocalAgencyID = numbers(0), .FFClinicID = numbers(1)})
             Next
             Return result
         End Function
