@@ -8,7 +8,7 @@ Imports TALMEBEX.EBTHostController.Interface.BusinessEntities
 
 Public Class CardBalanceCorrectionPopup
     Inherits Infrastructure.Layout.BaseClass_Simple_Popup
-    Implements EBTCardReader.Interface.ViewInterface.ICardBalanceCorrectionPopup
+    Implements ICardBalanceCorrectionPopup
 
 #Region "Properties"
 
@@ -138,7 +138,7 @@ Public Class CardBalanceCorrectionPopup
 
 #End Region
 
-    Public Sub BindData() Implements EBTCardReader.Interface.ViewInterface.ICardBalanceCorrectionPopup.BindData
+    Public Sub BindData() Implements ICardBalanceCorrectionPopup.BindData
         ' ID is the value member, so the cells bound to Ctg_ID and Prod_ID hold the Guid IDs, not
         ' the display text.
         Me.colCategoryNrName.ValueMember = "ID"
@@ -205,7 +205,7 @@ Public Class CardBalanceCorrectionPopup
 
     'If category changed - delete subcategory value so subcategory blank
     Private Sub grdCardBenefits_CellEnter(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grdCardBenefits.CellEnter
-        If grdCardBenefits.CurrentCell.ColumnIndex = 0 Then
+        If grdCardBenefits.CurrentCell.ColumnIndex = GridColumn.Category Then
             If grdCardBenefits.CurrentCell.Value IsNot Nothing Then
                 ' Remembers the category on entry so CellEndEdit can tell whether the user really
                 ' changed it.
@@ -218,10 +218,10 @@ Public Class CardBalanceCorrectionPopup
 
     Private Sub grdCardBenefits_CellEndEdit(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grdCardBenefits.CellEndEdit
         Dim EBTFood As cEBTAdjustmentFood = grdCardBenefits.Rows(grdCardBenefits.CurrentRow.Index).DataBoundItem
-        If grdCardBenefits.CurrentCell.ColumnIndex = 0 Then
+        If grdCardBenefits.CurrentCell.ColumnIndex = GridColumn.Category Then
             If DirectCast(grdCardBenefits.CurrentCell.Value, Guid) <> _holdCtg Then
                 'if did not select same guid, clear subcategory
-                grdCardBenefits.Item(1, grdCardBenefits.CurrentRow.Index).Value = Nothing
+                grdCardBenefits.Item(GridColumn.Subcategory, grdCardBenefits.CurrentRow.Index).Value = Nothing
             End If
         End If
 
@@ -240,10 +240,10 @@ Public Class CardBalanceCorrectionPopup
         If TypeOf grdCardBenefits.EditingControl Is ComboBox Then
             If grdCardBenefits.CurrentCell.ColumnIndex = GridColumn.Subcategory Then
 
-                Dim comboValue As ComboBox = DirectCast(grdCardBenefits.EditingControl, ComboBox)
+                Dim editingCombo As ComboBox = DirectCast(grdCardBenefits.EditingControl, ComboBox)
 
                 'Cache the current selection in case it is valid and we want to keep it.
-                Dim holdSelection As cProductReadOnly = comboValue.SelectedItem
+                Dim holdSelection As cProductReadOnly = editingCombo.SelectedItem
                 ' A new list is built each time the editor opens, so the dropdown only offers
                 ' subcategories of the row's category. The column itself stays bound to
                 ' AllProducts, so saved values in other rows still display.
@@ -251,13 +251,12 @@ Public Class CardBalanceCorrectionPopup
 
                 ' Resets the selection before rebinding. The cached selection above was taken
                 ' first so it is not lost.
-                comboValue.SelectedIndex = 0
+                editingCombo.SelectedIndex = 0
 
                 'Refresh combo box in case binding changes it's selection.
-                Dim bindingContext As BindingContext = comboValue.BindingContext
-                DirectCast(comboValue.BindingContext(comboValue.DataSource), CurrencyManager).Refresh()
-                comboValue.DisplayMember = "SubCategoryDisplayNumberAndName"
-                comboValue.ValueMember = "ID"
+                DirectCast(editingCombo.BindingContext(editingCombo.DataSource), CurrencyManager).Refresh()
+                editingCombo.DisplayMember = "SubCategoryDisplayNumberAndName"
+                editingCombo.ValueMember = "ID"
 
                 'Get value of category in the cleared row
                 Dim currentRowIndex As Integer = grdCardBenefits.CurrentCell.RowIndex
@@ -275,15 +274,15 @@ Public Class CardBalanceCorrectionPopup
                     Next
                     filteredProductList.RaiseListChangedEvents = True
                     'Bind filtered list to combobox
-                    comboValue.DataSource = filteredProductList
+                    editingCombo.DataSource = filteredProductList
                 End If
 
                 'See if holdSelection is a member of the new filtered list.  If so, leave selection as holdSelection
                 'Else set selection to blank at top of list (a new row has no selection yet).
                 If holdSelection IsNot Nothing AndAlso holdSelection.FC_ID = currentCtgID Then
-                    comboValue.SelectedItem = holdSelection
+                    editingCombo.SelectedItem = holdSelection
                 Else
-                    comboValue.SelectedIndex = 0
+                    editingCombo.SelectedIndex = 0
                 End If
 
             ElseIf grdCardBenefits.CurrentCell.ColumnIndex = GridColumn.Units Then
@@ -308,17 +307,17 @@ Public Class CardBalanceCorrectionPopup
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Private Sub grdCardBenefits_DataError(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewDataErrorEventArgs) Handles grdCardBenefits.DataError
-        Dim comboVal As ComboBox = TryCast(grdCardBenefits.EditingControl, ComboBox)
+        Dim editingCombo As ComboBox = TryCast(grdCardBenefits.EditingControl, ComboBox)
         ' Suppresses the grid's default error dialog and keeps the cell in edit. A combo box
         ' editor is then rebound to the filtered list with the blank entry selected.
         e.ThrowException = False
         e.Cancel = True
-        If comboVal Is Nothing Then Return
-        Dim holdSelection As cProductReadOnly = comboVal.SelectedItem
-        comboVal.DisplayMember = "SubCategoryDisplayNumberAndName"
-        comboVal.ValueMember = "ID"
-        comboVal.DataSource = _presenter.FilteredProductList
-        comboVal.SelectedIndex = 0 'blank line on the top of thelist
+        If editingCombo Is Nothing Then Return
+        Dim holdSelection As cProductReadOnly = editingCombo.SelectedItem
+        editingCombo.DisplayMember = "SubCategoryDisplayNumberAndName"
+        editingCombo.ValueMember = "ID"
+        editingCombo.DataSource = _presenter.FilteredProductList
+        editingCombo.SelectedIndex = 0 'blank line on the top of thelist
 
     End Sub
     ''' <summary>
@@ -361,7 +360,7 @@ Public Class CardBalanceCorrectionPopup
         Me.bsFoods.CurrencyManager.Refresh()
         ' Moves focus to the category cell of the new row, since its subcategory can only be
         ' picked after a category is chosen.
-        grdCardBenefits.CurrentCell = grdCardBenefits.Item(0, grdCardBenefits.CurrentRow.Index)
+        grdCardBenefits.CurrentCell = grdCardBenefits.Item(GridColumn.Category, grdCardBenefits.CurrentRow.Index)
         ' once we add a row, we want to be able to remove it.  So turn the remove button to 
         ' enabled
         Me.btnRemoveRow.Enabled = True
@@ -504,7 +503,7 @@ Public Class CardBalanceCorrectionPopup
 
 
 #Region "Handle Error Messages"
-    Private Sub SetStatusBarError(ByVal errorMessage As ErrorMessageController.Interface.BusinessEntities.cErrorMessage) Implements EBTCardReader.Interface.ViewInterface.ICardBalanceCorrectionPopup.SetStatusBarError
+    Private Sub SetStatusBarError(ByVal errorMessage As ErrorMessageController.Interface.BusinessEntities.cErrorMessage) Implements ICardBalanceCorrectionPopup.SetStatusBarError
         ' handle validation for Overwrite button
 
         If errorMessage Is Nothing Then  'there are no errors, clear status bar and allow macro to be used

@@ -259,11 +259,7 @@ Public WriteOnly Property FoodRuleService() As IFoodRuleService
 
   Friend ReadOnly Property ActiveFoodCategories() As ClientList(Of cFoodCategoryReadOnly)
     Get
-      Dim activeCategories As New ClientList(Of cFoodCategoryReadOnly)
-
-      activeCategories = _foodRulesService.GetFoodCategories(True, True)
-
-      Return activeCategories
+      Return _foodRulesService.GetFoodCategories(True, True)
     End Get
   End Property
 
@@ -382,11 +378,11 @@ Public WriteOnly Property FoodRuleService() As IFoodRuleService
   Friend Sub RebuildCardBenefits()
     'Local list to use to compare the benefits for display.
 
-    Dim benefitsForDisplayOrig As ClientList(Of FIFoodQty)
+    Dim correctedBenefits As ClientList(Of FIFoodQty)
     'local count also to encapsulate from the View 
     Dim currentBenefitsCount As Integer
     'Local to keep track
-    Dim tempBenefitsForDisplay As New ClientList(Of FIFoodQty)
+    Dim benefitsAsRead As New ClientList(Of FIFoodQty)
 
     ' Snapshot of the card as read, taken before the item lists are replaced below. The snapshot
     ' is later compared against the corrected rows. _foodAdjustments must already be set through
@@ -410,13 +406,13 @@ Public WriteOnly Property FoodRuleService() As IFoodRuleService
           End If
 
           itemQty.ContainerID = GetPConIDForFood(itemQty)
-          tempBenefitsForDisplay.Add(itemQty)
+          benefitsAsRead.Add(itemQty)
         End If
       Next
     End If
 
     currentBenefitsCount = 0
-    benefitsForDisplayOrig = New ClientList(Of FIFoodQty)
+    correctedBenefits = New ClientList(Of FIFoodQty)
     '//Erase the Benefits on Card, and rebuild. - Strategy.
     _benefitsOnCard.ItemCode = New List(Of String)
     _benefitsOnCard.AvailableUnits = New List(Of String)
@@ -433,8 +429,8 @@ Public WriteOnly Property FoodRuleService() As IFoodRuleService
       currentItem.ItemQuantityDecimal = item.Quantity.Value
       currentItem.ContainerID = GetPConIDForFood(currentItem)
 
-      'Create a copy of the item before being added to benefitsForDisplayOrig.
-      benefitsForDisplayOrig.Add(currentItem)
+      'Create a copy of the item before being added to correctedBenefits.
+      correctedBenefits.Add(currentItem)
       'the card should be rebuilt with the latest selection
       'If it is Smart card, then update item count and unit count
       If Not IsDirectShipItem(currentItem) Then
@@ -458,13 +454,13 @@ Public WriteOnly Property FoodRuleService() As IFoodRuleService
     'DONT Initialize a local copy from the BenefitsForDisplay list.
 
 
-    For Each item As FIFoodQty In benefitsForDisplayOrig
+    For Each item As FIFoodQty In correctedBenefits
       ' First pass: each corrected row is compared with the card as it was before this call,
       ' matched on ContainerID only, and the first match decides. Equal quantities add no
       ' record. Rows whose container could not be resolved all carry Guid.Empty, so they match
       ' one another.
       Dim existanceFlag As Boolean = False
-      For Each temp As FIFoodQty In tempBenefitsForDisplay
+      For Each temp As FIFoodQty In benefitsAsRead
         '//Special Hack: If within that container there is a product, that 
         '//if you add up the Quantities of the Products,& it amounts to the original
         '//Quantity, 
@@ -512,11 +508,11 @@ Public WriteOnly Property FoodRuleService() As IFoodRuleService
     '//We should not only check if things are different - but also if new benefits 
     '//of a new container have been added.
 
-    For Each item As FIFoodQty In tempBenefitsForDisplay
+    For Each item As FIFoodQty In benefitsAsRead
       ' Second pass: containers that were on the card but are absent from the corrected list. A
       ' container found in both lists was already handled by the first pass.
       Dim existanceFlag As Boolean = False
-      For Each temp As FIFoodQty In benefitsForDisplayOrig
+      For Each temp As FIFoodQty In correctedBenefits
         If item.ContainerID = temp.ContainerID Then
           'this means no change.
           existanceFlag = True
@@ -633,19 +629,19 @@ Public WriteOnly Property FoodRuleService() As IFoodRuleService
         ' ...and y is not null, compare the 
         ' categories, then the subcategories.
         '
-        Dim retval As Boolean = x.Category > y.Category
+        Dim xCategoryIsGreater As Boolean = x.Category > y.Category
         ' Category decides first. Subcategory is compared only when the categories are equal.
-        Dim retval2 As Boolean = y.Category > x.Category
-        If retval Then
+        Dim yCategoryIsGreater As Boolean = y.Category > x.Category
+        If xCategoryIsGreater Then
           Return 1
-        ElseIf retval2 Then
+        ElseIf yCategoryIsGreater Then
           Return -1
         Else
-          Dim retval3 As Boolean = x.SubCategory > y.SubCategory
-          Dim retval4 As Boolean = y.SubCategory > x.SubCategory
-          If retval3 Then
+          Dim xSubCategoryIsGreater As Boolean = x.SubCategory > y.SubCategory
+          Dim ySubCategoryIsGreater As Boolean = y.SubCategory > x.SubCategory
+          If xSubCategoryIsGreater Then
             Return 1
-          ElseIf retval4 Then
+          ElseIf ySubCategoryIsGreater Then
             Return -1
           Else
             Return 0
