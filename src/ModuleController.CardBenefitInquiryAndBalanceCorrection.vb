@@ -301,7 +301,6 @@ Partial Public Class ModuleController
                                             End If
                                             TempReLockMouse()
                                             Me.WorkItem.SmartParts.Remove(viewObject)
-                                            Dim xmlPath As String = String.Empty
                                             If overwrite Then
                                                 ' The card state is updated first. A non-empty
                                                 ' return stops here with error 10106, so no
@@ -323,7 +322,7 @@ Partial Public Class ModuleController
                                                         DisplayMessage("Write_Data")
                                                         Dim returnStringValue As String = _edis.WriteBenefits(foodData)
                                                         If String.IsNullOrWhiteSpace(returnStringValue) Then
-                                                            xmlPath = PrintSmartCardBenefits(PAN, Nothing, demographicData)
+                                                            PrintSmartCardBenefits(PAN, Nothing, demographicData)
                                                             Dim err As cErrorMessage = errHandler.GetErrorMessage(10105)
                                                             MessageBox.Show(err.PublicErrorCd.ToString & " " & err.PublicErrorDc, "Card Balance Correction", MessageBoxButtons.OK, MessageBoxIcon.Information)
                                                         Else

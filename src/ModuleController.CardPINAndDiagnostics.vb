@@ -85,10 +85,10 @@ Partial Public Class ModuleController
                     ' invalid-card branch without trying to parse. A Nothing PAN would throw here
                     ' and be reported by the general catch as error 10120.
                     If _PAN_String.Length > 0 AndAlso Decimal.TryParse(_PAN_String, _PAN_Decimal) Then
-                        ' _EU_Flag is the negation of IsSameEU, so it is True when IsSameEU
+                        ' isIncomeFam is the negation of IsSameEU, so it is True when IsSameEU
                         ' returns False for this PAN.
-                        Dim _EU_Flag As Boolean = Not IsSameEU(_PAN_String)
-                        Dim _searchResult As SelectPANData = SearchForPAN(CDec(_PAN_String), _EU_Flag)
+                        Dim isIncomeFam As Boolean = Not IsSameEU(_PAN_String)
+                        Dim _searchResult As SelectPANData = SearchForPAN(CDec(_PAN_String), isIncomeFam)
                         ' The hot-card check runs before any PIN prompt. An inactive hot card
                         ' therefore never reaches VerifyPIN, ChangePIN or UpdateCardState, and no
                         ' audit record is written.
@@ -107,9 +107,7 @@ Partial Public Class ModuleController
                         ' VerifyPIN, ChangePIN and UpdateCardState all return blank text on
                         ' success and failure text otherwise. Each non-blank result leads to its
                         ' own catalogue message, with ErrorMessage appended.
-                        Dim _vp As String = _edis.VerifyPIN(PINAttemptsAllowed)
-
-                        If String.IsNullOrWhiteSpace(_vp) Then
+                        If String.IsNullOrWhiteSpace(_edis.VerifyPIN(PINAttemptsAllowed)) Then
                             DisplayMessage("New_PIN")
                             If String.IsNullOrWhiteSpace(_edis.ChangePIN(PINAttemptsAllowed)) Then
                                 DisplayMessage("Write_Data")
@@ -117,19 +115,16 @@ Partial Public Class ModuleController
                                 ' read. If ReadDemographics then returns Nothing, the card is
                                 ' already updated but the user sees 10104 and no audit record is
                                 ' written.
-                                Dim _ucs As String = _edis.UpdateCardState
-                                If String.IsNullOrWhiteSpace(_ucs) Then
+                                If String.IsNullOrWhiteSpace(_edis.UpdateCardState) Then
                                     Dim _demographics As EDISDataDefinitions.Demographics = Nothing
-                                    Dim _fmid As Int64 = 0
                                     DisplayMessage("Read_Data")
                                     _demographics = _edis.ReadDemographics
                                     If _demographics IsNot Nothing Then
                                         DisplayStatus("Write Card Data")
-                                        _fmid = _demographics.FamilyID
                                         ' The audit entry is written only after every card write
                                         ' and the demographics read have succeeded. "CPIN" and
                                         ' "FPIN" tell the change and reset flows apart.
-                                        WriteAuditTransaction(_PAN_String, _fmid, "CPIN")
+                                        WriteAuditTransaction(_PAN_String, _demographics.FamilyID, "CPIN")
                                         DisplayMessage("Oper_Suc_Ready ")
                                         Dim _errMsgUpdate As cErrorMessage = errMsgSvc.GetErrorMessage(10105)
                                         MessageBox.Show(_errMsgUpdate.PublicErrorCd.ToString & " " & _errMsgUpdate.PublicErrorDc, "Change PIN", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -382,8 +377,8 @@ Partial Public Class ModuleController
                     _PAN_String = _edisService.ReadPAN("ENGL", ValidPANBIN, ValidPANType)
                     Dim _PAN_Decimal As Decimal = Nothing
                     If _PAN_String.Length > 0 AndAlso Decimal.TryParse(_PAN_String, _PAN_Decimal) Then
-                        Dim _EU_Flag As Boolean = Not IsSameEU(_PAN_String)
-                        Dim _searchResult As SelectPANData = SearchForPAN(CDec(_PAN_String), _EU_Flag)
+                        Dim isIncomeFam As Boolean = Not IsSameEU(_PAN_String)
+                        Dim _searchResult As SelectPANData = SearchForPAN(CDec(_PAN_String), isIncomeFam)
 
 
                         ' As in Change PIN, an inactive hot card stops the flow here, before the
@@ -402,19 +397,16 @@ Partial Public Class ModuleController
 
                         If String.IsNullOrWhiteSpace(_edis.ChangePIN(PINAttemptsAllowed)) Then
                             Dim _demographics As EDISDataDefinitions.Demographics = Nothing
-                            Dim _fmid As Int64 = 0
                             DisplayMessage("Read_Data")
                             ' Here demographics are read before UpdateCardState. If the read
                             ' returns Nothing, the card state is never written and 10104 is shown.
                             _demographics = _edis.ReadDemographics
                             If _demographics IsNot Nothing Then
                                 DisplayMessage("Write_Data")
-                                Dim _ucs As String = _edis.UpdateCardState
-                                If String.IsNullOrWhiteSpace(_ucs) Then
-                                    _fmid = _demographics.FamilyID
+                                If String.IsNullOrWhiteSpace(_edis.UpdateCardState) Then
                                     ' The audit entry is written only once UpdateCardState has
                                     ' returned blank text.
-                                    WriteAuditTransaction(_PAN_String, _fmid, "FPIN")
+                                    WriteAuditTransaction(_PAN_String, _demographics.FamilyID, "FPIN")
                                     Dim _errMsgUpdate As cErrorMessage = errMsgSvc.GetErrorMessage(10105)
                                     MessageBox.Show(_errMsgUpdate.PublicErrorCd.ToString & " " & _errMsgUpdate.PublicErrorDc, "Reset PIN", MessageBoxButtons.OK, MessageBoxIcon.Information)
                                 Else

@@ -213,7 +213,7 @@ Partial Public Class ModuleController
                         End If
 
                         DisplayMessage("Read_Data")
-                        Dim edisBenefits = _edis.ReadBenefits()
+                        _edis.ReadBenefits()
 
                         DisplayMessage("Write_Data")
                         ' UpdateCardState returns error text, which is blank on success. The
@@ -223,14 +223,12 @@ Partial Public Class ModuleController
                         If String.IsNullOrWhiteSpace(_edis.UpdateCardState) Then
                             'read back demo state.
                             Dim edisDemo As EDISDataDefinitions.Demographics = Nothing
-                            Dim id As Int64 = 0
                             DisplayMessage("Read_Data")
                             edisDemo = _edis.ReadDemographics
                             If edisDemo IsNot Nothing Then
                                 ' FamilyID read back from the card is the ID the audit record
                                 ' stores.
-                                id = edisDemo.FamilyID
-                                WriteAuditTransaction(strPAN, id, "UNLK")
+                                WriteAuditTransaction(strPAN, edisDemo.FamilyID, "UNLK")
 
                                 DisplayMessage("Oper_Suc_Ready ")
                                 Dim errMsg = errorService.GetErrorMessage(10105)
@@ -317,24 +315,23 @@ Partial Public Class ModuleController
                 ' by GetOnlinePAN.
                 eWICId = CStr(panData.eWICCardNr.Value)
                 hhid = CStr(panData.householdID.Value)
-                Dim intFid As Guid? = panData.incFID
 
                 'Start : Retrieve the error message from host for an inactive hhid and display it to the end user.
                 If Not String.IsNullOrWhiteSpace(hhid) Then
-                    Dim errMessage As String = UnlockPIN(panData)
-                    Dim blnRetrievedPosStatus As Boolean = True
-                    Dim displayErrCd As String = GetHostErrorMessage(errMessage, blnRetrievedPosStatus)
+                    Dim hostReturnCode As String = UnlockPIN(panData)
+                    Dim doNotRollback As Boolean = True
+                    Dim hostErrorMessage As String = GetHostErrorMessage(hostReturnCode, doNotRollback)
                     ' An invalid host response stops here, before the audit record and the
                     ' success message.
-                    If Not IsValidHostResponse(errMessage) Then
-                        MessageBox.Show(displayErrCd, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    If Not IsValidHostResponse(hostReturnCode) Then
+                        MessageBox.Show(hostErrorMessage, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         UnLockMouse()
                         DisplayStatus("Ready")
                         Exit Sub
                     Else
                         'T2015 start : If a non-blocking error code is retrieved from the host then consider the transaction success and display the error message if present.
-                        If Not String.IsNullOrWhiteSpace(displayErrCd) Then
-                            MessageBox.Show(displayErrCd, "Information", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        If Not String.IsNullOrWhiteSpace(hostErrorMessage) Then
+                            MessageBox.Show(hostErrorMessage, "Information", MessageBoxButtons.OK, MessageBoxIcon.Information)
                         End If
                         'T2015 end
                     End If
@@ -390,7 +387,7 @@ Partial Public Class ModuleController
 
     Private Function PinPadOps(area As String, panData As SelectPANData) As String
         Dim errCode As String = String.Empty
-        Dim errMsg As String = String.Empty
+        Dim pinData As String = String.Empty
 
         Try
             ' Each PIN request gets a new GUID as its challenge ID.
@@ -400,11 +397,10 @@ Partial Public Class ModuleController
             ' block are present. If the pad sends neither an exception nor a PIN block,
             ' errCode comes back as an empty string, not a host code.
             If Not String.IsNullOrWhiteSpace(pinInfo.Exception) OrElse String.IsNullOrWhiteSpace(pinInfo.Ksn) OrElse String.IsNullOrWhiteSpace(pinInfo.PinBlock) Then
-                errMsg = pinInfo.Exception
-                errCode = errMsg
+                errCode = pinInfo.Exception
             Else
                 ' The KSN and PIN block go to the host as one string, KSN first.
-                errMsg = pinInfo.Ksn & pinInfo.PinBlock
+                pinData = pinInfo.Ksn & pinInfo.PinBlock
 
                 If _useEmulator Then
                     ' The emulator skips the host and reports "0000".
@@ -415,7 +411,7 @@ Partial Public Class ModuleController
                     ' empty Nullable throws, and the Catch below turns that into "9999".
                     Dim ebtH = CreateCDPMessageHeader("1700", panData.incFID.Value, CStr(panData.Agency.Value), CStr(panData.Clinic.Value))
 
-                    errCode = _ebtHostController.AddUpdatePIN(panData.incFID.Value, "002", panData.eWICCardNr.ToString, errMsg, ebtH)
+                    errCode = _ebtHostController.AddUpdatePIN(panData.incFID.Value, "002", panData.eWICCardNr.ToString, pinData, ebtH)
                 End If
             End If
 
@@ -519,11 +515,10 @@ Partial Public Class ModuleController
 
     Private Function CheckForPINpad() As Boolean
         Dim pinPadOnline As Boolean = True
-        Dim pinInfo As BB.Core.Libraries.Services.DeviceInformation
+        Dim deviceInfo As BB.Core.Libraries.Services.DeviceInformation
         Try
-            Dim strChallengeID As String = Guid.NewGuid.ToString
-            pinInfo = _pinPadsvc.GetDeviceInformation(System.Guid.NewGuid.ToString)
-            If pinInfo Is Nothing OrElse Not String.IsNullOrWhiteSpace(pinInfo.Exception) Then
+            deviceInfo = _pinPadsvc.GetDeviceInformation(System.Guid.NewGuid.ToString)
+            If deviceInfo Is Nothing OrElse Not String.IsNullOrWhiteSpace(deviceInfo.Exception) Then
                 pinPadOnline = False
             End If
         Catch ex As Exception

@@ -57,7 +57,7 @@ Partial Public Class ModuleController
     <EventSubscription("CardBalanceCorrectionOnline", Thread:=ThreadOption.UserInterface)>
     Public Sub OnCardBalanceCorrectionOnline(sender As Object, e As EventArgs)
 
-        Dim path As String
+        Dim hostReturnCode As String
         Dim houseHoldID As String = String.Empty
         Dim cardNumber As String = String.Empty
 
@@ -75,7 +75,7 @@ Partial Public Class ModuleController
         Try
             Dim PAN As String = GetOnlinePAN(False, False)
             If Not String.IsNullOrWhiteSpace(PAN) AndAlso PAN.Length = 16 Then
-                Dim errMsgBool As Boolean = True
+                Dim doNotRollback As Boolean = True
                 Dim sameEU As Boolean = IsSameEU(PAN)
 
                 selPan = SearchForPAN(CType(PAN, Decimal), Not sameEU)
@@ -119,13 +119,13 @@ Partial Public Class ModuleController
 
                         DisplayStatus("Querying EBT Host")
 
-                        path = GetBenefitBalance(houseHoldID, incFamId, cardNumber, selPan.Agency, selPan.Clinic)
+                        hostReturnCode = GetBenefitBalance(houseHoldID, incFamId, cardNumber, selPan.Agency, selPan.Clinic)
 
                         ' The message is fetched before the validity check. An invalid response aborts
                         ' the correction, while a valid response that carries a message is shown and
                         ' the correction goes on.
-                        Dim hostErrorMessage As String = GetHostErrorMessage(path, errMsgBool)
-                        If Not IsValidHostResponse(path) Then
+                        Dim hostErrorMessage As String = GetHostErrorMessage(hostReturnCode, doNotRollback)
+                        If Not IsValidHostResponse(hostReturnCode) Then
                             MessageBox.Show(hostErrorMessage, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                             UnLockMouse()
                             DisplayStatus("Ready")
@@ -215,7 +215,7 @@ Partial Public Class ModuleController
                             balanceCorrectionPopUp.IncomeFamily = selPan.incomeFamily
 
                             ' Mouse input is let through only while the modal popup is open; it is
-                            ' locked again at 237.
+                            ' locked again by TempReLockMouse once it closes.
                             TempUnLockMouse()
                             ' Built before the popup is shown, so it holds the balance as it was
                             ' before any edit.
@@ -261,48 +261,47 @@ Partial Public Class ModuleController
 
                             If overwrite Then
 
-                                Dim bbddsc As New BenefitsDateComparer
                                 ' This sort decides the final order (oldest first). The edited period
                                 ' gets the transaction ID and is sent as the credit.
-                                benefitEntity.Sort(bbddsc)
+                                benefitEntity.Sort(New BenefitsDateComparer)
 
                                 DisplayStatus("Saving Benefit Data and writing xml...")
 
                                 _clinicServicesDataService.GetEBTCardByCardNumber(ccNr)
                                 Dim ebtCard As cEBTCardDataSetEntity = _clinicServicesDataService.EBTCardDataSetEntity
-                                ' The adjustment is recorded before any host call. It is completed at
-                                ' 312 only when the host updates succeed.
-                                Dim FFID As Integer = WriteFoodAdjustmentTransaction(cardNumber, dgs.FamilyID, foodAdjustments, ebtCard, oldFile, reason, comment)
+                                ' The adjustment is recorded before any host call. It is completed by
+                                ' UpdateFoodAdjustmentTransaction only when the host updates succeed.
+                                Dim adjustmentUniqueNr As Integer = WriteFoodAdjustmentTransaction(cardNumber, dgs.FamilyID, foodAdjustments, ebtCard, oldFile, reason, comment)
 
-                                ' Example: FFID 1234 becomes "0000001234", and without "CDP" the
+                                ' Example: adjustmentUniqueNr 1234 becomes "0000001234", and without "CDP" the
                                 ' debit's site ID becomes "990000001234".
-                                Dim paddedSiteId As String = FFID.ToString.PadLeft(10, "0"c)
+                                Dim paddedSiteId As String = adjustmentUniqueNr.ToString.PadLeft(10, "0"c)
 
                                 If _emulatorSubDir <> "CDP" Then
                                     adjustmentEDIS.IssuingSiteID = "99" & paddedSiteId
                                 End If
 
-                                balanceCorrectionPopUp.BenefitsOnCard.IssuingSiteID = FFID.ToString
+                                balanceCorrectionPopUp.BenefitsOnCard.IssuingSiteID = adjustmentUniqueNr.ToString
 
                                 Dim benefitSuccess As Boolean = True
 
                                 ' The debit is skipped when the old balance has no items or units, as
-                                ' with the empty period made at 159.
+                                ' with the empty period made above when the host has none.
                                 If adjustmentEDIS.AvailableUnits.Count > 0 AndAlso adjustmentEDIS.ItemCode.Count > 0 Then
                                     DisplayStatus("Debiting Benefit Balance")
 
-                                    path = AdjustBenefitBalance(houseHoldID, incFamId, cardNumber, selPan.Agency, selPan.Clinic, "003", adjustmentEDIS)
+                                    hostReturnCode = AdjustBenefitBalance(houseHoldID, incFamId, cardNumber, selPan.Agency, selPan.Clinic, "003", adjustmentEDIS)
 
-                                    hostErrorMessage = GetHostErrorMessage(path, errMsgBool)
+                                    hostErrorMessage = GetHostErrorMessage(hostReturnCode, doNotRollback)
 
                                     ' A timeout is not handled as a failure here; only a message with
                                     ' it marks the debit as failed.
-                                    If Not IsValidHostResponse(path) AndAlso Not IsTimeout(path) Then
+                                    If Not IsValidHostResponse(hostReturnCode) AndAlso Not IsTimeout(hostReturnCode) Then
                                         MessageBox.Show(hostErrorMessage, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-                                        ' When errMsgBool comes back False, the correction stops
+                                        ' When doNotRollback comes back False, the correction stops
                                         ' before the credit, the transaction update and the
                                         ' unsent-benefits check.
-                                        If Not errMsgBool Then
+                                        If Not doNotRollback Then
                                             UnLockMouse()
                                             DisplayStatus("Ready")
                                             Return
@@ -330,11 +329,11 @@ Partial Public Class ModuleController
                                 If emptyBenefits = False And benefitSuccess Then
                                     DisplayStatus("Crediting Benefit Balance")
 
-                                    path = AdjustBenefitBalance(houseHoldID, incFamId, cardNumber, selPan.Agency, selPan.Clinic, "001", newIssuedInfo)
+                                    hostReturnCode = AdjustBenefitBalance(houseHoldID, incFamId, cardNumber, selPan.Agency, selPan.Clinic, "001", newIssuedInfo)
 
-                                    hostErrorMessage = GetHostErrorMessage(path, errMsgBool)
+                                    hostErrorMessage = GetHostErrorMessage(hostReturnCode, doNotRollback)
 
-                                    If Not IsValidHostResponse(path) AndAlso Not IsTimeout(path) Then
+                                    If Not IsValidHostResponse(hostReturnCode) AndAlso Not IsTimeout(hostReturnCode) Then
                                         MessageBox.Show(hostErrorMessage, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                         benefitSuccess = False
                                         errorOccured = True
@@ -346,7 +345,7 @@ Partial Public Class ModuleController
 
                                 ' Runs only when neither the debit nor the credit failed.
                                 If benefitSuccess Then
-                                    UpdateFoodAdjustmentTransaction(cardNumber, dgs.FamilyID, FFID)
+                                    UpdateFoodAdjustmentTransaction(cardNumber, dgs.FamilyID, adjustmentUniqueNr)
                                 End If
 
 
@@ -359,14 +358,12 @@ Partial Public Class ModuleController
                                     Else
                                         Dim errMsg As cErrorMessage = errService.GetErrorMessage(10113)
                                         errMsg.PublicErrorDc = String.Format(errMsg.PublicErrorDc, ErrorMessage)
-                                        Dim errno As Integer = errMsg.PublicErrorCd
-                                        MessageBox.Show(errno.ToString & " " & errMsg.PublicErrorDc, "Account Balance Correction", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                                        MessageBox.Show(errMsg.PublicErrorCd.ToString & " " & errMsg.PublicErrorDc, "Account Balance Correction", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                     End If
                                 Else
                                     Dim errMsg As cErrorMessage = errService.GetErrorMessage(10113)
                                     errMsg.PublicErrorDc = String.Format(errMsg.PublicErrorDc, ErrorMessage)
-                                    Dim errno As Integer = errMsg.PublicErrorCd
-                                    MessageBox.Show(errno.ToString & " " & errMsg.PublicErrorDc, "Account Balance Correction", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                                    MessageBox.Show(errMsg.PublicErrorCd.ToString & " " & errMsg.PublicErrorDc, "Account Balance Correction", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                 End If
                             End If
                         End If
@@ -388,8 +385,7 @@ Partial Public Class ModuleController
                     ' No household matched this PAN.
                     Dim errMsg As cErrorMessage = errService.GetErrorMessage(10134)
                     errMsg.PublicErrorDc = String.Format(errMsg.PublicErrorDc)
-                    Dim errno As Integer = errMsg.PublicErrorCd
-                    MessageBox.Show(errno.ToString & " " & errMsg.PublicErrorDc, "Account Balance Correction", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    MessageBox.Show(errMsg.PublicErrorCd.ToString & " " & errMsg.PublicErrorDc, "Account Balance Correction", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     GoTo Done
                 End If
             End If
@@ -412,7 +408,7 @@ Done:
     <EventSubscription("CardPrintBenefitsOnline", Thread:=ThreadOption.UserInterface)>
     Public Sub OnCardPrintBenefitsOnline(sender As Object, e As EventArgs)
 
-        Dim path As String
+        Dim hostReturnCode As String
         Dim houseHoldID As String = String.Empty
         Dim cardNumber As String = String.Empty
         Dim incFamId As Guid? = Nothing
@@ -450,13 +446,13 @@ Done:
 
 
             If Not String.IsNullOrWhiteSpace(houseHoldID) Then
-                path = GetBenefitBalance(houseHoldID, incFamId, cardNumber, selPan.Agency, selPan.Clinic)
-                Dim errMsg As Boolean = True
-                Dim hostErrorMessage As String = GetHostErrorMessage(path, errMsg)
+                hostReturnCode = GetBenefitBalance(houseHoldID, incFamId, cardNumber, selPan.Agency, selPan.Clinic)
+                Dim doNotRollback As Boolean = True
+                Dim hostErrorMessage As String = GetHostErrorMessage(hostReturnCode, doNotRollback)
 
                 ' Only an invalid response shows the host message. A valid response prints even
                 ' when a message is present.
-                If IsValidHostResponse(path) Then
+                If IsValidHostResponse(hostReturnCode) Then
 
                     ' The receipt comes from GetMostRecentBenefits, not from the host reply; the
                     ' host query only decides whether printing happens.
@@ -497,7 +493,6 @@ Done:
 
         Dim houseHoldID As String = String.Empty
         Dim cardNumber As String = String.Empty
-        Dim incFamId As Guid? = Nothing
         Dim selPan As New SelectPANData
 
         Try
@@ -518,7 +513,6 @@ Done:
                 If selPan.incFID.HasValue And selPan.householdID.HasValue Then
                     cardNumber = selPan.eWICCardNr.Value
                     houseHoldID = selPan.householdID.Value.ToString
-                    incFamId = selPan.incFID.Value
                 End If
             End If
 

@@ -21,9 +21,9 @@ Partial Public Class ModuleController
 
         ' The period start is this month's PeriodStartDay, and only a benefit starting exactly
         ' then is used. With no such benefit or no current family, nothing changes.
-        Dim maxIssueDate As New Date(Date.Now.Year, Date.Now.Month, PeriodStartDay)
-        Dim bene As BenefitsData = benesList.Where(Function(b) (b.StartDate) = maxIssueDate.Date).[Select](Function(bene1) bene1).FirstOrDefault()
-        If Not bene Is Nothing AndAlso Convert.ToDateTime(bene.StartDate) = maxIssueDate.Date AndAlso Not CurrentIncomeFamily Is Nothing Then
+        Dim periodStart As New Date(Date.Now.Year, Date.Now.Month, PeriodStartDay)
+        Dim bene As BenefitsData = benesList.Where(Function(b) (b.StartDate) = periodStart.Date).[Select](Function(bene1) bene1).FirstOrDefault()
+        If Not bene Is Nothing AndAlso Convert.ToDateTime(bene.StartDate) = periodStart.Date AndAlso Not CurrentIncomeFamily Is Nothing Then
             Dim beneStartDate As Date = Convert.ToDateTime(bene.StartDate)
             ' With no matching issuance this stays MinValue, and adjustments are then limited only
             ' by the period start.
@@ -94,19 +94,19 @@ Partial Public Class ModuleController
                 GetCategoryFromContainer(pConId, majCat, subCat)
                 ' Example: major category 2 and subcategory 15 give "02015".
                 Dim category As String = majCat.ToString("00") & subCat.ToString("000")
-                Dim authNumber As Decimal = 0D
+                Dim authorizedQty As Decimal = 0D
                 Dim idx As Integer = bene.ItemCode.IndexOf(category)
                 If idx >= 0 Then
                     ' AvailableUnits is read at the index found in ItemCode, so the two must stay
                     ' aligned. A missing category or a negative balance authorises 0.
-                    authNumber = IIf(bene.AvailableUnits.Item(idx) < 0, 0, bene.AvailableUnits.Item(idx))
+                    authorizedQty = IIf(bene.AvailableUnits.Item(idx) < 0, 0, bene.AvailableUnits.Item(idx))
                 End If
                 If EBTDeliveryMode.IsEqual("Smart Card") Then
                     ' Smart Card units are divided by 100, so 250 becomes 2.5.
-                    authNumber = authNumber / 100D
+                    authorizedQty = authorizedQty / 100D
                 End If
                 ' Example: 3 used against 2.5 authorised leaves 0.5 undistributed.
-                Dim undistributed As Decimal = usedQty - authNumber
+                Dim undistributed As Decimal = usedQty - authorizedQty
                 If undistributed > 0D Then
                     ' add to current - undistributed
                     Dim udFood As cEBTUndistributedFood = CurrentIncomeFamily.cEBTUndistributedFoodList.Where(Function(food) food.PCon_ID = pConId).FirstOrDefault()
