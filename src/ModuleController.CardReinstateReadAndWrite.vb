@@ -101,7 +101,7 @@ Partial Public Class ModuleController
     Public Sub OnReadBenefitsFromCard(ByVal sender As Object, ByVal e As Infrastructure.Interface.EventArgs(Of String, Boolean))
         ' The requested number is trimmed here and compared with the trimmed PAN read from the
         ' card.
-        Dim cardcardNumber As String = e.First.Trim()
+        Dim requestedPAN As String = e.First.Trim()
         Dim intializeSessionCardReader As Boolean = e.Second
         Dim benefitData As BenefitsData = Nothing
         Dim isValidCard As Boolean = False
@@ -146,7 +146,7 @@ Partial Public Class ModuleController
                     'is valid pan number decimal?
                     If (Not String.IsNullOrWhiteSpace(PANNumber)) AndAlso Decimal.TryParse(PANNumber, cardNumber) Then
                         'If PANNumner From Card = PANNumber Then Proceed Else ErrorMessage
-                        If PANNumber.Trim = cardcardNumber Then
+                        If PANNumber.Trim = requestedPAN Then
                             DisplayMessage("Read_Data")
                             ' The card is rejected when its state is Nothing or its
                             ' StatusChangeReason is "1" or "12".
@@ -154,9 +154,8 @@ Partial Public Class ModuleController
                             'If StatusChange is not equal to '1' or '12', error
                             If (Not cardState Is Nothing) AndAlso cardState.StatusChangeReason <> "1" _
                                                         AndAlso cardState.StatusChangeReason <> "12" Then
-                                Dim benefitdata1 As New List(Of BenefitsData)
                                 ' A Nothing or empty result gets error 10108.
-                                benefitdata1 = _edis.ReadBenefits()
+                                Dim benefitdata1 As List(Of BenefitsData) = _edis.ReadBenefits()
                                 'Is benefitdata1 Is not EOF Or benefitdata1 Is not RecordCount = 0
                                 If (Not benefitdata1 Is Nothing) AndAlso benefitdata1.Count > 0 Then
                                     ' In session mode only the record for the current period
@@ -275,7 +274,7 @@ Partial Public Class ModuleController
     <EventSubscription("WriteBenefitsToCard", Thread:=ThreadOption.UserInterface)> _
     Public Sub OnWriteBenefitsToCard(ByVal sender As Object, ByVal e As Infrastructure.Interface.EventArgs(Of String, List(Of Boolean), List(Of BenefitsData), cIncomeFamily, cFamilyClinic))
         Dim isValid As Boolean = False
-        Dim cardcardNumber As String = e.First.Trim()
+        Dim requestedPAN As String = e.First.Trim()
         ' e.Second must hold at least two entries. It is read before the Try, so a shorter
         ' list throws back to the publisher of the event.
         Dim processPin As Boolean = e.Second(0)
@@ -314,7 +313,7 @@ Partial Public Class ModuleController
                     'if PAN number is not empty, is a valid decimal and matches the card number
                     If PANNumber.Length > 0 AndAlso _
                         Decimal.TryParse(PANNumber, cardNumber) AndAlso _
-                        PANNumber = cardcardNumber Then
+                        PANNumber = requestedPAN Then
                         'Display 'Reading card.  Do Not Remove Card.'
                         DisplayMessage("Read_Data")
                         Dim cardstate As CardState = _edis.ReadCardState()
@@ -374,17 +373,13 @@ Partial Public Class ModuleController
                             MessageBox.Show(_error.PublicErrorCd.ToString & " " & _error.PublicErrorDc, "Benefit Inquiry", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         End If
                     Else
-                        ' inValidCardStatus is always True, so the first test means
-                        ' "InvalidCardForSystem is set" and the ElseIf means "the PAN differs
-                        ' from the requested number".
-                        Dim inValidCardStatus As Boolean = True
-                        If inValidCardStatus = _edisService.InvalidCardForSystem Then
+                        If _edisService.InvalidCardForSystem Then
                             'displays the error message to show the inserted card is inValid card#
                             MessageBox.Show("Card has invalid BIN or Type, " & _
                                             "Valid BIN - " & ValidPANBIN & ", Valid Type - " & ValidPANType & " for the system " & _
                                              SystemName, "Read Card Number", _
                                             MessageBoxButtons.OK, MessageBoxIcon.Error)
-                        ElseIf inValidCardStatus = (Not PANNumber = cardcardNumber) Then
+                        ElseIf Not PANNumber = requestedPAN Then
                             MessageBox.Show("Card in the card reader does not match the active card number of the economic unit", "Read Card Number", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         Else
                             ' This branch is reached only when the PAN equals the requested

@@ -325,7 +325,6 @@ Partial Public Class ModuleController
                             End If
 
                             If cardCyleSucc Then
-                                Dim cardReplaceSucc As Boolean
                                 ReplaceCardTrans("REPL", _currentIncomeFamily.ActiveCardNr, False, prevCardStillActive, hotCardReasonCd.ToString, False)
                                 If hotAsActive Then
                                     ' A new window is computed only when none is stored.

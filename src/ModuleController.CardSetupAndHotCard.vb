@@ -349,14 +349,14 @@ Partial Public Class ModuleController
 
         Dim blnReplaceSetup As Boolean = e.First
         ' The integer reason code is passed on as text.
-        Dim intCodeHotCardReason As String = CStr(e.Second)  'Integer
+        Dim codeHotCardReason As String = CStr(e.Second)
         Dim datHotCardEffectiveDate As DateTimeOffset = e.Third
         Dim addTimeout As Boolean = False
 
         Me._currentIncomeFamily = e.Fourth
 
         'Hot Card and update elements in the cIncomeFamily object
-        Dim bIsHotCarded As Boolean = HotCard(blnReplaceSetup, intCodeHotCardReason, datHotCardEffectiveDate, addTimeout)
+        Dim bIsHotCarded As Boolean = HotCard(blnReplaceSetup, codeHotCardReason, datHotCardEffectiveDate, addTimeout)
 
         ' The transfer date is calculated and the family fields are updated even when the hot
         ' card failed. Only the save request below depends on bIsHotCarded.

@@ -131,9 +131,8 @@ Partial Public Class ModuleController
 #Region " Online Commands "
 
     Private Sub SignOn(ByVal incFID As Guid)
-        Dim sysParamaterService As TALMEBEX.SystemParameterController.Interface.Services.ISystemParameterService = _sysParamService
-        Dim UserIDParameter = sysParamaterService.GetSystemParameter("System.EBT.Online.SystemwideSignOnUserID")
-        Dim PasswordParameter = sysParamaterService.GetSystemParameter("System.EBT.Online.SystemwideSignOnPassword")
+        Dim UserIDParameter = _sysParamService.GetSystemParameter("System.EBT.Online.SystemwideSignOnUserID")
+        Dim PasswordParameter = _sysParamService.GetSystemParameter("System.EBT.Online.SystemwideSignOnPassword")
         ' A missing user ID or password parameter clears the token, so later requests run without
         ' one.
         If UserIDParameter Is Nothing Or PasswordParameter Is Nothing Then
@@ -148,7 +147,7 @@ Partial Public Class ModuleController
                     Dim signOnObject As New XElement("SignOn",
                                                      New XElement("UserId", UserID),
                                                      New XElement("Password", Password))
-                    Dim responseString = SendReceiveEBTHostMessage("0000", incFID, signOnObject)
+                    SendReceiveEBTHostMessage("0000", incFID, signOnObject)
                 End If
             Else
                 Dim loginService As TALMEBEX.LoginController.Interface.Services.ILoginService = WorkItem.Services.Get(Of TALMEBEX.LoginController.Interface.Services.ILoginService)(True)
@@ -162,7 +161,6 @@ Partial Public Class ModuleController
                     ' A missing response keeps whatever token was held before.
                     If ebtHostResponse IsNot Nothing Then
                         _securityToken = ebtHostResponse.SecurityToken
-                        Dim responseString = ebtHostResponse.Result
                     End If
                 End If
             End If
@@ -208,7 +206,7 @@ Partial Public Class ModuleController
                 Else
                     _securityToken = ebtHostResponse.SecurityToken
                     Dim response = ebtHostResponse.Result
-                    Dim messageIsGood As Boolean = False
+                    Dim hasRejectedCode As Boolean = False
                     ' An empty result leaves responseString as "" and no balances.
                     If response.Count > 0 Then
                         For Each benefits In response
@@ -217,17 +215,17 @@ Partial Public Class ModuleController
                             ' the scan, and no balances are mapped. responseString then holds that
                             ' code; if every entry passes, it holds the last entry's code.
                             If Not IsValidHostResponse(responseString) Then
-                                messageIsGood = True
+                                hasRejectedCode = True
                                 Exit For
                             End If
                         Next
-                        If Not messageIsGood Then
+                        If Not hasRejectedCode Then
                             For Each benefitBalance In response
                                 Dim newBenefitBalance As New BenefitsData
                                 Dim benefitBalanceDate = Date.Parse(benefitBalance.BenefitStartDate)
                                 newBenefitBalance.StartDate = benefitBalanceDate.Date.ToString("yyyy-MM-dd")
                                 benefitBalanceDate = Date.Parse(benefitBalance.BenefitEndDate)
-                                Dim foodRulesState As Boolean = True
+                                Dim noItemCodesMapped As Boolean = True
                                 newBenefitBalance.EndDate = benefitBalanceDate.Date.ToString("yyyy-MM-dd")
                                 newBenefitBalance.IssuingSiteID = CStr(benefitBalance.UniqueBenefitID)
                                 newBenefitBalance.AllUniqueBenefitIDs.Add(Convert.ToInt64(benefitBalance.UniqueBenefitID))
@@ -247,14 +245,14 @@ Partial Public Class ModuleController
                                         ' exceed five characters.
                                         newBenefitBalance.ItemCode.Add(foodBenefitBalance.CategoryCode.Trim.PadLeft(2, "0"c) & foodBenefitBalance.SubcategoryCode.Trim.PadLeft(3, "0"c))
                                         newBenefitBalance.AvailableUnits.Add(CStr(foodBenefitBalance.AvailableBenefitQuantity))
-                                        foodRulesState = False
+                                        noItemCodesMapped = False
                                     End If
                                 Next
                                 ' If no food balance in this benefit carried both codes, the whole
                                 ' result is dropped, not just this entry: _onlineBenefits is
                                 ' emptied and mapping stops, so callers see either every benefit
                                 ' up to here or none.
-                                If foodRulesState Then
+                                If noItemCodesMapped Then
                                     _onlineBenefits.Clear()
                                     Exit For
                                 End If
@@ -284,11 +282,9 @@ Partial Public Class ModuleController
                 Else
                     responseString = ebtHostResponse.ReturnCode
                     Dim response = ebtHostResponse.Result
-                    Dim messageIsGood As Boolean = False
                     ' A missing or empty result leaves _onlineBenefits empty while responseString
                     ' still carries the host ReturnCode.
-                    If response IsNot Nothing AndAlso response.BenefitBalances.Count > 0 AndAlso Not messageIsGood Then
-                        Dim possibleBenefitTypes As New List(Of Date)
+                    If response IsNot Nothing AndAlso response.BenefitBalances.Count > 0 Then
                         ' Benefits are processed by start date ascending, and for the same start
                         ' date by UniqueBenefitID descending. Date.Parse throws on a start or end
                         ' date it cannot read.
@@ -299,7 +295,7 @@ Partial Public Class ModuleController
                             newBenefitBalance.IssuingSiteID = CStr(benefitBalance.UniqueBenefitID.Value)
                             newBenefitBalance.AllUniqueBenefitIDs.AddRange(benefitBalance.AllUniqueBenefitIDs)
                             benefitBalanceDate = Date.Parse(benefitBalance.BenefitEndDate)
-                            Dim foodRulesState As Boolean = True
+                            Dim noItemCodesMapped As Boolean = True
                             newBenefitBalance.EndDate = benefitBalanceDate.Date.ToString("yyyy-MM-dd")
                             newBenefitBalance.ItemCode.Clear()
                             newBenefitBalance.AvailableUnits.Clear()
@@ -312,13 +308,13 @@ Partial Public Class ModuleController
                                 If Not String.IsNullOrWhiteSpace(foodBenefitBalance.CategoryCode) AndAlso Not String.IsNullOrWhiteSpace(foodBenefitBalance.SubcategoryCode) Then
                                     newBenefitBalance.ItemCode.Add(foodBenefitBalance.CategoryCode.Trim.PadLeft(2, "0"c) & foodBenefitBalance.SubcategoryCode.Trim.PadLeft(3, "0"c))
                                     newBenefitBalance.AvailableUnits.Add(CStr(foodBenefitBalance.AvailableBenefitQuantity))
-                                    foodRulesState = False
+                                    noItemCodesMapped = False
                                 End If
                             Next
                             ' If no food balance in this benefit carried both codes, every benefit
                             ' mapped so far is discarded and mapping stops, leaving
                             ' _onlineBenefits empty.
-                            If foodRulesState Then
+                            If noItemCodesMapped Then
                                 _onlineBenefits.Clear()
                                 Exit For
                             End If
@@ -393,9 +389,7 @@ Partial Public Class ModuleController
 
         Dim benefitStateData As New List(Of BenefitsData)
         benefitStateData.Add(benefitData)
-        Dim returnCode As String = String.Empty
-        returnCode = AdjustBenefitBalance(householdID, incFID, eWICCardNumber, localAgencyID, clinicID, benefitActionCode, benefitStateData)
-        Return returnCode
+        Return AdjustBenefitBalance(householdID, incFID, eWICCardNumber, localAgencyID, clinicID, benefitActionCode, benefitStateData)
     End Function
 
 #End Region

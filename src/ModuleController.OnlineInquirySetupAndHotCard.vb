@@ -151,13 +151,13 @@ Partial Public Class ModuleController
         _currentIncomeFamily = e.First
         _familyClinic = e.Second
 
-        Dim clinicServices As cBenefitFamily
+        Dim benefitFamily As cBenefitFamily
         LockMouse()
 
         Dim sCardNo As String = GetOnlinePAN(False, True)
 
         If ((Not String.IsNullOrWhiteSpace(sCardNo)) AndAlso (sCardNo.Length = 16)) Then
-            clinicServices = _clinicServicesDataService.BenefitFamily
+            benefitFamily = _clinicServicesDataService.BenefitFamily
 
             If (Not String.IsNullOrWhiteSpace(sCardNo)) Then
 
@@ -174,7 +174,7 @@ Partial Public Class ModuleController
 
                         _clinicServicesDataService.SaveBenefitFamily()
                         _clinicServicesDataService.GetBenefitFamily(_currentIncomeFamily.BFam_ID)
-                        clinicServices = _clinicServicesDataService.BenefitFamilyDatasetEntity.cBenefitFamilyList.Item(0)
+                        benefitFamily = _clinicServicesDataService.BenefitFamilyDatasetEntity.cBenefitFamilyList.Item(0)
 
                         Dim activeCard As cEBTCard = _currentIncomeFamily.CurrentActiveCard
 
@@ -183,7 +183,7 @@ Partial Public Class ModuleController
                         ' Exit For inside the inner loop leaves only the card loop; the check
                         ' below ends the family loop once an active card is found.
                         If (_currentIncomeFamily.CurrentActiveCard Is Nothing) Then
-                            For Each incfam As cIncomeFamily In clinicServices.cIncomeFamilyList
+                            For Each incfam As cIncomeFamily In benefitFamily.cIncomeFamilyList
                                 For Each ebtCrd As cEBTCard In incfam.cEBTCardList
                                     If (ebtCrd.CardNr = Convert.ToDecimal(sCardNo)) Then
                                         _currentIncomeFamily = incfam
@@ -204,7 +204,7 @@ Partial Public Class ModuleController
                                         Where ct.EBTTransactionTypeCd = "SETP" _
                                         Select ct).FirstOrDefault
 
-                        Dim rslt As String = SetupCard(clinicServices, _currentIncomeFamily.ID, sCardNo)
+                        Dim rslt As String = SetupCard(benefitFamily, _currentIncomeFamily.ID, sCardNo)
                         Dim elegibilityCheck As Boolean = True
                         Dim errMsg As Object = GetHostErrorMessage(rslt, elegibilityCheck)
 
@@ -309,22 +309,21 @@ Partial Public Class ModuleController
 
         LockMouse()
 
-        Dim agencyNo As String = e.Second
-        Dim expMonYr As DateTimeOffset = e.Third
+        Dim hotCardReason As String = e.Second
+        Dim hotCardEffectiveDate As DateTimeOffset = e.Third
         _currentIncomeFamily = e.Fourth
-        Dim hotCardDate As DateTimeOffset = DateTimeOffset.Now
 
-        Dim bc As Decimal? = Nothing
+        Dim cardNr As Decimal? = Nothing
 
         ' The active card number is preferred. The hot card number is used only when there is
         ' no active card.
         If Not _currentIncomeFamily.ActiveCardNr Is Nothing Then
-            bc = _currentIncomeFamily.ActiveCardNr
+            cardNr = _currentIncomeFamily.ActiveCardNr
         ElseIf Not _currentIncomeFamily.HotCardNr Is Nothing Then
-            bc = _currentIncomeFamily.HotCardNr
+            cardNr = _currentIncomeFamily.HotCardNr
         End If
 
-        Dim rslt As String = DeactivateCard(_clinicServicesDataService.BenefitFamily, _currentIncomeFamily.EconomicUnitNr.ToString, _currentIncomeFamily.ID, CStr(bc.Value), agencyNo)
+        Dim rslt As String = DeactivateCard(_clinicServicesDataService.BenefitFamily, _currentIncomeFamily.EconomicUnitNr.ToString, _currentIncomeFamily.ID, CStr(cardNr.Value), hotCardReason)
         Dim elegibilityCheck As Boolean = True
         Dim errMsg As String = GetHostErrorMessage(rslt, elegibilityCheck)
 
@@ -343,7 +342,7 @@ Partial Public Class ModuleController
 
         ' HotCard is told whether the host timed out. The family is saved only when HotCard
         ' returns True.
-        If HotCard(False, agencyNo, expMonYr, IsTimeout(rslt)) Then
+        If HotCard(False, hotCardReason, hotCardEffectiveDate, IsTimeout(rslt)) Then
 
             RaiseEvent SaveFamilyRequest(Me, New EventArgs)
 

@@ -48,11 +48,9 @@ Partial Public Class ModuleController : Inherits WorkItemController
             'get AppCode and args from event args
             _currentIncomeFamily = e.First
             _familyClinic = e.Second
-            Dim replaceReasonKey As Integer = e.Third
-            Dim comment As String = e.Fourth
+            Dim replaceReasonCd As String = e.Fourth
 
             Dim activeCard As Boolean = False
-            Dim hotCardEffectiveDate As DateTimeOffset = DateTimeOffset.MinValue
             Dim cardDate As DateTimeOffset = DateTimeOffset.Now
             Dim isReplaceCardEligible As Boolean = True
 
@@ -109,9 +107,6 @@ Partial Public Class ModuleController : Inherits WorkItemController
                         activeCard = True
                     End If
 
-                    If _currentIncomeFamily.HotCardEffectiveDate.HasValue Then
-                        hotCardEffectiveDate = _currentIncomeFamily.HotCardEffectiveDate.Value
-                    End If
 
                 End If
             End If
@@ -131,16 +126,13 @@ Partial Public Class ModuleController : Inherits WorkItemController
 
                 End If
 
-                Dim replacementPAN As String = String.Empty
-                Dim selectedPAN = New SelectPANData()
 
                 ' Updated the logic on how the PAN is obtained for task #2618
-                Dim onlinePAN As String = GetOnlinePAN(False, True)
+                Dim replacementPAN As String = GetOnlinePAN(False, True)
 
                 ' Anything other than a 16-character PAN, including a cancelled dialog, ends
                 ' the replacement without a message here.
-                If Not String.IsNullOrWhiteSpace(onlinePAN) AndAlso onlinePAN.Length = 16 Then
-                    replacementPAN = onlinePAN
+                If Not String.IsNullOrWhiteSpace(replacementPAN) AndAlso replacementPAN.Length = 16 Then
 
                     Dim benefitFamily As cBenefitFamily
                     benefitFamily = _clinicServicesDataService.BenefitFamily
@@ -208,7 +200,7 @@ Partial Public Class ModuleController : Inherits WorkItemController
                                         If (activeCard) Then
 
                                             'Perform Hot Card first and then activate the new card
-                                            cardStatus = ReplaceCard(benefitFamily, _currentIncomeFamily.EconomicUnitNr.ToString(), _currentIncomeFamily.ID, activeHotCardNr, replacementPAN, comment, True)
+                                            cardStatus = ReplaceCard(benefitFamily, _currentIncomeFamily.EconomicUnitNr.ToString(), _currentIncomeFamily.ID, activeHotCardNr, replacementPAN, replaceReasonCd, True)
 
                                             isReplaceCardEligible = True
                                             displayMessage = GetHostErrorMessage(cardStatus, isReplaceCardEligible)
@@ -244,7 +236,7 @@ Partial Public Class ModuleController : Inherits WorkItemController
                                             'call to Hot Card Status change
                                             DisplayStatus("Hot Card transaction in process ...")
 
-                                            retValue = HotCard(True, comment, cardDate, IsTimeout(cardStatus))
+                                            retValue = HotCard(True, replaceReasonCd, cardDate, IsTimeout(cardStatus))
 
                                         End If
 
@@ -258,7 +250,7 @@ Partial Public Class ModuleController : Inherits WorkItemController
                                         If Not isHotCardSuccessful Then
 
                                             'Perform Replacement logic
-                                            cardStatus = ReplaceCard(benefitFamily, _currentIncomeFamily.EconomicUnitNr.ToString(), _currentIncomeFamily.ID, activeHotCardNr, replacementPAN, comment, False)
+                                            cardStatus = ReplaceCard(benefitFamily, _currentIncomeFamily.EconomicUnitNr.ToString(), _currentIncomeFamily.ID, activeHotCardNr, replacementPAN, replaceReasonCd, False)
 
                                             If Not IsValidHostResponse(cardStatus) AndAlso Not IsTimeout(cardStatus) Then
 
@@ -279,7 +271,7 @@ Partial Public Class ModuleController : Inherits WorkItemController
 
                                         End If
                                         '8. Setting vCARDDATE is being done in ReplaceCardTrans
-                                        ReplaceCardTrans("REPL", _currentIncomeFamily.ActiveCardNr, False, activeCard, comment, IsTimeout(cardStatus))
+                                        ReplaceCardTrans("REPL", _currentIncomeFamily.ActiveCardNr, False, activeCard, replaceReasonCd, IsTimeout(cardStatus))
                                         RaiseEvent SaveFamilyRequest(Me, New EventArgs())
 
                                     Else
@@ -337,8 +329,6 @@ Partial Public Class ModuleController : Inherits WorkItemController
 
         LockMouse()
 
-        benefitFamily = e.First
-        IncomeFamilyId = e.Second
 
         If Not benefitFamily Is Nothing AndAlso IncomeFamilyId.HasValue AndAlso IncomeFamilyId <> Guid.Empty Then
             Dim isEBARetryEligible As Boolean = True
@@ -376,8 +366,8 @@ Partial Public Class ModuleController : Inherits WorkItemController
 
     <EventSubscription("ReadBenefits", Thread:=ThreadOption.UserInterface)> _
     Public Sub OnReadBenefits(ByVal sender As Object, ByVal e As Infrastructure.Interface.EventArgs(Of Long, cIncomeFamily, String, Boolean))
-        Dim ebtCardNr As String = e.First.ToString()
-        Dim agentNr = e.Third
+        Dim householdID As String = e.First.ToString()
+        Dim eWICCardNr = e.Third
         Dim incomeFamily As cIncomeFamily = e.Second
         Dim incomeFamilyId As Guid = incomeFamily.ID
         Dim getCurrentBenefits As Boolean = e.Fourth
@@ -386,10 +376,10 @@ Partial Public Class ModuleController : Inherits WorkItemController
 
         LockMouse()
 
-        If Not String.IsNullOrWhiteSpace(ebtCardNr) Then
+        If Not String.IsNullOrWhiteSpace(householdID) Then
 
             Dim isBalanceEBARetryEligible As Boolean = True
-            Dim result = GetBenefitBalance(ebtCardNr, incomeFamilyId, agentNr, String.Empty, String.Empty)
+            Dim result = GetBenefitBalance(householdID, incomeFamilyId, eWICCardNr, String.Empty, String.Empty)
             If Not IsValidHostResponse(result) Then
 
                 MessageBox.Show(GetHostErrorMessage(result, isBalanceEBARetryEligible), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -438,32 +428,32 @@ Partial Public Class ModuleController : Inherits WorkItemController
     Public Sub OnUpdateBenefits(ByVal sender As Object, ByVal e As Infrastructure.Interface.EventArgs(Of Long, cBenefitFamily, String, List(Of BenefitsData), String))
 
 
-        Dim ebtCardNr As String = e.First.ToString()
-        Dim agentNr As String = e.Third
+        Dim householdID As String = e.First.ToString()
+        Dim eWICCardNr As String = e.Third
         Dim incomeFamilyId As Guid = Guid.Empty
         Dim benefitFamily As cBenefitFamily = e.Second
         Dim updatedBenefits As List(Of BenefitsData) = e.Fourth
-        Dim economicUnit As String = String.Empty
-        Dim laClinicId As String = String.Empty
+        Dim localAgencyID As String = String.Empty
+        Dim clinicID As String = String.Empty
         'Task #1263
         Dim selectInstrument As String = e.Fifth
 
         LockMouse()
 
-        ' LAClinicId is split on "-", e.g. "12-34" gives economic unit "12" and clinic "34".
+        ' LAClinicId is split on "-", e.g. "12-34" gives agency "12" and clinic "34".
         ' Without a dash the clinic stays empty.
         Dim idArray = benefitFamily.LAClinicId.Split("-")
-        economicUnit = idArray(0).Trim()
+        localAgencyID = idArray(0).Trim()
 
         If idArray.Count > 1 Then
-            laClinicId = idArray(1).Trim()
+            clinicID = idArray(1).Trim()
         End If
 
         For Each incomeFamily As cIncomeFamily In benefitFamily.cIncomeFamilyList
 
-            ' The card number is matched against EconomicUnitNr. When no income family
+            ' The household ID is matched against EconomicUnitNr. When no income family
             ' matches, incomeFamilyId stays Guid.Empty.
-            If incomeFamily.EconomicUnitNr = ebtCardNr Then
+            If incomeFamily.EconomicUnitNr = householdID Then
 
                 incomeFamilyId = incomeFamily.ID
                 Exit For
@@ -476,8 +466,8 @@ Partial Public Class ModuleController : Inherits WorkItemController
 
         Dim isEBARetryEligible As Boolean = True
 
-        If Not String.IsNullOrWhiteSpace(ebtCardNr) Then
-            results = AdjustBenefitBalance(ebtCardNr, incomeFamilyId, agentNr, economicUnit, laClinicId, selectInstrument, updatedBenefits)
+        If Not String.IsNullOrWhiteSpace(householdID) Then
+            results = AdjustBenefitBalance(householdID, incomeFamilyId, eWICCardNr, localAgencyID, clinicID, selectInstrument, updatedBenefits)
 
             Dim displayMessage = GetHostErrorMessage(results, isEBARetryEligible)
             If IsValidHostResponse(results) Then
