@@ -91,7 +91,6 @@ Partial Public Class ModuleController
 
                 For Each b As BenefitsData In benefitData
 
-                    Dim cMFB As New CDP.cMonthlyFoodBenefit
                     nextUseDate = Date.Parse(b.StartDate)
                     nextExpireDate = Date.Parse(b.EndDate)
 
@@ -107,7 +106,7 @@ Partial Public Class ModuleController
                             NextIssuingSiteID = Nothing
                         End If
 
-                        cMFB = New CDP.cMonthlyFoodBenefit
+                        Dim cMFB As New CDP.cMonthlyFoodBenefit
                         Dim fbc As New SortedList(Of String, CDP.cFoodBenefit)
                         Dim cfb As New List(Of CDP.cFoodBenefit)
                         cMFB.BenefitBeginDate = nextUseDate
@@ -171,11 +170,11 @@ Partial Public Class ModuleController
             Else
 
                 'Create a security object (zXLogin)
-                Dim szXmlSec As SecurityAuthorizationObject = CreateSecurityObject(APPLICATION_CODE, incFID)
+                Dim emulatorSecurity As SecurityAuthorizationObject = CreateSecurityObject(APPLICATION_CODE, incFID)
 
                 ' With no security object the method returns the empty string and nothing is
                 ' sent.
-                If szXmlSec Is Nothing Then
+                If emulatorSecurity Is Nothing Then
                     Return hostResponse
                 End If
 
@@ -201,7 +200,7 @@ Partial Public Class ModuleController
                         End If
 
                         'add one food benefit object for each type of benefit
-                        Dim measuringUnitList As New SortedList(Of String, FoodBenefitObject)
+                        Dim foodBenefitsByItemCode As New SortedList(Of String, FoodBenefitObject)
                         Dim foodBenefitObjectList As New List(Of FoodBenefitObject)
                         newMFB = New MonthlyFoodBenefitObject
 
@@ -214,12 +213,12 @@ Partial Public Class ModuleController
                                 ' Unlike the CDP branch, this branch drops zero quantities for
                                 ' every action code, including "003".
                                 If nfb.BenefitQuantity > 0 Then
-                                    measuringUnitList.Add(b.ItemCode(i), nfb)
+                                    foodBenefitsByItemCode.Add(b.ItemCode(i), nfb)
                                 End If
                             End If
                         Next
-                        If measuringUnitList.Count > 0 Then
-                            For Each v As FoodBenefitObject In measuringUnitList.Values
+                        If foodBenefitsByItemCode.Count > 0 Then
+                            For Each v As FoodBenefitObject In foodBenefitsByItemCode.Values
                                 foodBenefitObjectList.Add(v)
                             Next
 
@@ -235,7 +234,7 @@ Partial Public Class ModuleController
 
                             If newMFB IsNot Nothing Then
                                 If _useEmulator Then
-                                    If szXmlSec IsNot Nothing Then
+                                    If emulatorSecurity IsNot Nothing Then
 
                                         Dim sortedCodes As New List(Of String)
                                         Dim sortedUnits As New List(Of String)
@@ -298,7 +297,7 @@ Partial Public Class ModuleController
                                             New XElement("BenefitEndDate", nextExpireDate.ToString("yyyy-MM-dd")), _
                                             New XElement("BenefitActionCode", benefitActionCode), _
                                             foodbenefitsXml, _
-                                            szXmlSec.XmlValue))
+                                            emulatorSecurity.XmlValue))
 
                                         hostResponse = SendReceiveEBTHostMessage(APPLICATION_CODE, incFID, monthlyFoodBenefitsXml)
                                         ' Each month sent to the emulator adds a one-second
@@ -331,10 +330,10 @@ Partial Public Class ModuleController
                                     cMFB.FoodBenefits = foodBenefits
 
                                     'Create the Xerox Security object for this call
-                                    Dim szXO As cSecurityAuthorization = CreateXeroxSecurityObject(APPLICATION_CODE, incFID)
+                                    Dim xeroxSecurity As cSecurityAuthorization = CreateXeroxSecurityObject(APPLICATION_CODE, incFID)
 
                                     'Make the web service call
-                                    Dim eRes As cXeroxEBTHostResponse(Of String) = _ebtHostController.AdjustBenefits(incFID, cMFB, szXO)
+                                    Dim eRes As cXeroxEBTHostResponse(Of String) = _ebtHostController.AdjustBenefits(incFID, cMFB, xeroxSecurity)
 
                                     If eRes IsNot Nothing Then
                                         hostResponse = eRes.Result
@@ -362,7 +361,7 @@ Partial Public Class ModuleController
         Catch ex As Exception
             ' Any exception in parsing, building or sending ends the whole call, and the
             ' caller receives "-1".
-            hostResponse = -1
+            hostResponse = "-1"
         End Try
 
         Return hostResponse
@@ -378,7 +377,7 @@ Partial Public Class ModuleController
         Dim applicationCode As String = "1000"
         Dim requestCardType As String = "A001" 'A001 == AHB Card
         Dim szResult As String = String.Empty
-        Dim cardHolderID As String = String.Empty
+        Dim householdID As String = String.Empty
 
         'Use the ehddata object to create the parameter items to call create eAB service
 
@@ -403,7 +402,7 @@ Partial Public Class ModuleController
             ' The income family's EconomicUnitNr is sent as the household ID in the emulator
             ' and Xerox cardholder calls. The CDP call takes its household ID from the CDP
             ' household object instead.
-            cardHolderID = household.GetIncomeFamily(incF_ID).EconomicUnitNr.ToString
+            householdID = household.GetIncomeFamily(incF_ID).EconomicUnitNr.ToString
         End If
 
         ' The emulator flag is tested first, so it takes precedence over the configured host
@@ -413,9 +412,9 @@ Partial Public Class ModuleController
 
 
             'Create a security object (zXLogin)
-            Dim szXmlSec As SecurityAuthorizationObject = CreateSecurityObject(applicationCode, incF_ID)
+            Dim emulatorSecurity As SecurityAuthorizationObject = CreateSecurityObject(applicationCode, incF_ID)
 
-            If szXmlSec IsNot Nothing Then
+            If emulatorSecurity IsNot Nothing Then
 
                 Dim xHH As HouseholdObject = CreateHouseholdObject(household, household.GetIncomeFamily(incF_ID), requestCardType)
 
@@ -427,7 +426,7 @@ Partial Public Class ModuleController
                 End If
 
                 'Create the Create eAB Xml object
-                Dim createEABXml As New XElement("CreateEBA", xHH.XmlVal, szXmlSec.XmlValue)
+                Dim createEABXml As New XElement("CreateEBA", xHH.XmlVal, emulatorSecurity.XmlValue)
                 szResult = SendReceiveEBTHostMessage(applicationCode, incF_ID, createEABXml)
 
             End If
@@ -436,10 +435,10 @@ Partial Public Class ModuleController
 
             'Create the Xerox Security object for this call
 
-            Dim szXO As cSecurityAuthorization = CreateXeroxSecurityObject(applicationCode, incF_ID)
+            Dim xeroxSecurity As cSecurityAuthorization = CreateXeroxSecurityObject(applicationCode, incF_ID)
 
             'Make the web service call
-            Dim eRes As cXeroxEBTHostResponse(Of String) = _ebtHostController.CreateEBA(incF_ID, xeroxHH, szXO)
+            Dim eRes As cXeroxEBTHostResponse(Of String) = _ebtHostController.CreateEBA(incF_ID, xeroxHH, xeroxSecurity)
 
             If eRes IsNot Nothing Then
                 szResult = eRes.Result
@@ -456,11 +455,11 @@ Partial Public Class ModuleController
             ' other hosts.
             Dim eHH As CDP.cHousehold = CreateEBTOnlineHousehold(household, household.GetIncomeFamily(incF_ID), "E001")
 
-            Dim cSz As String = String.Empty
-            cSz = _ebtHostController.AddEBA(incF_ID, eHH, msgHeader)
+            Dim cdpResult As String = String.Empty
+            cdpResult = _ebtHostController.AddEBA(incF_ID, eHH, msgHeader)
 
-            If cSz IsNot Nothing Then
-                szResult = cSz
+            If cdpResult IsNot Nothing Then
+                szResult = cdpResult
             Else
                 szResult = "9999"
             End If
@@ -479,25 +478,25 @@ Partial Public Class ModuleController
 
             'create security object
             If _useEmulator Then 'Call Xerox web service
-                Dim szXmlSec As SecurityAuthorizationObject = CreateSecurityObject(applicationCode, incF_ID)
-                If szXmlSec IsNot Nothing Then
+                Dim emulatorSecurity As SecurityAuthorizationObject = CreateSecurityObject(applicationCode, incF_ID)
+                If emulatorSecurity IsNot Nothing Then
 
                     Dim cardholder As CardholderPersonObject = CreateCardHolderPersonObject(household, household.GetIncomeFamily(incF_ID))
 
                     'Create the Add Cardholder Xml object
                     Dim addCardholderXml As New XElement("AddCardholder", _
-                                                         New XElement("HouseholdID", cardHolderID), _
+                                                         New XElement("HouseholdID", householdID), _
                                                          New XElement("eWICCardNumber", eWICCardNr), _
                                                          New XElement("CardholderTypeCode", "P"), _
                                                          cardholder.XmlVal, _
-                                                         szXmlSec.XmlValue)
+                                                         emulatorSecurity.XmlValue)
                     szResult = SendReceiveEBTHostMessage(applicationCode, incF_ID, addCardholderXml)
                 End If
 
             ElseIf _emulatorSubDir = "XEROX" Then
 
                 'Create the Xerox Security object for this call
-                Dim szXO As cSecurityAuthorization = CreateXeroxSecurityObject(applicationCode, incF_ID)
+                Dim xeroxSecurity As cSecurityAuthorization = CreateXeroxSecurityObject(applicationCode, incF_ID)
 
                 'create a Xerox cardholder
                 Dim sendTo As New cCardholderPerson With {.DateOfBirth = xeroxHH.HeadOfHouseholdPerson.DateOfBirth.Date}
@@ -511,7 +510,7 @@ Partial Public Class ModuleController
 
 
                 'Make the web service call
-                Dim eRes As cXeroxEBTHostResponse(Of String) = _ebtHostController.AddCardHolder(incF_ID, cardHolderID, eWICCardNr, "P", sendTo, szXO)
+                Dim eRes As cXeroxEBTHostResponse(Of String) = _ebtHostController.AddCardHolder(incF_ID, householdID, eWICCardNr, "P", sendTo, xeroxSecurity)
 
                 If eRes IsNot Nothing Then
                     szResult = eRes.Result
@@ -525,7 +524,7 @@ Partial Public Class ModuleController
                 'Create the CDP Message Header object for this call
                 Dim msgHeader As cMessageHeader = CreateCDPMessageHeader(applicationCode, incF_ID, String.Empty, String.Empty)
                 Dim sendTo As New cCardHolder
-                Dim cSz As String
+                Dim cdpResult As String
 
                 'Create the CDP Household object for this call
                 Dim eHH As CDP.cHousehold = CreateEBTOnlineHousehold(household, household.GetIncomeFamily(incF_ID), "E001")
@@ -538,11 +537,11 @@ Partial Public Class ModuleController
                 sendTo.HouseholdID = eHH.HouseholdID
                 sendTo.CardNumber = eWICCardNr
 
-                cSz = _ebtHostController.AddCardHolder(incF_ID, sendTo, msgHeader)
+                cdpResult = _ebtHostController.AddCardHolder(incF_ID, sendTo, msgHeader)
 
 
-                If cSz IsNot Nothing Then
-                    szResult = cSz
+                If cdpResult IsNot Nothing Then
+                    szResult = cdpResult
                 Else
                     szResult = "9999"
                 End If

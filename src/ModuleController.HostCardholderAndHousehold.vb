@@ -104,7 +104,6 @@ Partial Public Class ModuleController
     ''' neither a mailing nor a primary address.
     ''' </summary>
     Private Function CreateEBTOnlineCardHolder(ByVal benefitFam As cBenefitFamily, ByVal incomeFam As cIncomeFamily) As cCardHolder
-        Dim rv As cCardHolder = Nothing
         Dim cardHolder As New cCardHolder
 
         '*** Get fist name and last name of Fosterchild if pressent otherwise Parent
@@ -189,8 +188,6 @@ Partial Public Class ModuleController
         End If
 
         'Determine If Investigator Address
-        Dim isInvestAddress As Boolean = Not String.IsNullOrWhiteSpace(benefitFam.InvestigatorCd)
-        Dim investBusiness As String = String.Empty
         Dim doNotMailIn As Boolean = False
         ' A DoNotMailIn of Nothing counts as False.
         If benefitFam.DoNotMailIn.HasValue AndAlso benefitFam.DoNotMailIn = True Then
@@ -227,9 +224,8 @@ Partial Public Class ModuleController
 
         'added for SRVC-1535
         cardHolder.CardholderPerson.Suffix = person.LastNameSuffix
-        rv = cardHolder
 
-        Return rv
+        Return cardHolder
     End Function
 
     ''' <summary>
@@ -238,7 +234,6 @@ Partial Public Class ModuleController
     ''' </summary>
     Private Function CreateHousehold(ByVal benefitFam As cBenefitFamily, ByVal incomeFam As cIncomeFamily, ByVal status As String) As Xerox.cHousehold
 
-        Dim rv As Xerox.cHousehold = Nothing
 
         Dim household As New Xerox.cHousehold
         'Get Mailing address from benefit fam & Determine If Investigator Address
@@ -281,9 +276,8 @@ Partial Public Class ModuleController
         household.HouseholdStatusCode = status
         household.HouseholdTypeCode = householdTypCd
 
-        rv = household
 
-        Return rv
+        Return household
     End Function
 
 
@@ -293,7 +287,6 @@ Partial Public Class ModuleController
     Private Function CreateEBTOnlineHousehold(ByVal benefitFam As cBenefitFamily, ByVal incomeFam As cIncomeFamily, ByVal status As String) As CDP.cHousehold
 
 
-        Dim rv As CDP.cHousehold = Nothing
 
         Dim household As New CDP.cHousehold
         'Get Mailing address from benefit fam & Determine If Investigator Address
@@ -334,9 +327,8 @@ Partial Public Class ModuleController
         household.HouseholdStatusCode = status
         household.HouseholdTypeCode = householdTypCd
 
-        rv = household
 
-        Return rv
+        Return household
 
     End Function
 

@@ -31,9 +31,9 @@ Partial Public Class ModuleController
 
         ' If no income family matches incF_ID, _currentIncomeFamily keeps the value from an
         ' earlier call, and the hot-card checks below compare against that family.
-        For Each _if In household.cIncomeFamilyList
-            If _if.ID = incF_ID Then
-                _currentIncomeFamily = _if
+        For Each incomeFamily In household.cIncomeFamilyList
+            If incomeFamily.ID = incF_ID Then
+                _currentIncomeFamily = incomeFamily
                 Exit For
             End If
         Next
@@ -82,7 +82,6 @@ Partial Public Class ModuleController
 #End Region
 
             Dim eWICCardNumber As String = String.Empty
-            Dim cardStatusCode As String = String.Empty
             Dim cardStatusReasonCode As String = String.Empty
 
             Dim response As cXeroxEBTHostResponse(Of List(Of cCardholderSearchResult)) = _ebtHostController.GetCardHoldersCards(incF_ID, HouseholdID, String.Empty, startDate, endDate, String.Empty, "P", 2, securityAuth)
@@ -147,9 +146,7 @@ Partial Public Class ModuleController
 #End Region
 
             Dim eWICCardNumber As String = String.Empty
-            Dim cardStatusCode As String = String.Empty
             Dim cardStatusReasonCode As String = String.Empty
-            Dim cardStatusDate As DateTimeOffset
 
             Dim response As cCDPEBTHostResponse(Of List(Of cCardHistoryResult)) = Nothing
 
@@ -375,7 +372,6 @@ Partial Public Class ModuleController
         Dim password As String = sysParam.CharacterValue
 
         sysParam = _sysParamService.GetSystemParameter("System.EBT.EBTHostID")
-        Dim EbtHostID As String = sysParam.CharacterValue
 
         Dim eWICStateAgencyID As String = String.Empty
         sysParam = _sysParamService.GetSystemParameter("System.EBT.WICAuthorityID")

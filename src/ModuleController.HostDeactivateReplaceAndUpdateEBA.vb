@@ -236,10 +236,9 @@ Partial Public Class ModuleController
     ''' </summary>
     Public Function UpdateEBA(ByVal household As cBenefitFamily, _
                               ByVal incF_ID As Guid) As String
-        Dim strResponse As String
         Dim securityFunction As String = String.Empty
         Dim headOfHouseholdEconomicUnitNr As String = String.Empty
-        Dim ebt1100Resp As String = String.Empty
+        Dim hostResponse As String = String.Empty
         Dim incF As cIncomeFamily
 
 
@@ -287,7 +286,7 @@ Partial Public Class ModuleController
                                 xml = New System.Xml.Linq.XElement("UpdateEBA", _
                                                                    ho.XmlVal, _
                                                                    security.XmlValue)
-                                ebt1100Resp = SendReceiveEBTHostMessage(securityFunction, incF_ID, xml)
+                                hostResponse = SendReceiveEBTHostMessage(securityFunction, incF_ID, xml)
                             End If
 
 
@@ -296,7 +295,7 @@ Partial Public Class ModuleController
                             '' apply the most recent card transaction to the EBT host if exists else ignore this step.
                             securityFunction = "1400"
                             security = CreateSecurityObject(securityFunction, incF_ID)
-                            If (IsTimeout(ebt1100Resp) OrElse IsValidHostResponse(ebt1100Resp)) Then
+                            If (IsTimeout(hostResponse) OrElse IsValidHostResponse(hostResponse)) Then
                                 If security IsNot Nothing Then
                                     Dim chpo As CardholderPersonObject = CreateCardHolderPersonObject(household, household.GetIncomeFamily(incF_ID))
                                     Dim xml As System.Xml.Linq.XElement
@@ -325,7 +324,7 @@ Partial Public Class ModuleController
                                                                                chpo.XmlVal, _
                                                                                security.XmlValue)
 
-                                            ebt1100Resp = SendReceiveEBTHostMessage(securityFunction, incF_ID, xml)
+                                            hostResponse = SendReceiveEBTHostMessage(securityFunction, incF_ID, xml)
                                         End If
                                     End If
                                 End If
@@ -343,16 +342,16 @@ Partial Public Class ModuleController
                     ' A missing Xerox response is treated as 9999, which then goes through the
                     ' same follow-up test as any other result.
                     If ebtHostResp Is Nothing Then
-                        ebt1100Resp = "9999"
+                        hostResponse = "9999"
                     Else
                         With ebtHostResp
-                            ebt1100Resp = .Result
+                            hostResponse = .Result
                             _securityToken = .SecurityToken
                         End With
                     End If
 
                     ' On receiving a response (OR) Timeout, send the 1400 card holder message
-                    If (IsValidHostResponse(ebt1100Resp) OrElse IsTimeout(ebt1100Resp)) Then
+                    If (IsValidHostResponse(hostResponse) OrElse IsTimeout(hostResponse)) Then
                         securityFunction = "1400"
                         security = CreateXeroxSecurityObject(securityFunction, incF_ID)
 
@@ -382,15 +381,15 @@ Partial Public Class ModuleController
                             ' The 1400 result replaces the 1100 result, including 9999 when no
                             ' response comes back.
                             If ebtHostResp Is Nothing Then
-                                ebt1100Resp = "9999"
+                                hostResponse = "9999"
                             Else
                                 With ebtHostResp
-                                    ebt1100Resp = .Result
+                                    hostResponse = .Result
                                     _securityToken = .SecurityToken
                                 End With
                             End If
                         End If
-                    End If 'If (IsValidHostResponse(ebt1100Resp) 
+                    End If 'If (IsValidHostResponse(hostResponse) 
                 ElseIf _emulatorSubDir = "CDP" Then
                     securityFunction = "1100"
                     Dim cdp_msgHeader As cMessageHeader = CreateCDPMessageHeader(securityFunction, incF_ID, "", "")
@@ -410,14 +409,14 @@ Partial Public Class ModuleController
 
                     ' A null reply becomes 9999 before the follow-up test.
                     If response IsNot Nothing Then
-                        ebt1100Resp = response
+                        hostResponse = response
                     Else
-                        ebt1100Resp = "9999"
+                        hostResponse = "9999"
                     End If
 
 
                     ' On receiving a Host Response or Timeout from the CDP, Send a Card Holder message
-                    If (IsValidHostResponse(ebt1100Resp) OrElse IsTimeout(ebt1100Resp)) Then
+                    If (IsValidHostResponse(hostResponse) OrElse IsTimeout(hostResponse)) Then
 
                         securityFunction = "1400"
 
@@ -454,9 +453,9 @@ Partial Public Class ModuleController
 
                             ' The 1400 reply, or 9999 when null, replaces the 1100 result.
                             If response IsNot Nothing Then
-                                ebt1100Resp = response
+                                hostResponse = response
                             Else
-                                ebt1100Resp = "9999"
+                                hostResponse = "9999"
                             End If
                         End If
 
@@ -464,12 +463,11 @@ Partial Public Class ModuleController
                 End If
 
                 DisplayStatus("Ready")
-                strResponse = ebt1100Resp
 
             End If
         End If
 
-        Return strResponse
+        Return hostResponse
     End Function
 
 

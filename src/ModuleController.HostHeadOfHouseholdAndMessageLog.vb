@@ -53,9 +53,9 @@ Partial Public Class ModuleController
         ' The first current foster child in the economic unit becomes head of household, in list
         ' order. The endorser is used only when there is none. If both are missing, hoh.FirstName
         ' throws.
-        Dim chdrn As ClientList(Of cParticipant) = benefitFam.GetCurrentParticipantsWithinEconmicUnit(incomeFam)
-        For Each chd As cParticipant In chdrn
-            If chd.IsFosterChild Then hoh = chd.FamilyMember : Exit For
+        Dim participants As ClientList(Of cParticipant) = benefitFam.GetCurrentParticipantsWithinEconmicUnit(incomeFam)
+        For Each participant As cParticipant In participants
+            If participant.IsFosterChild Then hoh = participant.FamilyMember : Exit For
         Next
         If hoh Is Nothing Then hoh = benefitFam.Endorser
         ' FirstName and LastName must not be Nothing, because Trim would throw.
@@ -190,12 +190,12 @@ Partial Public Class ModuleController
     ''' returned when neither exists. AddressTypeCd must not be Nothing.
     ''' </summary>
     Private Function CreateHouseholdObject(ByVal benefitFam As cBenefitFamily, ByVal incomeFam As cIncomeFamily, ByVal status As String) As HouseholdObject
-        Dim hohObj As New HouseholdObject
+        Dim householdObj As New HouseholdObject
         Dim addrObj As HouseholdMailingAddressObject
         Dim hohPerson As HeadOfHouseholdPersonObject
         Dim dnm As Boolean 'dnm = Do Not Mail
         ' Any non-blank InvestigatorCd makes the household type "C" instead of "H".
-        Dim isCharge As Boolean = Not String.IsNullOrWhiteSpace(benefitFam.InvestigatorCd)
+        Dim isInvestAddress As Boolean = Not String.IsNullOrWhiteSpace(benefitFam.InvestigatorCd)
         Dim houseHoldTypeCode As String = "H"
 
 
@@ -209,7 +209,7 @@ Partial Public Class ModuleController
         End If
 
         If bfMailAddress Is Nothing Then Return Nothing
-        If isCharge Then houseHoldTypeCode = "C"
+        If isInvestAddress Then houseHoldTypeCode = "C"
 
         ' A DoNotMailIn of Nothing is treated as False.
         If Not benefitFam.DoNotMailIn Is Nothing Then
@@ -228,15 +228,15 @@ Partial Public Class ModuleController
         addrObj = CreateAddressObject(bfMailAddress, dnm)
 
 
-        hohObj.HeadOfHouseholdPersonObject = hohPerson
-        hohObj.HouseholdMailingAddressObject = addrObj
+        householdObj.HeadOfHouseholdPersonObject = hohPerson
+        householdObj.HouseholdMailingAddressObject = addrObj
         ' The household ID sent is the economic unit number as text. The status is passed through
         ' unchanged.
-        hohObj.HouseholdID = incomeFam.EconomicUnitNr.ToString
-        hohObj.HouseholdStatusCode = status
-        hohObj.HouseholdTypeCode = houseHoldTypeCode
+        householdObj.HouseholdID = incomeFam.EconomicUnitNr.ToString
+        householdObj.HouseholdStatusCode = status
+        householdObj.HouseholdTypeCode = houseHoldTypeCode
 
-        Return hohObj
+        Return householdObj
 
     End Function
     Private Function CreateAddressObject(ByVal address As cFamilyAddress, ByVal donotMail As Boolean) As HouseholdMailingAddressObject
@@ -369,8 +369,8 @@ Partial Public Class ModuleController
         Dim hoh As cFamilyMember = benefitFam.Endorser
 
 
-        For Each chdrn As cParticipant In benefitFam.GetCurrentParticipantsWithinEconmicUnit(incomeFam)
-            If chdrn.IsFosterChild Then hoh = chdrn.FamilyMember : Exit For
+        For Each participant As cParticipant In benefitFam.GetCurrentParticipantsWithinEconmicUnit(incomeFam)
+            If participant.IsFosterChild Then hoh = participant.FamilyMember : Exit For
         Next
         If hoh Is Nothing Then hoh = benefitFam.Endorser
         fName = hoh.FirstName.Trim
@@ -425,9 +425,9 @@ Partial Public Class ModuleController
         Dim hohBirthDt As Date = Nothing
         Dim hoh As cFamilyMember = Nothing
 
-        Dim chdrn As ClientList(Of cParticipant) = benefitFam.GetCurrentParticipantsWithinEconmicUnit(incomeFam)
-        For Each chd As cParticipant In chdrn
-            If chd.IsFosterChild Then hoh = chd.FamilyMember : Exit For
+        Dim participants As ClientList(Of cParticipant) = benefitFam.GetCurrentParticipantsWithinEconmicUnit(incomeFam)
+        For Each participant As cParticipant In participants
+            If participant.IsFosterChild Then hoh = participant.FamilyMember : Exit For
         Next
         If hoh Is Nothing Then hoh = benefitFam.Endorser
         fName = hoh.FirstName.Trim

@@ -49,13 +49,11 @@ Partial Public Class ModuleController
     ''' empty record.
     ''' </summary>
     Private Function SearchForPAN(ByVal ebtcardno As Decimal, ByVal doSearch As Boolean) As SelectPANData
-        Dim function_return_value As SelectPANData
         Dim selectPANRecord As New SelectPANData
 
         Dim blnDataObjectAdded As Boolean = False
         Dim ErrMessSvc As TALMEBEX.ErrorMessageController.Interface.Services.IErrorMessageService = Me.WorkItem.Services.Get(Of TALMEBEX.ErrorMessageController.Interface.Services.IErrorMessageService)
         Dim consolidatedError As New ClientList(Of TALMEBEX.ErrorMessageController.Interface.BusinessEntities.cErrorMessage)
-        Dim errExists As TALMEBEX.ErrorMessageController.Interface.BusinessEntities.cErrorMessage
 
         ' The first six digits must equal ValidPANBIN. When ValidPANType is set, the digit at
         ' index 7 must match it, which skips index 6. For 1234567890123456 the BIN is 123456 and
@@ -90,7 +88,7 @@ Partial Public Class ModuleController
         Dim searchResults As TALMEBEX.Services.ClinicServices.BusinessObjects.FamilySearchDatasetEntity
         Dim invFamSearchDatasets As TALMEBEX.Services.ClinicServices.BusinessObjects.InvestigatorFamilySearchDatasetEntity
         Dim invFamSearchResults As cInvestigatorFamilySearchDatasetEntity
-        Dim giveInvFamResults As New ClientList(Of cInvestigatorFamilySearch)
+        Dim investigatorFamilies As New ClientList(Of cInvestigatorFamilySearch)
         Dim blnInvFam As Boolean = False
 
         If doSearch Then
@@ -103,7 +101,7 @@ Partial Public Class ModuleController
             End If
 
             invFamSearchResults = Nothing
-            giveInvFamResults = New ClientList(Of cInvestigatorFamilySearch)
+            investigatorFamilies = New ClientList(Of cInvestigatorFamilySearch)
 
             ' Only the card number is passed, so every hit is a family holding that card.
             searchResults = Me._simpleSearchService.SimpleSearch(Nothing, Nothing, String.Empty, String.Empty, String.Empty, Nothing, ebtcardno, Nothing)
@@ -115,11 +113,11 @@ Partial Public Class ModuleController
                 '##################Search for an Investigator Family########
                 invFamSearchDatasets = Me._simpleSearchService.InvestigatorFamilySearch(Nothing, "STAT")
                 invFamSearchResults = _translator.Translate(Of cInvestigatorFamilySearchDatasetEntity)(invFamSearchDatasets)
-                giveInvFamResults.AddRange(invFamSearchResults.cInvestigatorFamilySearchList)
+                investigatorFamilies.AddRange(invFamSearchResults.cInvestigatorFamilySearchList)
 
                 invFamSearchDatasets = Me._simpleSearchService.InvestigatorFamilySearch(Nothing, "LCL")
                 invFamSearchResults = _translator.Translate(Of cInvestigatorFamilySearchDatasetEntity)(invFamSearchDatasets)
-                giveInvFamResults.AddRange(invFamSearchResults.cInvestigatorFamilySearchList)
+                investigatorFamilies.AddRange(invFamSearchResults.cInvestigatorFamilySearchList)
 
                 blnInvFam = True
                 '########################################################
@@ -127,7 +125,7 @@ Partial Public Class ModuleController
 
             ' Neither search found anything. The familyID of -1 tells callers the card has no
             ' Economic Unit.
-            If giveInvFamResults.Count = 0 AndAlso simpleSearchDataSet.cFamilySearchResultList.Count = 0 Then
+            If investigatorFamilies.Count = 0 AndAlso simpleSearchDataSet.cFamilySearchResultList.Count = 0 Then
                 MessageBox.Show("PAN " & ebtcardno.ToString() + " is not assigned to an Economic Unit.", "Read Card Number", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 If blnDataObjectAdded Then
                     _clinicServicesDataService.ClearBenefitFamilyDataset()
@@ -136,7 +134,6 @@ Partial Public Class ModuleController
                 Return selectPANRecord
             End If
 
-            errExists = Nothing
             benId = -1
             _incFID = Nothing
 
@@ -148,7 +145,7 @@ Partial Public Class ModuleController
                     '  active participant certified forever
                     '2- Return income family which contains highest
                     ' certification period
-                    For Each oInvestigatorFamilyRowProxy In giveInvFamResults
+                    For Each oInvestigatorFamilyRowProxy In investigatorFamilies
                         ' Each investigator family is loaded in turn into the shared dataset and
                         ' read from index 0. The first family with an income family holding this
                         ' card wins, and the three loop levels exit together once invFam is set.
@@ -304,8 +301,7 @@ Partial Public Class ModuleController
                         Next
                     Next
                 Else
-                    errExists = ErrMessSvc.GetErrorMessage(9556)
-                    consolidatedError.Add(errExists)
+                    consolidatedError.Add(ErrMessSvc.GetErrorMessage(9556))
                 End If
                 ' Only the first collected error is shown.
                 If consolidatedError.Count > 0 Then
@@ -393,9 +389,8 @@ Partial Public Class ModuleController
         End If
 
 
-        function_return_value = selectPANRecord
 
-        Return function_return_value
+        Return selectPANRecord
     End Function
 
 End Class
