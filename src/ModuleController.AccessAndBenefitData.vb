@@ -292,8 +292,6 @@ Partial Public Class ModuleController : Inherits WorkItemController : Implements
     End Function
 
     Private Function GetUserID() As String
-        Dim localUserName As String
-        localUserName = String.Empty
         Dim loginService As ILoginService = New TALMEBEX.LoginController.Services.LoginService
 
         Return loginService.GetUserID
@@ -309,17 +307,16 @@ Partial Public Class ModuleController : Inherits WorkItemController : Implements
         XmlDoc.AppendChild(xmlDeclaration)
         Dim rootNode = XmlDoc.CreateElement("Issuance")
         'Create Basic Root Node attributes
-        Dim IusueDate As DateTime = Date.Now
+        Dim issueDate As DateTime = Date.Now
         If Not (String.IsNullOrEmpty(OriginalFood.IssueDate) OrElse String.IsNullOrEmpty(OriginalFood.IssueTime) OrElse OriginalFood.IssueTime.Length < 4) Then
             Dim dateString = OriginalFood.IssueDate
             dateString = dateString & " " & OriginalFood.IssueTime.Substring(0, 2) & ":" & OriginalFood.IssueTime.Substring(2, 2)
-            ' If the string does not parse, TryParse sets IusueDate to DateTime.MinValue. The
+            ' If the string does not parse, TryParse sets issueDate to DateTime.MinValue. The
             ' current time is kept only when the date or time is missing or shorter than four
             ' characters. An IssueTime of "1430" becomes "14:30".
-            DateTime.TryParse(dateString, IusueDate)
+            DateTime.TryParse(dateString, issueDate)
         End If
-        Dim strIssueDate = IusueDate.ToString("yyyy-MM-dd HH:mm:ss")
-        rootNode.SetAttribute("issueDt", strIssueDate)
+        rootNode.SetAttribute("issueDt", issueDate.ToString("yyyy-MM-dd HH:mm:ss"))
         XmlDoc.AppendChild(rootNode)
         For itmCounter As Integer = 0 To OriginalFood.ItemCode.Count - 1 Step 1
             If Not String.IsNullOrWhiteSpace(OriginalFood.ItemCode(itmCounter)) Then
@@ -355,7 +352,6 @@ Partial Public Class ModuleController : Inherits WorkItemController : Implements
         Dim cardBenefits As New cEBTCardBenefits
         Dim talmebexBenefits As ClientList(Of cEBTCardBenefitsBenefit)
         Dim middleInitial As String
-        Dim expirationDate As String
 
         If demoEDIS Is Nothing Then
             With cardBenefits
@@ -377,7 +373,6 @@ Partial Public Class ModuleController : Inherits WorkItemController : Implements
             End With
         End If
 
-        expirationDate = String.Empty
 
         With cardBenefits
             .CardNumber = strPAN

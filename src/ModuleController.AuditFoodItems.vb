@@ -26,7 +26,6 @@ Partial Public Class ModuleController
     ''' </summary>
     Private Function AggregateAuditFoodItemsFromCard(ByVal CardIssuanceList As List(Of BenefitsData), ByVal issuanceRec As cEBTIssuance, ByRef directShipToRemove As Hashtable) As Boolean
         Dim CardIssuanceFIFoodQty As New List(Of FIFoodQty)
-        Dim _AggregateItemsSuccessfully As Boolean = True
         CheckForCurrentTRANPeriod(CardIssuanceList)
         ' The foods of the latest issuance of the family's active or hot card, the one
         ' CheckForCurrentTRANPeriod reads, tell which containers are shipped directly.
@@ -34,13 +33,12 @@ Partial Public Class ModuleController
         If lastIssuance IsNot Nothing Then
             For Each issuedFood As cEBTIssuedFood In lastIssuance.cEBTIssuedFoodList.Where(Function(f) f.PCon_ID.HasValue)
                 Dim category As Int16
-                Dim [type] As Int16
-                GetCategoryFromContainer(issuedFood.PCon_ID.Value, category, [type])
-                CardIssuanceFIFoodQty.Add(New FIFoodQty With {.FIndex = category, .SIndex = [type], .ContainerID = issuedFood.PCon_ID.Value, .ItemQuantityDecimal = issuedFood.Quantity, .DirectShipInd = issuedFood.DirectShipIn})
+                Dim subCategory As Int16
+                GetCategoryFromContainer(issuedFood.PCon_ID.Value, category, subCategory)
+                CardIssuanceFIFoodQty.Add(New FIFoodQty With {.FIndex = category, .SIndex = subCategory, .ContainerID = issuedFood.PCon_ID.Value, .ItemQuantityDecimal = issuedFood.Quantity, .DirectShipInd = issuedFood.DirectShipIn})
             Next
         End If
         For Each BenefitsIssuanceData As BenefitsData In CardIssuanceList
-            Dim uniqueIssuanceData As BenefitsData = BenefitsIssuanceData
             For i As Integer = 0 To BenefitsIssuanceData.ItemCode.Count - 1
                 Dim fNum As String
                 Dim sNum As String
@@ -64,8 +62,8 @@ Partial Public Class ModuleController
                         FIObj = CardIssuanceFIFoodQty.Find(Function(vr) vr.FIndex = fNum AndAlso vr.SIndex = sNum)
 
                         ' One direct-ship item code is kept per period start date.
-                        If (FIObj IsNot Nothing AndAlso FIObj.DirectShipInd AndAlso Not directShipToRemove.Contains(uniqueIssuanceData.StartDate)) Then
-                            directShipToRemove.Add(uniqueIssuanceData.StartDate, itemCode)
+                        If (FIObj IsNot Nothing AndAlso FIObj.DirectShipInd AndAlso Not directShipToRemove.Contains(BenefitsIssuanceData.StartDate)) Then
+                            directShipToRemove.Add(BenefitsIssuanceData.StartDate, itemCode)
                         End If
                     End If
 
@@ -77,10 +75,10 @@ Partial Public Class ModuleController
                     If itemQty > 0.0 AndAlso itemCode.Length >= 4 Then
                         Dim UsedIssuedFood As Boolean = False
                         For Each IssuanceFoodItems As cEBTIssuedFood In issuanceRec.cEBTIssuedFoodList
-                            Dim sampleConID As Guid = GetContainerID(CType(fNum, Integer), CType(sNum, Integer))
-                            Dim sampCon As Boolean? = IssuanceFoodItems.PCon_ID = sampleConID
-                            If sampCon Is Nothing OrElse sampCon.GetValueOrDefault() Then
-                                If (IssuanceFoodItems.FirstUseDt = CType(BenefitsIssuanceData.StartDate, Date)) AndAlso sampCon IsNot Nothing Then
+                            Dim containerID As Guid = GetContainerID(CType(fNum, Integer), CType(sNum, Integer))
+                            Dim sameContainer As Boolean? = IssuanceFoodItems.PCon_ID = containerID
+                            If sameContainer Is Nothing OrElse sameContainer.GetValueOrDefault() Then
+                                If (IssuanceFoodItems.FirstUseDt = CType(BenefitsIssuanceData.StartDate, Date)) AndAlso sameContainer IsNot Nothing Then
                                     UsedIssuedFood = True
                                     IssuanceFoodItems.Quantity += itemQty
                                     Exit For
@@ -102,8 +100,7 @@ Partial Public Class ModuleController
                             EbtiFood.LastUseDt = CType(BenefitsIssuanceData.EndDate, Date)
                             EbtiFood.LastUseDtDate = CType(BenefitsIssuanceData.EndDate, Date)
                             EbtiFood.LastUseDtAsSaved = CType(BenefitsIssuanceData.EndDate, Date)
-                            Dim conID As Guid = GetContainerID(CType(fNum, Integer), CType(sNum, Integer))
-                            EbtiFood.PCon_ID = conID
+                            EbtiFood.PCon_ID = GetContainerID(CType(fNum, Integer), CType(sNum, Integer))
                             EbtiFood.Quantity = itemQty
                             issuanceRec.cEBTIssuedFoodList.Add(EbtiFood)
                         End If
@@ -152,7 +149,7 @@ Partial Public Class ModuleController
             issuanceRec.cEBTUniqueIssuanceList.Add(uniqueFood)
         Next
         UpdatePurchasesForTRAN(CardIssuanceList)
-        Return _AggregateItemsSuccessfully
+        Return True
     End Function
 
     Public ReadOnly Property LAClinic() As String
@@ -161,7 +158,6 @@ Partial Public Class ModuleController
             ' "00001".
             Dim LocalAgency As Short = 0
             Dim ClinicID As Integer = 1
-            Dim FamilyID As String = String.Empty
             If (Not Data Is Nothing) Then
                 Dim ClinicList As LAClinicCountiesController.Interface.BusinessEntities.cClinicList = _laService.GetClinic(Data.CurrentFamilyClinic.Cln_ID)
                 LocalAgency = _laService.GetLocalAgency(ClinicList.LA_ID).FFLocalAgencyID

@@ -76,12 +76,12 @@ Partial Public Class ModuleController
  
     Private Sub CreateEBTIssuanceRecord(ByVal thisIssuanceDate As Date, ByRef cardBenesList As List(Of EDISDataDefinitions.BenefitsData), ByVal CurrentCard As cEBTCard)
         'Read thru the issuance types being processed and add a benefit issuance record for each
-        Dim ebtIssuesProcessDate As New Dictionary(Of String, List(Of EDISDataDefinitions.BenefitsData))
-        Dim VoucherCodeVsItemCode As New Hashtable
+        Dim benefitsByIssueType As New Dictionary(Of String, List(Of EDISDataDefinitions.BenefitsData))
+        Dim directShipToRemove As New Hashtable
         ' "TRAN" is the only key, so the loop creates exactly one issuance record.
-        ebtIssuesProcessDate.Add("TRAN", cardBenesList)
+        benefitsByIssueType.Add("TRAN", cardBenesList)
 
-        For Each ebtIssueType As String In ebtIssuesProcessDate.Keys
+        For Each ebtIssueType As String In benefitsByIssueType.Keys
             Dim newEBTIssuance As New cEBTIssuance
             newEBTIssuance.ID = Guid.NewGuid
             newEBTIssuance.EBTIssueTypeCd = ebtIssueType
@@ -91,19 +91,19 @@ Partial Public Class ModuleController
             ' With a null or empty benefit list, the issuance is still added to the card, just
             ' without aggregated items.
             If Not cardBenesList Is Nothing AndAlso cardBenesList.Count > 0 Then
-                AggregateAuditFoodItemsFromCard(ebtIssuesProcessDate(ebtIssueType), newEBTIssuance, VoucherCodeVsItemCode)
+                AggregateAuditFoodItemsFromCard(benefitsByIssueType(ebtIssueType), newEBTIssuance, directShipToRemove)
             End If
 
             CurrentCard.cEBTIssuanceList.Add(newEBTIssuance)
         Next
 
-        If VoucherCodeVsItemCode.Count > 0 Then
+        If directShipToRemove.Count > 0 Then
             ' The Hashtable holds one item code per voucher code, so each benefit entry whose
             ' StartDate matches loses one item.
-            For Each voucherCode As String In VoucherCodeVsItemCode.Keys
+            For Each startDate As String In directShipToRemove.Keys
                 For Each CardBeneItem As EDISDataDefinitions.BenefitsData In cardBenesList
-                    If voucherCode = CardBeneItem.StartDate Then
-                        Dim ItemCodeValue As String = VoucherCodeVsItemCode(voucherCode)
+                    If startDate = CardBeneItem.StartDate Then
+                        Dim ItemCodeValue As String = directShipToRemove(startDate)
                         ' Removing the same index from ItemCode and AvailableUnits keeps these
                         ' parallel lists aligned. The entries belong to the caller's list, so the
                         ' caller sees the removal.

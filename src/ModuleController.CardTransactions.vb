@@ -39,7 +39,7 @@ Partial Public Class ModuleController
         ' The result is the saved transaction's UniqueNr in online mode, 0 in other modes, and
         ' -1 when there is no card dataset. Callers pass this value to
         ' UpdateFoodAdjustmentTransaction.
-        Dim i As Integer = 0
+        Dim result As Integer = 0
         ' A non-numeric card number throws here, before anything is saved.
         Dim cardNr As Decimal = Convert.ToDecimal(strCardNumber)
         Dim transDtofst = New DateTimeOffset(transDt)
@@ -53,30 +53,30 @@ Partial Public Class ModuleController
                 End If
             Next
 
-            Dim _sourceTransaction As New cEBTAdjustmentTransaction
+            Dim adjustmentTransaction As New cEBTAdjustmentTransaction
             ' The ID is set here so the saved transaction can be found again after the online
             ' reload below, where the card objects are replaced and only the ID still matches.
-            _sourceTransaction.ID = Guid.NewGuid()
-            _sourceTransaction.EBTC_ID = ebtCard.ID
-            _sourceTransaction.TransactionDt = transDtofst
+            adjustmentTransaction.ID = Guid.NewGuid()
+            adjustmentTransaction.EBTC_ID = ebtCard.ID
+            adjustmentTransaction.TransactionDt = transDtofst
             ' The code includes a trailing space. Any comparison against this value must
             ' include it too.
-            _sourceTransaction.TransTypeCd = "MAN "
+            adjustmentTransaction.TransTypeCd = "MAN "
 
             ' The query is enumerated by AddRange. An empty adjustments list saves a
             ' transaction with no food rows.
             Dim foodAdjustments = From adjust In adjustments Select adjust
 
-            _sourceTransaction.cEBTAdjustmentFoodList.AddRange(foodAdjustments)
+            adjustmentTransaction.cEBTAdjustmentFoodList.AddRange(foodAdjustments)
 
-            _sourceTransaction.ReadCardContentsXML = Doc.OuterXml
-            _sourceTransaction.ManAdjReasonCd = Reason
-            _sourceTransaction.ManAdjReason = Comment
+            adjustmentTransaction.ReadCardContentsXML = Doc.OuterXml
+            adjustmentTransaction.ManAdjReasonCd = Reason
+            adjustmentTransaction.ManAdjReason = Comment
             ' The empty send fields mark the adjustment as not sent.
             ' UpdateFoodAdjustmentTransaction fills them in online mode.
-            _sourceTransaction.SendDtDate = Nothing
-            _sourceTransaction.SendFileNm = Nothing
-            ebtCard.cEBTAdjustmentTransactionList.Add(_sourceTransaction)
+            adjustmentTransaction.SendDtDate = Nothing
+            adjustmentTransaction.SendFileNm = Nothing
+            ebtCard.cEBTAdjustmentTransactionList.Add(adjustmentTransaction)
             _clinicServicesDataService.SaveEBTCard()
 
             If IsEqual(EBTDeliveryMode, "Online") Then
@@ -90,11 +90,11 @@ Partial Public Class ModuleController
                         Exit For
                     End If
                 Next
-                ' UniqueNr is read from the reloaded card, not from _sourceTransaction. If no
+                ' UniqueNr is read from the reloaded card, not from adjustmentTransaction. If no
                 ' transaction matches, the result stays 0.
                 For Each adjustTran In ebtCard.cEBTAdjustmentTransactionList
-                    If adjustTran.ID = _sourceTransaction.ID Then
-                        i = adjustTran.UniqueNr
+                    If adjustTran.ID = adjustmentTransaction.ID Then
+                        result = adjustTran.UniqueNr
                         Exit For
                     End If
                 Next
@@ -116,9 +116,9 @@ Partial Public Class ModuleController
                 End If
             End If
         Else
-            i = -1
+            result = -1
         End If
-        Return i
+        Return result
     End Function
 
     ''' <summary>

@@ -31,34 +31,34 @@ Partial Public Class ModuleController
         Dim CurrentTRANBene As EDISDataDefinitions.BenefitsData = (From bene In benesList Where bene.IssueDate.Substring(0, 7) = tranDate.Year.ToString("0000") + "/" + tranDate.Month.ToString("00") Select bene).FirstOrDefault
         Dim CurrentTRANBeneExists As Boolean = (CurrentTRANBene IsNot Nothing)
 
-        Dim VGHardcard As cEBTIssuance = (From card In CurrentIncomeFamily.cEBTCardList Where card.IsAHotCard OrElse card.IsAnActiveCard From issue In card.cEBTIssuanceList Order By issue.IssueDt Select issue).LastOrDefault
-        Dim VGHardcardThisMonth As Boolean = False
-        If VGHardcard IsNot Nothing Then
+        Dim lastIssuance As cEBTIssuance = (From card In CurrentIncomeFamily.cEBTCardList Where card.IsAHotCard OrElse card.IsAnActiveCard From issue In card.cEBTIssuanceList Order By issue.IssueDt Select issue).LastOrDefault
+        Dim lastIssuanceQualifies As Boolean = False
+        If lastIssuance IsNot Nothing Then
             ' True only when the latest issuance also has a unique issuance with the same IssueDt.
-            VGHardcardThisMonth = (From card In CurrentIncomeFamily.cEBTCardList Where card.IsAHotCard OrElse card.IsAnActiveCard From issue In card.cEBTIssuanceList Where issue.IssueDt = VGHardcard.IssueDt From unique In issue.cEBTUniqueIssuanceList Where unique.IssueDt = VGHardcard.IssueDt Select issue).Count <> 0
-            If VGHardcardThisMonth Then
-                tranPeriodIssuedFoodList = (From card In CurrentIncomeFamily.cEBTCardList Where card.IsAHotCard OrElse card.IsAnActiveCard From issue In card.cEBTIssuanceList Where issue.IssueDt = VGHardcard.IssueDt From food In issue.cEBTIssuedFoodList Where food.IssueDt = VGHardcard.IssueDt Select food).ToList
+            lastIssuanceQualifies = (From card In CurrentIncomeFamily.cEBTCardList Where card.IsAHotCard OrElse card.IsAnActiveCard From issue In card.cEBTIssuanceList Where issue.IssueDt = lastIssuance.IssueDt From unique In issue.cEBTUniqueIssuanceList Where unique.IssueDt = lastIssuance.IssueDt Select issue).Count <> 0
+            If lastIssuanceQualifies Then
+                tranPeriodIssuedFoodList = (From card In CurrentIncomeFamily.cEBTCardList Where card.IsAHotCard OrElse card.IsAnActiveCard From issue In card.cEBTIssuanceList Where issue.IssueDt = lastIssuance.IssueDt From food In issue.cEBTIssuedFoodList Where food.IssueDt = lastIssuance.IssueDt Select food).ToList
             End If
         End If
 
-        If Not VGHardcardThisMonth AndAlso VGHardcard IsNot Nothing Then
-            Dim allAdjustmentFoodList As List(Of cEBTAdjustmentFood) = (From VCon In CurrentIncomeFamily.cEBTCardList Where VCon.IsAHotCard OrElse VCon.IsAnActiveCard From adjust In VCon.cEBTAdjustmentTransactionList From food In adjust.cEBTAdjustmentFoodList Where food.IssueDt = VGHardcard.IssueDt Select food).ToList
+        If Not lastIssuanceQualifies AndAlso lastIssuance IsNot Nothing Then
+            Dim allAdjustmentFoodList As List(Of cEBTAdjustmentFood) = (From card In CurrentIncomeFamily.cEBTCardList Where card.IsAHotCard OrElse card.IsAnActiveCard From adjust In card.cEBTAdjustmentTransactionList From food In adjust.cEBTAdjustmentFoodList Where food.IssueDt = lastIssuance.IssueDt Select food).ToList
             ' Sums quantities per PCon_ID, so returned quantities offset issued ones. For example,
             ' 2 and -2 net to 0 and drop out.
-            Dim VCons As New Dictionary(Of Guid, Decimal)
+            Dim netQuantityByContainer As New Dictionary(Of Guid, Decimal)
             For Each item In allAdjustmentFoodList
-                If VCons.ContainsKey(item.PCon_ID.Value) Then
-                    VCons(item.PCon_ID.Value) += item.Quantity
+                If netQuantityByContainer.ContainsKey(item.PCon_ID.Value) Then
+                    netQuantityByContainer(item.PCon_ID.Value) += item.Quantity
                 Else
-                    VCons.Add(item.PCon_ID.Value, item.Quantity.Value)
+                    netQuantityByContainer.Add(item.PCon_ID.Value, item.Quantity.Value)
                 End If
             Next
-            VGHardcardThisMonth = VCons.Values.ToList.Exists(Function(x) x > 0)
-            If VGHardcardThisMonth Then
+            lastIssuanceQualifies = netQuantityByContainer.Values.ToList.Exists(Function(x) x > 0)
+            If lastIssuanceQualifies Then
                 For Each item In allAdjustmentFoodList
                     ' Keeps every adjustment row of a container whose net total is positive,
                     ' including its negative rows.
-                    If VCons(item.PCon_ID.Value) > 0 Then
+                    If netQuantityByContainer(item.PCon_ID.Value) > 0 Then
                         tranPeriodAdjustmentFoodList.Add(item)
                     End If
                 Next
@@ -66,7 +66,7 @@ Partial Public Class ModuleController
         End If
 
         ' When nothing qualifies, benesList is left unchanged.
-        If VGHardcardThisMonth Then
+        If lastIssuanceQualifies Then
             Dim tranBene As EDISDataDefinitions.BenefitsData
             If Not CurrentTRANBeneExists Then
                 tranBene = New EDISDataDefinitions.BenefitsData
@@ -101,17 +101,17 @@ Partial Public Class ModuleController
             'now update the calculations of which containers to include in the food card
             For Each issuedFood In tranPeriodIssuedFoodList
                 Dim category As Int16
-                Dim [type] As Int16
-                GetCategoryFromContainer(issuedFood.PCon_ID.Value, category, [type])
+                Dim subCategory As Int16
+                GetCategoryFromContainer(issuedFood.PCon_ID.Value, category, subCategory)
 
-                ' The code is a 2-digit category followed by a 3-digit type: category 3, type 12
+                ' The code is a 2-digit category followed by a 3-digit subcategory: category 3, subcategory 12
                 ' gives "03012".
-                Dim itemID As String = category.ToString("00") + [type].ToString("000")
+                Dim itemID As String = category.ToString("00") + subCategory.ToString("000")
                 If Not tranBene.ItemCode.Contains(itemID) Then
                     ' One flag is added per new item code, so flags stay in step with the codes.
                     ' Adjustment rows always add 0.
                     tranBene.AllUniqueBenefitIDs.Add(IIf(issuedFood.DirectShipIn, 1, 0))
-                    tranBene.ItemCode.Add(category.ToString("00") + [type].ToString("000"))
+                    tranBene.ItemCode.Add(itemID)
                     ' AvailableUnits grows in step with ItemCode, with -1 for each new code.
                     tranBene.AvailableUnits.Add(-1)
                 End If
@@ -120,13 +120,13 @@ Partial Public Class ModuleController
             'now update the calculations of which containers to include in the food card based on depleted/returned items
             For Each adjustFood In tranPeriodAdjustmentFoodList
                 Dim category As Int16
-                Dim [type] As Int16
-                GetCategoryFromContainer(adjustFood.PCon_ID.Value, category, [type])
+                Dim subCategory As Int16
+                GetCategoryFromContainer(adjustFood.PCon_ID.Value, category, subCategory)
 
-                Dim itemID As String = category.ToString("00") + [type].ToString("000")
+                Dim itemID As String = category.ToString("00") + subCategory.ToString("000")
                 If Not tranBene.ItemCode.Contains(itemID) Then
                     tranBene.AllUniqueBenefitIDs.Add(0)
-                    tranBene.ItemCode.Add(category.ToString("00") + [type].ToString("000"))
+                    tranBene.ItemCode.Add(itemID)
                     tranBene.AvailableUnits.Add(-1)
                 End If
             Next

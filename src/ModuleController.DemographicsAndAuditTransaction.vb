@@ -47,8 +47,6 @@ Partial Public Class ModuleController
 
     Private Function BuildDemographics(ByRef demos As EDISDataDefinitions.Demographics) As Integer
         demos.FamilyID = CurrentIncomeFamily.EconomicUnitNr
-        Dim incomeFamIDAsGuid As Guid = CurrentIncomeFamily.ID
-        Dim sendingOrgUnitID As Guid = Guid.Empty
         Dim noDate As Date = "01/01/2000"
 
         Dim clinicId As Guid = _familyClinic.Cln_ID
@@ -57,42 +55,42 @@ Partial Public Class ModuleController
         demos.ClinicName = _familyClinic.ClinicName
 
         ' Find the head of household, i.e. the first parent or guardian in the family whose participant record is not a foster child.
-        Dim nextObject = (From member In Data.cFamilyMemberList _
+        Dim headOfHousehold = (From member In Data.cFamilyMemberList _
                             Join participant In Data.CurrentParticipants _
                             On member.ID Equals participant.FMem_ID _
                             Where member.ParentGuardianIn AndAlso Not participant.IsFosterChild _
                             Select member).FirstOrDefault
 
         ' If no such household member can be found, go with the first parent or guardian in the family.
-        If nextObject Is Nothing Then
+        If headOfHousehold Is Nothing Then
             ' The fallback also picks guardians of foster children and guardians with no current
             ' participant record.
-            nextObject = (From member In Data.cFamilyMemberList _
+            headOfHousehold = (From member In Data.cFamilyMemberList _
                             Where member.ParentGuardianIn _
                             Select member).FirstOrDefault
         End If
 
         ' With no guardian at all, the head-of-household fields stay as they were passed in.
-        If nextObject IsNot Nothing Then
+        If headOfHousehold IsNot Nothing Then
 
             ' Set the demographics with the matched result: head of household first name, last name and middle initial
-            demos.HeadOfHouseholdLastName = nextObject.LastName
+            demos.HeadOfHouseholdLastName = headOfHousehold.LastName
 
-            If Not String.IsNullOrWhiteSpace(nextObject.LastNameSuffix) Then
-                demos.HeadOfHouseholdLastName += " " + nextObject.LastNameSuffix
+            If Not String.IsNullOrWhiteSpace(headOfHousehold.LastNameSuffix) Then
+                demos.HeadOfHouseholdLastName += " " + headOfHousehold.LastNameSuffix
             End If
 
-            demos.HeadOfHouseholdFirstName = nextObject.FirstName
+            demos.HeadOfHouseholdFirstName = headOfHousehold.FirstName
 
-            If Not String.IsNullOrWhiteSpace(nextObject.MiddleName) Then
-                demos.HeadOfHouseholdMiddleInitial = nextObject.MiddleName.Substring(0, 1)
+            If Not String.IsNullOrWhiteSpace(headOfHousehold.MiddleName) Then
+                demos.HeadOfHouseholdMiddleInitial = headOfHousehold.MiddleName.Substring(0, 1)
             End If
 
-            nextObject = New cFamilyMember
+            headOfHousehold = New cFamilyMember
         End If
 
         ' Set the head of household to the first foster care parent or guardian in the family.
-        nextObject = (From member In Data.cFamilyMemberList _
+        headOfHousehold = (From member In Data.cFamilyMemberList _
                             Join participant In Data.CurrentParticipants _
                             On member.ID Equals participant.FMem_ID _
                             Where member.ParentGuardianIn And participant.IsFosterChild _
@@ -101,35 +99,35 @@ Partial Public Class ModuleController
         ' This foster-care match runs after the first search and overwrites its names, so a
         ' guardian of a foster child becomes head of household. The earlier match's middle
         ' initial is cleared, so it cannot remain beside these names.
-        If nextObject IsNot Nothing Then
-            demos.HeadOfHouseholdLastName = nextObject.LastName
-            If Not String.IsNullOrWhiteSpace(nextObject.LastNameSuffix) Then
-                demos.HeadOfHouseholdLastName += " " + nextObject.LastNameSuffix
+        If headOfHousehold IsNot Nothing Then
+            demos.HeadOfHouseholdLastName = headOfHousehold.LastName
+            If Not String.IsNullOrWhiteSpace(headOfHousehold.LastNameSuffix) Then
+                demos.HeadOfHouseholdLastName += " " + headOfHousehold.LastNameSuffix
             End If
 
-            demos.HeadOfHouseholdFirstName = nextObject.FirstName
+            demos.HeadOfHouseholdFirstName = headOfHousehold.FirstName
             demos.HeadOfHouseholdMiddleInitial = Nothing
 
-            If Not String.IsNullOrWhiteSpace(nextObject.MiddleName) Then
-                demos.HeadOfHouseholdMiddleInitial = nextObject.MiddleName.Substring(0, 1)
+            If Not String.IsNullOrWhiteSpace(headOfHousehold.MiddleName) Then
+                demos.HeadOfHouseholdMiddleInitial = headOfHousehold.MiddleName.Substring(0, 1)
             End If
         End If
 
         ' The maximum number of participants is six, so quit once we reach that number if the list of active participants is longer.
-        Dim firstThreeParticipants = (From participant In Data.CurrentParticipants
+        Dim nonFosterParticipants = (From participant In Data.CurrentParticipants
                                      Where Not participant.IsFosterChild).DefaultIfEmpty
 
         ' DefaultIfEmpty means a family with no non-foster participants yields a single Nothing
         ' entry, so the count is one and the loop below ends with zero instead of an empty pass.
         Dim currMax = 6
-        If firstThreeParticipants.Count < currMax Then
-            currMax = firstThreeParticipants.Count
+        If nonFosterParticipants.Count < currMax Then
+            currMax = nonFosterParticipants.Count
         End If
         For i As Integer = 0 To currMax - 1
             If i > 5 Then
                 Exit For
             End If
-            Dim participant As cParticipant = firstThreeParticipants(i)
+            Dim participant As cParticipant = nonFosterParticipants(i)
             Dim pgn As New EDISDataDefinitions.Participant
             ' Reached only through the DefaultIfEmpty placeholder, and resetting currMax makes the
             ' function report zero participants.
@@ -220,9 +218,9 @@ Partial Public Class ModuleController
         ' An empty clinic ID skips the local agency lookup, but the check below only tests
         ' HasValue, so the audit row is still written with that clinic ID and no LA_ID.
         If clinicID.HasValue AndAlso clinicID.Value <> Guid.Empty Then
-            Dim cLinicLA As LAClinicCountiesController.Interface.BusinessEntities.cClinicList = _laService.GetClinic(clinicID.Value)
-            If cLinicLA IsNot Nothing Then
-                laID = cLinicLA.LA_ID
+            Dim clinic As LAClinicCountiesController.Interface.BusinessEntities.cClinicList = _laService.GetClinic(clinicID.Value)
+            If clinic IsNot Nothing Then
+                laID = clinic.LA_ID
             End If
         End If
 
@@ -237,11 +235,11 @@ Partial Public Class ModuleController
             _clinicServicesDataService.GetEBTCardByCardNumber(cardNumber)
 
             If _clinicServicesDataService.EBTCardDataSetEntity IsNot Nothing AndAlso _clinicServicesDataService.EBTCardDataSetEntity.cEBTCardList.Count > 0 Then
-                Dim cardDataSet As cEBTCard = _clinicServicesDataService.EBTCardDataSetEntity.cEBTCardList.Item(0)
+                Dim card As cEBTCard = _clinicServicesDataService.EBTCardDataSetEntity.cEBTCardList.Item(0)
                 Dim auditCardTransaction As New cEBTCardTransaction
                 With auditCardTransaction
                     .ID = Guid.NewGuid
-                    .EBTC_ID = cardDataSet.ID
+                    .EBTC_ID = card.ID
                     .EBTTransactionTypeCd = transType
                     .TransactionDt = DateTimeOffset.Now
                     .LA_ID = laID
@@ -253,7 +251,7 @@ Partial Public Class ModuleController
                         .SendDt = DateTimeOffset.Now
                     End If
                 End With
-                cardDataSet.cEBTCardTransactionList.Add(auditCardTransaction)
+                card.cEBTCardTransactionList.Add(auditCardTransaction)
                 ' The audit row is saved before the family is looked up, so not finding the family
                 ' leaves the saved row in place.
                 _clinicServicesDataService.SaveEBTCard()
@@ -289,16 +287,16 @@ Partial Public Class ModuleController
     End Function
 
     Private Sub UndoSendFileNmAndSendFileDt(ByVal card1 As String, ByVal card2 As String, ByVal tranStartTm As DateTimeOffset)
-        Dim cardDataSet As New cEBTCard
+        Dim card As New cEBTCard
         _clinicServicesDataService.GetEBTCardByCardNumber(CDec(card1))
         If _clinicServicesDataService.EBTCardDataSetEntity IsNot Nothing AndAlso _clinicServicesDataService.EBTCardDataSetEntity.cEBTCardList.Count > 0 Then
-            cardDataSet = _clinicServicesDataService.EBTCardDataSetEntity.cEBTCardList.Item(0)
-            Dim lastTransactionTm As DateTimeOffset? = cardDataSet.MostRecentCardTransaction.TransactionDt
+            card = _clinicServicesDataService.EBTCardDataSetEntity.cEBTCardList.Item(0)
+            Dim lastTransactionTm As DateTimeOffset? = card.MostRecentCardTransaction.TransactionDt
             ' Only a most recent transaction newer than tranStartTm has its markers cleared. A
             ' missing TransactionDt makes this comparison false, so nothing is cleared.
             If lastTransactionTm > tranStartTm Then
-                cardDataSet.cEBTCardTransactionList(0).SendDt = Nothing
-                cardDataSet.cEBTCardTransactionList(0).SendFileNm = Nothing
+                card.cEBTCardTransactionList(0).SendDt = Nothing
+                card.cEBTCardTransactionList(0).SendFileNm = Nothing
             End If
         End If
 
@@ -306,11 +304,11 @@ Partial Public Class ModuleController
         If Not String.IsNullOrWhiteSpace(card2) Then
             _clinicServicesDataService.GetEBTCardByCardNumber(CDec(card2))
             If _clinicServicesDataService.EBTCardDataSetEntity IsNot Nothing AndAlso _clinicServicesDataService.EBTCardDataSetEntity.cEBTCardList.Count > 0 Then
-                cardDataSet = _clinicServicesDataService.EBTCardDataSetEntity.cEBTCardList.Item(0)
-                Dim lastTransactionTm As DateTimeOffset? = cardDataSet.MostRecentCardTransaction.TransactionDt
+                card = _clinicServicesDataService.EBTCardDataSetEntity.cEBTCardList.Item(0)
+                Dim lastTransactionTm As DateTimeOffset? = card.MostRecentCardTransaction.TransactionDt
                 If lastTransactionTm > tranStartTm Then
-                    cardDataSet.cEBTCardTransactionList(0).SendDt = Nothing
-                    cardDataSet.cEBTCardTransactionList(0).SendFileNm = Nothing
+                    card.cEBTCardTransactionList(0).SendDt = Nothing
+                    card.cEBTCardTransactionList(0).SendFileNm = Nothing
                 End If
             End If
         End If

@@ -164,7 +164,7 @@ Partial Public Class ModuleController
 
             benefits.ItemCode.Clear()
             benefits.AvailableUnits.Clear()
-            Dim itemCodeHasValue As Boolean = True
+            Dim noItemCode As Boolean = True
             Dim foodBenefitObject As XElement = balanceObject.XPathSelectElement("FoodBenefitObject")
             Dim foodBenefitBalanceObject As XElement = balanceObject.XPathSelectElement("//FoodBenefitBalanceObject")
             If foodBenefitObject IsNot Nothing AndAlso foodBenefitBalanceObject IsNot Nothing Then
@@ -189,14 +189,14 @@ Partial Public Class ModuleController
                         ' AvailableUnits is filled at the same index as ItemCode, so the two lists
                         ' stay paired.
                         benefits.AvailableUnits.Add(foodBenefitBalance.Element("AvailableBenefitQuantity").Value)
-                        itemCodeHasValue = False
+                        noItemCode = False
                     End If
                 Next
             End If
 
             ' If any balance object yields no item code, all collected benefits, including earlier
             ' periods, are discarded and the rest are not read.
-            If itemCodeHasValue Then
+            If noItemCode Then
                 _onlineBenefits.Clear()
                 Exit Sub
             End If

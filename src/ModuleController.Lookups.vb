@@ -30,7 +30,7 @@ Partial Public Class ModuleController
             allFoodCategories = _foodRulesService.GetFoodCategories(False, True)
             ' The category number comes from the container's food category and the subcategory
             ' from its product. If any link is missing, FirstOrDefault gives Nothing.
-            Dim foodCategory = (From container In allContainers
+            Dim categoryAndSubcategory = (From container In allContainers
                                Where container.ID = containerID
                                From prod In products
                                Where prod.ID = container.Prod_ID
@@ -38,9 +38,9 @@ Partial Public Class ModuleController
                                Where foodCat.ID = container.FoodCategoryID
                                Select New Tuple(Of Short, Short)(foodCat.CategoryNr, prod.SubCategoryNr)).FirstOrDefault
 
-            If foodCategory IsNot Nothing Then
-                category = foodCategory.Item1
-                subCategory = foodCategory.Item2
+            If categoryAndSubcategory IsNot Nothing Then
+                category = categoryAndSubcategory.Item1
+                subCategory = categoryAndSubcategory.Item2
             End If
 
         End If
@@ -137,13 +137,13 @@ Partial Public Class ModuleController
         Dim parts() As String = fullClinicName.Split(delimiters)
         If parts.Length >= 2 Then
             Dim laID As Integer = 0
-            Dim cls_ClinicId As Integer = 0
+            Dim clinicNr As Integer = 0
             If Integer.TryParse(parts(0), laID) AndAlso _
-                Integer.TryParse(parts(1), cls_ClinicId) Then
+                Integer.TryParse(parts(1), clinicNr) Then
                 ' For example, agency 5 and clinic 12 become "05012", stored as 5012, so the
                 ' integer drops the leading zero of the agency part. Values wider than two or
                 ' three digits are not cut, so the number gets longer.
-                fullClinicID = Convert.ToInt32(String.Concat(laID.ToString("00"), cls_ClinicId.ToString("000")))
+                fullClinicID = Convert.ToInt32(String.Concat(laID.ToString("00"), clinicNr.ToString("000")))
             End If
         End If
         Return fullClinicID

@@ -87,7 +87,7 @@ Partial Public Class ModuleController
 
                 ' Takes the first unit-of-measure match across all containers of the sub-category;
                 ' with no match the name and unit cells stay Nothing.
-                Dim categoryReadOnly As Object = (From categoryItem In FoodCategories _
+                Dim nameAndUnit As Object = (From categoryItem In FoodCategories _
                            From subcategoryItem In AllProducts _
                            From container In subcategoryItem.cProdContainerReadOnlyList _
                            From codeItem In codes _
@@ -109,9 +109,9 @@ Partial Public Class ModuleController
                 ' prints "2.5", 1.256 prints "1.26".
                 _grdData.Rows(nRow).Cells("DisplayQuantity").Value = subCategoryQuantity.Quantity.ToString("##0.##")
 
-                If (categoryReadOnly IsNot Nothing) Then
-                    _grdData.Rows(nRow).Cells("DisplayCategory").Value = categoryReadOnly.RcptName
-                    _grdData.Rows(nRow).Cells("UOM").Value = categoryReadOnly.Code
+                If (nameAndUnit IsNot Nothing) Then
+                    _grdData.Rows(nRow).Cells("DisplayCategory").Value = nameAndUnit.RcptName
+                    _grdData.Rows(nRow).Cells("UOM").Value = nameAndUnit.Code
                 End If
 
             Next
@@ -184,17 +184,17 @@ Partial Public Class ModuleController
             Dim uiOutputImages As ClientList(Of cUIOutputImage)
 
             uiOutputImages = uiOutputImageService.GetUIOutputImages
-            Dim seachValues = New Hashtable()
+            Dim searchValues = New Hashtable()
 
             ' The header is the first image typed "CLNS" and the footer the first typed "BRST"; if
             ' none exists, the matching property returns Nothing.
-            seachValues.Add("ImageTypeCd", "CLNS")
-            _headerImage = uiOutputImages.FindFirstInTheList(seachValues)
+            searchValues.Add("ImageTypeCd", "CLNS")
+            _headerImage = uiOutputImages.FindFirstInTheList(searchValues)
 
-            seachValues.Clear()
+            searchValues.Clear()
 
-            seachValues.Add("ImageTypeCd", "BRST")
-            _footerImage = uiOutputImages.FindFirstInTheList(seachValues)
+            searchValues.Add("ImageTypeCd", "BRST")
+            _footerImage = uiOutputImages.FindFirstInTheList(searchValues)
 
         Catch ex As Exception
             ' Rethrown with its original stack trace.

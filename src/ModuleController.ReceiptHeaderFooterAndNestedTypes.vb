@@ -31,12 +31,12 @@ Partial Public Class ModuleController
 
 
         Dim format As StringFormat
-        Dim imageString As String
-        imageString = String.Format("Page {0} of {1}", iCurrentPage.ToString(), _totalNoOfPages.ToString())
+        Dim pageText As String
+        pageText = String.Format("Page {0} of {1}", iCurrentPage.ToString(), _totalNoOfPages.ToString())
         format = New StringFormat()
         format.Alignment = StringAlignment.Center
 
-        e.Graphics.DrawString(imageString, HeaderFont, mybrush, rec, format)
+        e.Graphics.DrawString(pageText, HeaderFont, mybrush, rec, format)
         If FooterImage IsNot Nothing Then
             ' The image is drawn at its own Width and Height, so a taller image can run into
             ' the page-count text at y = 1050.
@@ -187,7 +187,7 @@ Partial Public Class ModuleController
 
         Public ReadOnly Property XmlValue As XElement
             Get
-                Dim retVal = New XElement("SecurityAuthorizationObject",
+                Return New XElement("SecurityAuthorizationObject",
                                     New XElement("eWICSystemID", Me.eWICSystemID),
                                     New XElement("MessageType", Me.MessageType),
                                     New XElement("MessageVersion", "1.0"),
@@ -197,7 +197,6 @@ Partial Public Class ModuleController
                                     New XElement("Username", Me.Username),
                                     New XElement("MessageDateAndTime", Me.MessageDateAndTime.ToString("yyyy-MM-ddTHH:mm:ss")),
                                     New XElement("SecurityToken", Me.SecurityToken))
-                Return retVal
             End Get
         End Property
 
@@ -211,13 +210,12 @@ Partial Public Class ModuleController
 
         Public ReadOnly Property XmlVal As XElement
             Get
-                Dim retVal = New XElement("CardholderPersonObject",
+                Return New XElement("CardholderPersonObject",
                     New XElement("FirstName", Me.FirstName),
                     New XElement("LastName", Me.LastName),
                     New XElement("MiddleInitial", Me.MiddleInitial),
                     New XElement("EmailAddress", Me.EmailAddress),
                     New XElement("DateOfBirth", Me.DateOfBirth.ToString("yyyy-MM-dd")))
-                Return retVal
             End Get
         End Property
     End Class
@@ -229,13 +227,12 @@ Partial Public Class ModuleController
         Public HouseholdMailingAddressObject As HouseholdMailingAddressObject
         Public ReadOnly Property XmlVal As XElement
             Get
-                Dim retVal = New XElement("HouseholdObject",
+                Return New XElement("HouseholdObject",
                                           New XElement("HouseholdID", Me.HouseholdID),
                                           New XElement("HouseholdStatus", Me.HouseholdStatusCode),
                                           New XElement("HouseholdTypeCode", Me.HouseholdTypeCode),
                                           HeadOfHouseholdPersonObject.XmlVal,
                                           HouseholdMailingAddressObject.XmlVal)
-                Return retVal
             End Get
         End Property
     End Class
@@ -247,13 +244,12 @@ Partial Public Class ModuleController
         Public DateOfBirth As DateTime
         Public ReadOnly Property XmlVal As XElement
             Get
-                Dim retVal = New XElement("HeadOfHouseholdPersonObject",
+                Return New XElement("HeadOfHouseholdPersonObject",
                     New XElement("FirstName", FirstName),
                     New XElement("LastName", LastName),
                     New XElement("MiddleInitial", MiddleInitial),
                     New XElement("EmailAddress", EmailAddress),
                     New XElement("DateOfBirth", DateOfBirth.ToString("yyyy-MM-dd")))
-                Return retVal
             End Get
         End Property
     End Class
@@ -265,13 +261,12 @@ Partial Public Class ModuleController
         Public ZIPCode As String
         Public ReadOnly Property XmlVal As XElement
             Get
-                Dim retVal = New XElement("HouseholdMailingAddressObject",
+                Return New XElement("HouseholdMailingAddressObject",
                                           New XElement("AddressLine1", Me.AddressLine1),
                                           New XElement("AddressLine2", Me.AddressLine2),
                                           New XElement("City", Me.City),
                                           New XElement("StateAbbreviation", Me.StateAbbreviation),
                                           New XElement("ZIPCode", Me.ZIPCode))
-                Return retVal
             End Get
         End Property
     End Class
@@ -299,7 +294,7 @@ Partial Public Class ModuleController
                                New XElement("BenefitQuantity", child.BenefitQuantity))
                 parent.Add(eChild)
             Next
-            Dim retVal = New XElement("MonthlyFoodBenefitObject",
+            Return New XElement("MonthlyFoodBenefitObject",
                                       New XElement("HouseholdID", Me.HouseholdID),
                                       New XElement("eWICCardNumber", Me.eWICCardNumber),
                                       New XElement("UniqueBenefitID", Me.UniqueBenefitID),
@@ -309,7 +304,6 @@ Partial Public Class ModuleController
                                       New XElement("BenefitEndDate", Me.BenefitEndDate.ToString("yyyy-MM-ddT23:59:59")),
                                       New XElement("BenefitActionCode", Me.BenefitActionCode),
                                       parent)
-            Return retVal
         End Function
     End Class
     Public Class FoodBenefitObject

@@ -67,11 +67,11 @@ Partial Public Class ModuleController
                 DisplayStatus("Attempting To re-initialize a previously issued card ...")
                 validate = False
 
-                Dim JsonObj As cErrorMessage = errorMessageService.GetErrorMessage(10121)
+                Dim errMsg As cErrorMessage = errorMessageService.GetErrorMessage(10121)
                 Dim dynamicValues As New List(Of String)
                 dynamicValues.Add(newCardFormattedNumber)
-                JsonObj.PublicErrorDc = String.Format(JsonObj.PublicErrorDc, dynamicValues.ToArray())
-                MessageBox.Show(JsonObj.PublicErrorCd.ToString() & " " & JsonObj.PublicErrorDc, "Replace Setup", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                errMsg.PublicErrorDc = String.Format(errMsg.PublicErrorDc, dynamicValues.ToArray())
+                MessageBox.Show(errMsg.PublicErrorCd.ToString() & " " & errMsg.PublicErrorDc, "Replace Setup", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Else
 
 
@@ -82,13 +82,13 @@ Partial Public Class ModuleController
                     If ebt.IsAHotCard And Trim(newCardNumber.ToString()) = Trim(ebt.CardNr.ToString()) Then
                         validate = False
 
-                        Dim JsonObj As cErrorMessage = errorMessageService.GetErrorMessage(10604)
+                        Dim errMsg As cErrorMessage = errorMessageService.GetErrorMessage(10604)
                         Dim dynamicValues As New List(Of String)
                         dynamicValues.Add(newCardFormattedNumber)
 
 
-                        JsonObj.PublicErrorDc = String.Format(JsonObj.PublicErrorDc, dynamicValues.ToArray())
-                        MessageBox.Show(JsonObj.PublicErrorCd.ToString() & " " & JsonObj.PublicErrorDc, "Replace Setup", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        errMsg.PublicErrorDc = String.Format(errMsg.PublicErrorDc, dynamicValues.ToArray())
+                        MessageBox.Show(errMsg.PublicErrorCd.ToString() & " " & errMsg.PublicErrorDc, "Replace Setup", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 Next
             End If
@@ -146,43 +146,43 @@ Partial Public Class ModuleController
                                         Else
                                             DisplayStatus("Write Demographics failed")
 
-                                            Dim JsonObj As cErrorMessage = errorMessageService.GetErrorMessage(10106)
-                                            MessageBox.Show(JsonObj.PublicErrorCd.ToString() + " " + JsonObj.PublicErrorDc + " " + _edisService.ErrorMessage, "Write Card Demographics", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                                            Dim errMsg As cErrorMessage = errorMessageService.GetErrorMessage(10106)
+                                            MessageBox.Show(errMsg.PublicErrorCd.ToString() + " " + errMsg.PublicErrorDc + " " + _edisService.ErrorMessage, "Write Card Demographics", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                         End If
 
                                     Else
 
                                         DisplayStatus("Write Demographics failed")
 
-                                        Dim JsonObj As cErrorMessage = errorMessageService.GetErrorMessage(10142)
-                                        MessageBox.Show(JsonObj.PublicErrorCd.ToString() + " " + JsonObj.PublicErrorDc + " " + _edisService.ErrorMessage, "Write Card Demographics", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                                        Dim errMsg As cErrorMessage = errorMessageService.GetErrorMessage(10142)
+                                        MessageBox.Show(errMsg.PublicErrorCd.ToString() + " " + errMsg.PublicErrorDc + " " + _edisService.ErrorMessage, "Write Card Demographics", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                     End If
 
                                 Else
 
                                     DisplayStatus("Update Card State failed")
 
-                                    Dim JsonObj As cErrorMessage = errorMessageService.GetErrorMessage(10106)
+                                    Dim errMsg As cErrorMessage = errorMessageService.GetErrorMessage(10106)
 
-                                    MessageBox.Show(JsonObj.PublicErrorCd.ToString() + " " + JsonObj.PublicErrorDc + " " + _edisService.ErrorMessage, "Change PIN", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                                    MessageBox.Show(errMsg.PublicErrorCd.ToString() + " " + errMsg.PublicErrorDc + " " + _edisService.ErrorMessage, "Change PIN", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                 End If
 
                             Else
 
                                 DisplayStatus("Card data update failed")
 
-                                Dim JsonObj As cErrorMessage = errorMessageService.GetErrorMessage(10106)
+                                Dim errMsg As cErrorMessage = errorMessageService.GetErrorMessage(10106)
 
-                                MessageBox.Show(JsonObj.PublicErrorCd.ToString() + " " + JsonObj.PublicErrorDc + " " + _edisService.ErrorMessage, "Change PIN", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                                MessageBox.Show(errMsg.PublicErrorCd.ToString() + " " + errMsg.PublicErrorDc + " " + _edisService.ErrorMessage, "Change PIN", MessageBoxButtons.OK, MessageBoxIcon.Error)
                             End If
 
                         Else
 
                             DisplayStatus("Local agency And clinic check failed")
 
-                            Dim JsonObj As cErrorMessage = errorMessageService.GetErrorMessage(10106)
+                            Dim errMsg As cErrorMessage = errorMessageService.GetErrorMessage(10106)
 
-                            MessageBox.Show(JsonObj.PublicErrorCd.ToString() + " " + JsonObj.PublicErrorDc + " " + _edisService.ErrorMessage, "Change PIN", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                            MessageBox.Show(errMsg.PublicErrorCd.ToString() + " " + errMsg.PublicErrorDc + " " + _edisService.ErrorMessage, "Change PIN", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         End If
 
                     Else
@@ -194,10 +194,10 @@ Partial Public Class ModuleController
                                             "Read Card Number", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         Else
 
-                            Dim JsonObj As cErrorMessage = errorMessageService.GetErrorMessage(10104)
-                            JsonObj.PublicErrorDc &= _edisService.ErrorMessage
+                            Dim errMsg As cErrorMessage = errorMessageService.GetErrorMessage(10104)
+                            errMsg.PublicErrorDc &= _edisService.ErrorMessage
 
-                            MessageBox.Show(JsonObj.PublicErrorCd.ToString() + " " + JsonObj.PublicErrorDc, "Read Card Number", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                            MessageBox.Show(errMsg.PublicErrorCd.ToString() + " " + errMsg.PublicErrorDc, "Read Card Number", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         End If
                     End If
 
@@ -207,13 +207,13 @@ Partial Public Class ModuleController
                     ' placeholders of message 10120.
                     DisplayStatus("Card data update failed")
 
-                    Dim JsonObj As cErrorMessage = errorMessageService.GetErrorMessage(10120)
+                    Dim errMsg As cErrorMessage = errorMessageService.GetErrorMessage(10120)
                     Dim dynamicValues As New List(Of String)
                     dynamicValues.Add(ex.Message)
                     dynamicValues.Add(ErrorMessage)
 
-                    JsonObj.PublicErrorDc = String.Format(JsonObj.PublicErrorDc, dynamicValues.ToArray())
-                    MessageBox.Show(JsonObj.PublicErrorCd.ToString() + " " + JsonObj.PublicErrorDc, "EBT Card Reader Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    errMsg.PublicErrorDc = String.Format(errMsg.PublicErrorDc, dynamicValues.ToArray())
+                    MessageBox.Show(errMsg.PublicErrorCd.ToString() + " " + errMsg.PublicErrorDc, "EBT Card Reader Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
                 Finally
 
@@ -227,10 +227,10 @@ Partial Public Class ModuleController
 
         Else
 
-            Dim JsonObj As cErrorMessage = errorMessageService.GetErrorMessage(10106)
-            JsonObj.PublicErrorDc &= ErrorMessage
+            Dim errMsg As cErrorMessage = errorMessageService.GetErrorMessage(10106)
+            errMsg.PublicErrorDc &= ErrorMessage
 
-            MessageBox.Show(JsonObj.PublicErrorCd.ToString() + " " + JsonObj.PublicErrorDc, "Read Card Number", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show(errMsg.PublicErrorCd.ToString() + " " + errMsg.PublicErrorDc, "Read Card Number", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
             DisplayMessage("Default")
 
@@ -263,7 +263,7 @@ Partial Public Class ModuleController
 
         End If
 
-        If (1 = If(cardOnly IsNot Nothing, 1, 0)) Then
+        If cardOnly IsNot Nothing Then
             ' A card with no transactions falls through with False and no message of its own,
             ' so the caller reports it only as a failed local agency and clinic check.
             If (cardOnly.cEBTCardTransactionList.Count > 0) Then
@@ -277,12 +277,12 @@ Partial Public Class ModuleController
                     ' at this clinic's local agency and its type code, trimmed and lowercased,
                     ' contains "rec" or "radd". A missing or empty agency fails.
                     If (Nullable.Compare(lastTransaction.LA_ID, Guid.Empty) = 0 OrElse lastTransaction.LA_ID Is Nothing) Then
-                        Dim errorBC As cErrorMessage = errorMessageService.GetErrorMessage(10116)
-                        MessageBox.Show(errorBC.PublicErrorCd.ToString() & " " & errorBC.PublicErrorDc, "Initial SetUp", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        Dim errMsg As cErrorMessage = errorMessageService.GetErrorMessage(10116)
+                        MessageBox.Show(errMsg.PublicErrorCd.ToString() & " " & errMsg.PublicErrorDc, "Initial SetUp", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     ElseIf Not (Nullable.Compare(lastTransaction.LA_ID, currentFamilyClinic.LAID) = 0 AndAlso (lastTransaction.EBTTransactionTypeCd.Trim.ToLower.Contains("rec") OrElse lastTransaction.EBTTransactionTypeCd.Trim.ToLower.Contains("radd"))) Then
                         'Local Agency Case
-                        Dim errorBC As cErrorMessage = errorMessageService.GetErrorMessage(10116)
-                        MessageBox.Show(errorBC.PublicErrorCd.ToString() & " " & errorBC.PublicErrorDc, "Initial SetUp", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        Dim errMsg As cErrorMessage = errorMessageService.GetErrorMessage(10116)
+                        MessageBox.Show(errMsg.PublicErrorCd.ToString() & " " & errMsg.PublicErrorDc, "Initial SetUp", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Else
                         If (Not (_currentIncomeFamily Is Nothing)) AndAlso (Nullable.Compare(cardOnly.IncF_ID, Guid.Empty) = 0 OrElse cardOnly.IncF_ID Is Nothing) Then
                             ' Ties the unassigned card to the current family in memory, so
@@ -296,8 +296,8 @@ Partial Public Class ModuleController
                     ' current one.
                     If (Not (_currentIncomeFamily Is Nothing)) AndAlso cardOnly.IncF_ID <> _currentIncomeFamily.ID Then
                         'card belongs to another family
-                        Dim errorBC As cErrorMessage = errorMessageService.GetErrorMessage(10115)
-                        MessageBox.Show(errorBC.PublicErrorCd.ToString() & " " & errorBC.PublicErrorDc, "Initial SetUp", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        Dim errMsg As cErrorMessage = errorMessageService.GetErrorMessage(10115)
+                        MessageBox.Show(errMsg.PublicErrorCd.ToString() & " " & errMsg.PublicErrorDc, "Initial SetUp", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
                     Else
                         bReturn = True

@@ -137,11 +137,11 @@ Partial Public Class ModuleController
                 End If
             Next
             For Each dt As DateTime In dates
-                Dim ubenefit As List(Of Long) = GetUniqueBenefitID(dt, incF)
+                Dim uniqueBenefitIDs As List(Of Long) = GetUniqueBenefitID(dt, incF)
                 ' FirstOrDefault takes the first match in _onlineBenefits order, not in the order
-                ' of ubenefit. With And rather than AndAlso, IssuingSiteID (the unique benefit ID)
+                ' of uniqueBenefitIDs. With And rather than AndAlso, IssuingSiteID (the unique benefit ID)
                 ' is converted for every benefit, even when the dates differ.
-                Dim recentbenefit = _onlineBenefits.Where(Function(b) Date.Parse(b.StartDate).Date = dt.Date And ubenefit.Contains(Convert.ToInt64(b.IssuingSiteID))).Select(Function(b) b).FirstOrDefault()
+                Dim recentbenefit = _onlineBenefits.Where(Function(b) Date.Parse(b.StartDate).Date = dt.Date And uniqueBenefitIDs.Contains(Convert.ToInt64(b.IssuingSiteID))).Select(Function(b) b).FirstOrDefault()
 
                 'Get Most Recent benefit for the respective date
                 If Not recentbenefit Is Nothing Then
@@ -152,8 +152,7 @@ Partial Public Class ModuleController
 
         ' Reverse flips whatever order BenefitsDateComparer gives, so the result runs opposite to
         ' the comparer.
-        Dim _c As New BenefitsDateComparer
-        result.Sort(_c)
+        result.Sort(New BenefitsDateComparer)
         result.Reverse()
 
         Return result
