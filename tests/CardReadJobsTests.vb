@@ -6,8 +6,8 @@ Imports TALMEBEX.MessageBoardModule.BusinessEntities
 Imports Xunit
 
 ''' <summary>
-''' The smart-card jobs that read the card (1 CardBenefitInquiry, 4 CardDiagnostics, 6
-''' CardPrintBenefits, 7 CardTerminalCheck, 13 ReadBenefitsFromCard, 15 GetCardStatus), run as the
+''' The smart-card jobs that read the card (CardBenefitInquiry, CardDiagnostics, CardPrintBenefits,
+''' CardTerminalCheck, ReadBenefitsFromCard, GetCardStatus), run as the
 ''' shell runs them on a card file, and the rules they rest on.
 ''' </summary>
 Public Class CardReadJobsTests

@@ -8,7 +8,7 @@ Imports TALMEBEX.Infrastructure.Interface
 Imports Xunit
 
 ''' <summary>
-''' Jobs 9-12: card setup, hot card, card replacement and reinstatement, fired as the family
+''' The card setup jobs: card setup, hot card, card replacement and reinstatement, fired as the family
 ''' screen fires them on the sample families (100001 with the active card ...0001 holding two
 ''' benefit periods, 100002 with the hot card ...0002, 100003 with no card) and the card stock
 ''' (...0003 and ...0004 of local agency 1, ...0005 of local agency 2).

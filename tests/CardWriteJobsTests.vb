@@ -12,8 +12,8 @@ Imports TALMEBEX.Infrastructure.Interface
 Imports Xunit
 
 ''' <summary>
-''' The smart-card jobs that write the card: 2 CardBalanceCorrection (with its popup), 3
-''' CardChangePIN, 5 CardForgottenPIN, 8 CardUnlock and 14 WriteBenefitsToCard.
+''' The smart-card jobs that write the card: CardBalanceCorrection (with its popup),
+''' CardChangePIN, CardForgottenPIN, CardUnlock and WriteBenefitsToCard.
 ''' </summary>
 Public Class CardWriteJobsTests
 

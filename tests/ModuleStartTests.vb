@@ -6,7 +6,7 @@ Imports TALMEBEX.Infrastructure.Interface.Services
 Imports TALMEBEX.Services.SystemAdministration.BusinessObjects
 Imports Xunit
 
-''' <summary>Job 0: the shell loads the module, which builds its controller and runs it.</summary>
+''' <summary>The shell loads the module, which builds its controller and runs it.</summary>
 Public Class ModuleStartTests
 
     <Fact>

@@ -9,7 +9,7 @@ Imports TALMEBEX.SystemAdminProxyService
 Imports Xunit
 
 ''' <summary>
-''' Jobs 22 to 25, the online account jobs: card setup, hot card, card replacement and EBA update,
+''' The online account jobs: card setup, hot card, card replacement and EBA update,
 ''' in the module's emulator ("TEST") and against the EBT host ("PROD").
 ''' </summary>
 Public Class OnlineAccountJobsTests

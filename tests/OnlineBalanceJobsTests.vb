@@ -16,7 +16,7 @@ Imports TALMEBEX.SystemAdminProxyService
 Imports Xunit
 
 ''' <summary>
-''' Jobs 16, 17, 20, 21, 27 and 28, the online balance and receipt jobs, on family 100006 and its
+''' The online balance and receipt jobs, on family 100006 and its
 ''' card 6009000000000008 (data folder): in the module's emulator and against the EBT host, Xerox
 ''' and CDP. The host holds December (milk 3) and January (milk 4); the card comes in by a swipe
 ''' through the PAN popup.

@@ -12,8 +12,8 @@ Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
 Imports Xunit
 
 ''' <summary>
-''' Jobs 18 CardChangePINOnline, 19 CardUnlockOnline, 26 ResendBenefits, 29 GetMagStripePAN and
-''' 30 GetCardHoldersAndCards, in the emulator and against the EBT host (PROD). Family 100005's
+''' The jobs CardChangePINOnline, CardUnlockOnline, ResendBenefits, GetMagStripePAN and
+''' GetCardHoldersAndCards, in the emulator and against the EBT host (PROD). Family 100005's
 ''' card 6009000000000016 passes the Luhn check of the Select PAN dialog; family 100001's
 ''' 6009000000000001 does not.
 ''' </summary>

@@ -64,10 +64,10 @@ Namespace Host
         Private Sub SetValue(ByVal instance As Object, ByVal name As String, ByVal text As String, ByVal element As XElement)
             Dim prop As PropertyInfo = instance.GetType().GetProperty(name, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
             If prop Is Nothing Then Throw New InvalidDataException(instance.GetType().Name & " has no property " & name)
-            Dim listType As Type = prop.PropertyType
-            If element IsNot Nothing AndAlso listType IsNot GetType(String) AndAlso GetType(IList).IsAssignableFrom(listType) Then
-                Dim itemType As Type = If(listType.IsArray, listType.GetElementType(), listType.GetGenericArguments().Last())
-                Dim list As IList = CType(Activator.CreateInstance(listType), IList)
+            Dim propertyType As Type = prop.PropertyType
+            If element IsNot Nothing AndAlso propertyType IsNot GetType(String) AndAlso GetType(IList).IsAssignableFrom(propertyType) Then
+                Dim itemType As Type = If(propertyType.IsArray, propertyType.GetElementType(), propertyType.GetGenericArguments().Last())
+                Dim list As IList = CType(Activator.CreateInstance(propertyType), IList)
                 For Each itemElement As XElement In element.Elements()
                     list.Add(If(itemElement.HasElements OrElse itemElement.HasAttributes, Read(itemType, itemElement), Convert(itemType, itemElement.Value)))
                 Next
