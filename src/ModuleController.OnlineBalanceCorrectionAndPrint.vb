@@ -127,8 +127,6 @@ Partial Public Class ModuleController
                         Dim hostErrorMessage As String = GetHostErrorMessage(hostReturnCode, doNotRollback)
                         If Not IsValidHostResponse(hostReturnCode) Then
                             MessageBox.Show(hostErrorMessage, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-                            UnLockMouse()
-                            DisplayStatus("Ready")
                             Return
                         ElseIf Not String.IsNullOrWhiteSpace(hostErrorMessage) Then
                             MessageBox.Show(hostErrorMessage, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -302,8 +300,6 @@ Partial Public Class ModuleController
                                         ' before the credit, the transaction update and the
                                         ' unsent-benefits check.
                                         If Not doNotRollback Then
-                                            UnLockMouse()
-                                            DisplayStatus("Ready")
                                             Return
                                         End If
                                         benefitSuccess = False
